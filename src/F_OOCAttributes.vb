@@ -7,6 +7,10 @@ Public Class F_OOCAttributes
     Private pOOCObjectCompareFrom As TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject
     Private pCaptionDefault As String = "OOC-Attribute"
     Private pShowAsFilter As Integer = 0
+    ''' <summary>Values of ShowAsFilter: OFF = plain editing without filter panels.</summary>
+    Public Enum eShowAsFilter
+        OFF = 0
+    End Enum
     Private pShowAsManualAttributes As Boolean = False
     Private pLastWidthSingle As Integer = 0
     Private pCurrentSubObject As TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject = Nothing
@@ -248,7 +252,7 @@ Public Class F_OOCAttributes
                     Dim tmpSearchVal As Double = Val(FilterVal.ToString.Replace(",", "."))
                     Dim tmpActVal As Double = Val(GeomVal.ToString.Replace(",", "."))
                     compareValues = (tmpActVal = tmpSearchVal)
-                Case ("INT", "LON") 'integer and long
+                Case "INT", "LON" 'integer and long
                     ' Val returns a Double, and assigning it to a Long rounds halves to even:
                     ' "2,5" gives 2 and "3,5" gives 4.
                     Dim tmpSearchVal As Long = Val(FilterVal.ToString.Replace(",", "."))
@@ -293,7 +297,7 @@ Public Class F_OOCAttributes
                     Dim tmpSearchValTo As Double = Val(FilterValTo.ToString.Replace(",", "."))
                     Dim tmpActVal As Double = Val(GeomVal.ToString.Replace(",", "."))
                     compareValues = (tmpActVal >= tmpSearchValFrom AndAlso tmpActVal <= tmpSearchValTo)
-                Case ("INT", "LON") 'integer and long
+                Case "INT", "LON" 'integer and long
                     Dim tmpSearchValFrom As Long = Val(FilterValFrom.ToString.Replace(",", "."))
                     Dim tmpSearchValTo As Long = Val(FilterValTo.ToString.Replace(",", "."))
                     Dim tmpActVal As Long = Val(GeomVal.ToString.Replace(",", "."))

@@ -1,5 +1,6 @@
 Imports TORTERIO.TORTERIOTools
 
+Namespace Global.TORTERIO
 Module HMap
     ''' <summary>
     '''Object according to Grading of DGM 
@@ -13,6 +14,9 @@ Module HMap
             Absolut = 0
             RelToTopPoint = 1
             RelToBottomPoint = 2
+            TransStart = 3
+            HighestPoint = 4
+            LowestPoint = 5
         End Enum
 
         ''' <summary>
@@ -42,15 +46,15 @@ Module HMap
         ''' 
         ''' </code>
         ''' </remarks>
-        Public Shared Function createDtmGradeObj(ByRef TrAct As Teigha.DatabaseServices.Transaction,
-                                                     ByRef AcadDoc As Bricscad.ApplicationServices.Document,
-                                                     ByRef DtmObjID As Teigha.DatabaseServices.ObjectId,
-                                                     ByRef DtmCutCurve As Teigha.DatabaseServices.Curve,
+        Public Shared Function createDtmGradeObj(ByRef TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction,
+                                                     ByRef AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document,
+                                                     ByRef DtmObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId,
+                                                     ByRef DtmCutCurve As Autodesk.AutoCAD.DatabaseServices.Curve,
                                                      ByVal DestDgmName As String,
                                                      ByVal Neigung As Double,
                                                      ByVal DestHeight As Double,
                                                      ByVal DestHeightType As DestHeightType,
-                                                     ByVal ExplodeToFaces As Boolean) As Teigha.DatabaseServices.DBObjectCollection
+                                                     ByVal ExplodeToFaces As Boolean) As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection
 
 
             ' Every call logs NotImplemented and returns Nothing, for any source model, cut curve
@@ -86,25 +90,28 @@ Module HMap
         ''' Teste, ob fuer diese ACAD V. die externe HMap Teigha DXB libraries vorhanden sind.
         ''' </summary>
         ''' <param name="AcadAppCOM"></param>
-        Public Shared Function Init(ByRef AcadAppCOM As BricscadApp.AcadApplication) As Boolean
+        Public Shared Function Init(ByRef AcadAppCOM As Autodesk.AutoCAD.Interop.AcadApplication) As Boolean
 
             ' Always False, so callers treat the external libraries as absent in every version,
             ' whatever AcadAppCOM holds.
-            Return False
+            pLibsAvailable = False
+            Return pLibsAvailable
         End Function
 
+        Private Shared pLibsAvailable As Boolean = False
+
         ''' <summary>
-        ''' Test if Dgm-Functions available (since BricsCAD V20).
+        ''' Test if Dgm-Functions available: only after Init has found the HMap libraries.
         ''' </summary>
         Public Shared Function isDgmFunctionalityAvailable() As Boolean
 
-            ' Starts as False, so only the successful version check can report the terrain-model
+            ' Starts as False, so only a successful Init can report the terrain-model
             ' functions as available.
             Dim ashOK As Boolean = False
             Try
-                ' Only the major version is compared, so any 20.x release or later counts as
-                ' supported and 19.x or earlier does not.
-                If Bricscad.ApplicationServices.Application.Version.Major >= 20 Then
+                ' The AutoCAD host has no terrain models of its own; the functions exist only
+                ' with the HMap libraries that Init looks for.
+                If pLibsAvailable Then
                     ashOK = True
                 End If
             Catch ex As Exception
@@ -114,11 +121,11 @@ Module HMap
             Return ashOK
         End Function
 
-        Public Shared Function getDgmFirstInModelspace(ByRef TrAct As Teigha.DatabaseServices.Transaction,
-                                                       ByRef AcadDoc As Bricscad.ApplicationServices.Document) As Teigha.DatabaseServices.ObjectId
+        Public Shared Function getDgmFirstInModelspace(ByRef TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction,
+                                                       ByRef AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document) As Autodesk.AutoCAD.DatabaseServices.ObjectId
             ' Stays ObjectId.Null when the functions are unavailable, so callers must test for
             ' Null before opening the id in TrAct.
-            Dim ashRet As Teigha.DatabaseServices.ObjectId = Teigha.DatabaseServices.ObjectId.Null
+            Dim ashRet As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
 
             If isDgmFunctionalityAvailable() Then
                 ashRet = getDgmFirstInModelspace(TrAct, AcadDoc)
@@ -136,13 +143,13 @@ Module HMap
         ''' </summary>
         ''' <param name="TrAct"></param>
         ''' <param name="AcadDoc"></param>
-        Public Shared Function getDgmIDByName(ByRef TrAct As Teigha.DatabaseServices.Transaction,
-                                              ByRef AcadDoc As Bricscad.ApplicationServices.Document,
-                                              ByRef DgmName As String) As Teigha.DatabaseServices.ObjectId
+        Public Shared Function getDgmIDByName(ByRef TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction,
+                                              ByRef AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document,
+                                              ByRef DgmName As String) As Autodesk.AutoCAD.DatabaseServices.ObjectId
             ' Returns ObjectId.Null for every name, including names of models that exist in the
             ' drawing. Callers must not read Null as proof that no model with this name exists.
             TORTERIOMessaging.MessageAdd2("Function 'getDgmIDByName' currently not supported in BricsCAD.", Nothing, TORTERIOMessaging.MsgTypes.NotImplemented, False, Nothing)
-            Return Teigha.DatabaseServices.ObjectId.Null
+            Return Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
 
         End Function
 
@@ -160,16 +167,16 @@ Module HMap
         ''' <param name="ExplodeToFaces">Flaechenobjekt aufloesen</param>
         ''' <param name="addToModelSpace">false : Resultatobjecte nicht in ModelSpace eintragen (!!!!!!Transaction)</param>
         ''' <param name="RaiseValue">Anheben des Dgm</param>
-        Public Shared Function DGMCreateFromBoundaries(ByRef TrAct As Teigha.DatabaseServices.Transaction,
-                                        ByRef AcadDoc As Bricscad.ApplicationServices.Document,
+        Public Shared Function DGMCreateFromBoundaries(ByRef TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction,
+                                        ByRef AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document,
                                         ByRef SourceDgm As Object,
                                         ByVal DestDgmName As String,
-                                        ByRef DestDgmOutlines As Teigha.DatabaseServices.DBObjectCollection,
-                                        ByRef DestDgmIslands As Teigha.DatabaseServices.DBObjectCollection,
+                                        ByRef DestDgmOutlines As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection,
+                                        ByRef DestDgmIslands As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection,
                                         ByVal BorderName As String,
                                         ByVal ExplodeToFaces As Boolean,
                                         ByVal addToModelSpace As Boolean,
-                                        ByVal RaiseValue As Double) As Teigha.DatabaseServices.DBObjectCollection
+                                        ByVal RaiseValue As Double) As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection
 
             ' Always returns Nothing, whatever addToModelSpace is. No entities are written through
             ' TrAct, so the transaction is left as it was.
@@ -178,15 +185,15 @@ Module HMap
 
         End Function
 
-        Public Shared Function getDGMPointFromXY(ByRef TrAct As Teigha.DatabaseServices.Transaction,
-                                                 ByRef AcadDoc As Bricscad.ApplicationServices.Document,
-                                                 ByVal DgmObjID As Teigha.DatabaseServices.ObjectId,
-                                                 ByVal X As Double, ByVal Y As Double) As Teigha.Geometry.Point3d
+        Public Shared Function getDGMPointFromXY(ByRef TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction,
+                                                 ByRef AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document,
+                                                 ByVal DgmObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId,
+                                                 ByVal X As Double, ByVal Y As Double) As Autodesk.AutoCAD.Geometry.Point3d
 
             ' When the functions are unavailable, this stays a default Point3d at the origin.
             ' Callers cannot tell it from a real height of zero at 0,0, so they should check
             ' isDgmFunctionalityAvailable first.
-            Dim ashRet As New Teigha.Geometry.Point3d
+            Dim ashRet As New Autodesk.AutoCAD.Geometry.Point3d
             If isDgmFunctionalityAvailable() = True Then
                 ashRet = getDGMPointFromXY(TrAct, AcadDoc, DgmObjID, X, Y)
             Else
@@ -209,21 +216,21 @@ Module HMap
         ''' <param name="ExplodeToFaces"></param>
         ''' <param name="addToModelSpace"></param>
         ''' <param name="RaiseValue"></param>
-        Public Shared Function DGMCopyAndSplit(ByRef TrAct As Teigha.DatabaseServices.Transaction,
-                                        ByRef AcadDoc As Bricscad.ApplicationServices.Document,
+        Public Shared Function DGMCopyAndSplit(ByRef TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction,
+                                        ByRef AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document,
                                         ByRef SourceDgm As Object,
                                         ByVal DestDgmName As String,
-                                        ByRef DestDgmOutlines As Teigha.DatabaseServices.DBObjectCollection,
-                                        ByRef DestDgmIslands As Teigha.DatabaseServices.DBObjectCollection,
+                                        ByRef DestDgmOutlines As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection,
+                                        ByRef DestDgmIslands As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection,
                                         ByVal BorderName As String,
                                         ByVal ExplodeToFaces As Boolean,
                                         ByVal addToModelSpace As Boolean,
                                         ByVal RaiseValue As Double,
-                                        ByVal ExtentsCheck As Boolean) As Teigha.DatabaseServices.DBObjectCollection
+                                        ByVal ExtentsCheck As Boolean) As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection
 
             ' Stays Nothing when the functions are unavailable. Callers must check for Nothing
             ' before iterating, not for an empty collection.
-            Dim ashRet As Teigha.DatabaseServices.DBObjectCollection = Nothing
+            Dim ashRet As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection = Nothing
             If isDgmFunctionalityAvailable() = True Then
                 ashRet = DGMCopyAndSplit(TrAct, AcadDoc,
                                              SourceDgm,
@@ -247,15 +254,15 @@ Module HMap
         ''' <param name="DgmObjID">ObjID of dgm</param>
         ''' <param name="CurveEnt"></param>
         ''' <param name="ArcSegmentSize"></param>
-        Public Shared Function getDGMPointsFromCurve(ByRef TrAct As Teigha.DatabaseServices.Transaction,
-                                                 ByRef AcadDoc As Bricscad.ApplicationServices.Document,
-                                                 ByVal DgmObjID As Teigha.DatabaseServices.ObjectId,
-                                                 ByRef CurveEnt As Teigha.DatabaseServices.Curve,
-                                                 Optional ByVal ArcSegmentSize As Double = 0) As Teigha.Geometry.Point3dCollection
+        Public Shared Function getDGMPointsFromCurve(ByRef TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction,
+                                                 ByRef AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document,
+                                                 ByVal DgmObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId,
+                                                 ByRef CurveEnt As Autodesk.AutoCAD.DatabaseServices.Curve,
+                                                 Optional ByVal ArcSegmentSize As Double = 0) As Autodesk.AutoCAD.Geometry.Point3dCollection
 
             ' Stays Nothing when the functions are unavailable, so an unsupported version gives
             ' Nothing rather than an empty Point3dCollection.
-            Dim ashRet As Teigha.Geometry.Point3dCollection = Nothing
+            Dim ashRet As Autodesk.AutoCAD.Geometry.Point3dCollection = Nothing
 
             If isDgmFunctionalityAvailable() Then
                 ashRet = getDGMPointsFromCurve(TrAct, AcadDoc,
@@ -272,3 +279,4 @@ Module HMap
 
     End Class
 End Module
+End Namespace

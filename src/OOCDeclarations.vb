@@ -83,4 +83,41 @@ Module OOCDeclarations
             Call AttColl.Add(Att, Att.Key)
         End If
     End Function
+    ''' <summary>Theme geometry type of an OOCGeomInfo (OOCThemeGeomType); CAD: plain CAD geometry, no theme type.</summary>
+    Public Enum ObjGeomType
+        CAD = 0
+    End Enum
+
+    ''' <summary>Theme geometry types as numbered in the configuration (DefThemeTypeVID) and the kernel (Theme.Type).</summary>
+    Public Enum TableTypes
+        Polygon = 3
+    End Enum
+
+    ''' <summary>OOCThemeGeomType of point objects.</summary>
+    Public Enum OOCGeometryType
+        ePointObject = 1
+    End Enum
+
+    ''' <summary>Base height of 3D display representations (draw property ThreeDBaseHeightType).</summary>
+    Public Enum OOC3DBaseHeightTypes
+        oocHighestZ = 0
+        oocMidOfHightAndLowestZ = 1
+        oocLowestZ = 2
+        oocQuasiGeologic = 3
+        oocGeologic = 4
+    End Enum
+
+    ''' <summary>Status of a theme in the drawing settings (LstItemTheme.Status: 0 ein, 1 gesperrt, 2 aus).</summary>
+    Public Enum LstItmStatusTypes
+        Active = 0
+    End Enum
+
+    Public Class OOCUiAssetConfigData
+        Public Class OOCUiAssetConfig
+            ''' <summary>Filter mode of the attribute form (F_OOCAttributes.ShowAsFilter): NotVisible = no filter panels.</summary>
+            Public Enum EnumOOCUiAssetFilter
+                NotVisible = 0
+            End Enum
+        End Class
+    End Class
 End Module

@@ -9,19 +9,6 @@ Imports TORTERIO.OOC.OOCConfig.OOCConfigData
 
 Partial Public Class OOCDocCommands
 
-    ''' <summary>
-    ''' Read once by DrawingDispRep_Create, which resets both to -1 after every run, including
-    ''' failed ones; callers set them before each call.
-    ''' </summary>
-    Public Shared OOCDispRepRegen_ThemeID As Integer
-    Public Shared OOCDispRepRegen_ObjectID As Integer
-    ''' <summary>
-    ''' Read once by DrawingDispRep_Delete, which resets both to -1 after every run, including
-    ''' failed ones.
-    ''' </summary>
-    Public Shared OOCDispRepDelete_ThemeID As Integer
-    Public Shared OOCDispRepDelete_ObjectID As Integer
-
     '''<summary>OOCGeomInfoAtPoint</summary>
     ''' <remarks></remarks>
     Public Sub OOCGeomInfoAtPoint()

@@ -12,28 +12,6 @@ Imports TORTERIO.OOC.OOCKernel.OOCGeom.OWL
 Partial Public Class OOCDocCommands
     '______________________________________________________________________
 
-    Public Shared OOCLastDropped_OOCObject As OOCConfig.OOCConfigData.OOCObject
-    ''' <summary>
-    ''' Drop position passed to OOCDropTarget, which sets both to -1 after use.
-    ''' </summary>
-    Public Shared OOCLastDroppedX As Integer
-    Public Shared OOCLastDroppedY As Integer
-
-    ''' <summary>
-    ''' Theme and object passed to OOCGeom_Highlight, which reads them when it runs.
-    ''' </summary>
-    Public Shared OOCGeom_Highlight_OOCThemeID As Integer
-    Public Shared OOCGeom_Highlight_OOCObjectID As Integer
-
-    ''' <summary>
-    ''' Theme passed to OOCGeom_Dissolve.
-    ''' </summary>
-    Public Shared OOCGeom_Dissolve_ThemeID As Integer
-    ''' <summary>
-    ''' Theme for OOCFindIslands. -1 means nothing to analyse.
-    ''' </summary>
-    Public Shared OOCGeom_FindIslands_ThemeID As Integer
-
     '______________________________________________________________________
 
     Public Shared Sub AttMove()

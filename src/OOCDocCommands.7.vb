@@ -14,7 +14,7 @@ Imports TORTERIO.TORTERIOAcadConn
 Partial Public Class OOCDocCommands
 
 #Region "Import FDO"
-    Private Shared Function getImportDrawFunc(ByRef GeomDataRow As DataRow,
+    Friend Shared Function getImportDrawFunc(ByRef GeomDataRow As DataRow,
                                               ByVal ShpName As String,
                                               ByVal ImportDispRepName As String,
                                               ByVal KernelConnDoc As OOCKernelConnDoc,
@@ -131,7 +131,7 @@ Partial Public Class OOCDocCommands
     ''' <summary>
     ''' returns point array of polygontypes, line, arc and circle
     ''' </summary>
-    Private Shared Function getPointsFromEntity(ByRef Ent As Entity, ByVal Tolerance As Double, Optional ByVal PointRot As Double = 0) As OOCKernel.TORTERIOArray
+    Friend Shared Function getPointsFromEntity(ByRef Ent As Entity, ByVal Tolerance As Double, Optional ByVal PointRot As Double = 0) As OOCKernel.TORTERIOArray
         'the pointArray is only used for tracking entities (sym2d and Sym3d): the rotation of the sym2d from previous export is evaluated and used for rotation of the follower symbol in the arrowline
         'so the symbol entity rotation IS ADDED to the actual rotation of the symbol
 

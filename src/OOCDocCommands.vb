@@ -44,19 +44,39 @@ Partial Public Class OOCDocCommands
 
     Private Shared pLastErrID As Long
     Public Shared OOCLastDropped_OOCObject As OOCConfig.OOCConfigData.OOCObject
+    ''' <summary>
+    ''' Drop position passed to OOCDropTarget, which sets both to -1 after use.
+    ''' </summary>
     Public Shared OOCLastDroppedX As Integer
     Public Shared OOCLastDroppedY As Integer
     Private Shared pOOCLastCommand As String = ""
     Private Shared pMyInstance As OOCDocCommands = Nothing
+    ''' <summary>
+    ''' Read once by DrawingDispRep_Create, which resets both to -1 after every run, including
+    ''' failed ones; callers set them before each call.
+    ''' </summary>
     Public Shared OOCDispRepRegen_ThemeID As Integer = -1
     Public Shared OOCDispRepRegen_ObjectID As Integer = -1
+    ''' <summary>
+    ''' Read once by DrawingDispRep_Delete, which resets both to -1 after every run, including
+    ''' failed ones.
+    ''' </summary>
     Public Shared OOCDispRepDelete_ThemeID As Integer = -1
     Public Shared OOCDispRepDelete_ObjectID As Integer = -1
+    ''' <summary>
+    ''' Theme and object passed to OOCGeom_Highlight, which reads them when it runs.
+    ''' </summary>
     Public Shared OOCGeom_Highlight_OOCThemeID As Integer = -1
     Public Shared OOCGeom_Highlight_OOCObjectID As Integer = -1
     Public Shared OOCGeom_Grip_OOCThemeID As Integer = -1
     Public Shared OOCGeom_Grip_OOCObjectID As Integer = -1
+    ''' <summary>
+    ''' Theme passed to OOCGeom_Dissolve.
+    ''' </summary>
     Public Shared OOCGeom_Dissolve_ThemeID As Integer = -1
+    ''' <summary>
+    ''' Theme for OOCFindIslands. -1 means nothing to analyse.
+    ''' </summary>
     Public Shared OOCGeom_FindIslands_ThemeID As Integer = -1
 
     Public Shared ReadOnly Property AcadDoc As Document

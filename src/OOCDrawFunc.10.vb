@@ -6,6 +6,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
 Imports System.Data.SqlClient
 Imports TORTERIO.TORTERIOTools.TORTERIOString
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
+Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.TORTERIOAcadConn
 Imports Autodesk.AutoCAD.Ink.PenInput
 Imports System.Data.OleDb

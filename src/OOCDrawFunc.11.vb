@@ -23,8 +23,8 @@ Partial Public Class OOCDrawFunc
                                                         ByRef AttColl As Autodesk.AutoCAD.DatabaseServices.AttributeCollection,
                                                         ByRef KernelGeomObj As OOCKernel.OOCGeom.OOCGeomBase,
                                                         ByRef OOCDrawFuncPropsA As OOCConfig.OOCConfigData.OOCObjectDrawFuncPropA,
-                                                        ByVal OOCSubObj As OOCConfig.OOCConfigData.OOCObject,
-                                                        ByVal DispRepScale As Double,
+                                                        Optional ByVal OOCSubObj As OOCConfig.OOCConfigData.OOCObject = Nothing,
+                                                        Optional ByVal DispRepScale As Double = 0,
                                                         Optional ByRef GeomAnno As OOCAcad.OOCGeomInfo = Nothing) As Boolean
 
 

@@ -1,5 +1,5 @@
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
-Imports TORTERIO.OOC.OOCAcad.OOCDeclarations
+Imports TORTERIO.OOC.OOCDeclarations
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 Imports TORTERIO.OOC.OOCConfig.OOCConfigData
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging

@@ -583,7 +583,7 @@ Partial Public Class OOCDrawFunc
                                                                BaseSplit_entf_lage,
                                                                True,
                                                                BaseSplit_entf_winkel,
-                                                               KernelGeomObj.Theme.Type = OOCTheme.eThemeType.Geomap _
+                                                               KernelGeomObj.Theme.Type = OOCConfig.OOCConfigData.OOCTheme.eThemeType.Geomap _
                                                                 ) = True Then
 
                                                 ' The last three flags of this routine are (True,
@@ -614,7 +614,7 @@ Partial Public Class OOCDrawFunc
                                                                BaseSplit_entf_lage,
                                                                True,
                                                                BaseSplit_entf_winkel,
-                                                               KernelGeomObj.Theme.Type = OOCTheme.eThemeType.Geomap _
+                                                               KernelGeomObj.Theme.Type = OOCConfig.OOCConfigData.OOCTheme.eThemeType.Geomap _
                                                                 ) = True Then
 
                                                 myOOCGeomInfoColl = OOCDrawObjectSingle_SymbFollowLine(KernelConnDoc,
@@ -672,7 +672,7 @@ Partial Public Class OOCDrawFunc
                                                                BaseSplit_entf_lage,
                                                                True,
                                                                BaseSplit_entf_winkel,
-                                                               KernelGeomObj.Theme.Type = OOCTheme.eThemeType.Geomap _
+                                                               KernelGeomObj.Theme.Type = OOCConfig.OOCConfigData.OOCTheme.eThemeType.Geomap _
                                                                 ) = True Then
 
                                                 myOOCGeomInfoColl = OOCDrawObjectSingle_SymbFollowLine(KernelConnDoc,
@@ -699,7 +699,7 @@ Partial Public Class OOCDrawFunc
                                                                BaseSplit_entf_lage,
                                                                True,
                                                                BaseSplit_entf_winkel,
-                                                               KernelGeomObj.Theme.Type = OOCTheme.eThemeType.Geomap _
+                                                               KernelGeomObj.Theme.Type = OOCConfig.OOCConfigData.OOCTheme.eThemeType.Geomap _
                                                                 ) = True Then
 
                                                 myOOCGeomInfoColl = OOCDrawObjectSingle_SymbFollowLine(KernelConnDoc,
@@ -754,7 +754,7 @@ Partial Public Class OOCDrawFunc
                                                                BaseSplit_entf_lage,
                                                                True,
                                                                BaseSplit_entf_winkel,
-                                                               KernelGeomObj.Theme.Type = OOCTheme.eThemeType.Geomap _
+                                                               KernelGeomObj.Theme.Type = OOCConfig.OOCConfigData.OOCTheme.eThemeType.Geomap _
                                                                 ) = True Then
                                                 myOOCGeomInfoColl = OOCDrawObjectSingle_SymbAtVertex(KernelConnDoc,
                                                                                                      TrAct,
@@ -802,7 +802,7 @@ Partial Public Class OOCDrawFunc
                                                                BaseSplit_entf_lage,
                                                                True,
                                                                BaseSplit_entf_winkel,
-                                                               KernelGeomObj.Theme.Type = OOCTheme.eThemeType.Geomap _
+                                                               KernelGeomObj.Theme.Type = OOCConfig.OOCConfigData.OOCTheme.eThemeType.Geomap _
                                                                 ) = True Then
 
                                                 myOOCGeomInfoColl = OOCDrawObjectSingle_Extrude(KernelConnDoc,

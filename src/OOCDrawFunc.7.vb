@@ -44,7 +44,7 @@ Partial Public Class OOCDrawFunc
         ' In 3D, work is done only when the drawing flag OOCUpdate3DDispReps is set. Otherwise
         ' an empty collection is returned.
         If is3D = False OrElse CBool(KernelConnDoc.OOCDrawingInfo.Item("OOCUpdate3DDispReps")) = True Then
-            Dim modelSpace = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, KernelConnDoc.AcadDocDB, DatabaseServices.OpenMode.ForWrite)
+            Dim modelSpace = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, KernelConnDoc.AcadDocDB, OpenMode.ForWrite)
 
             Try
                 ' BasePolys(0) is the outer outline and BasePolysIslands are the holes. The

@@ -13,6 +13,10 @@ Partial Public Class UC_OOCAttributes
     Partial Public Class cAttributes
         Inherits TORTERIOTypeDesc
 
+        Friend pOOCObject As OOCConfig.OOCConfigData.OOCObject
+        Friend pControl As UC_OOCAttributes
+        Friend pGeomInfo As OOCAcad.OOCGeomInfo
+
         ''' <summary>
         ''' Builds the grid fields from an object's attribute definitions, each field showing its
         ''' default value. Returns Nothing for a null object, for an object without definitions, or

@@ -13,6 +13,8 @@ Partial Public Class UC_OOCAttributes
     Private pButtonPressed As Byte
     Private pOOCGeomInfoColl() As OOCGeomInfo
     Private pOOCObject As OOCObject
+    Private pLocalAttributesGeom() As cAttributes
+    Private pLocalAttributesAnno() As cAttributes
     Private pShowReadOnly As Boolean = False
     Private pShowAsManualAttributes As Boolean = False
 

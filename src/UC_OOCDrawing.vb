@@ -82,6 +82,7 @@ Public Class UC_OOCDrawing
     End Class
 
     Private pKernelConnDoc As OOCAcad.OOCKernelConnDoc
+    Private pDrawingInfo As OOCAcad.OOCDrawingInfo
     Private pOracleUC As UCOracle
     Private pEnableEvents As Boolean
 
@@ -418,7 +419,7 @@ Public Class UC_OOCDrawing
         End If
         On Error GoTo 0
     End Sub
-    Private Sub CMD_DrawingDispRep_Create_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CMD_DrawingDispRep_Create_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CMD_DrawingDispRep_Create.Click
         ' Empty array; an upper bound of -1 means no IDs were collected.
         Dim tIDs(-1) As Integer
         If Not pKernelConnDoc Is Nothing Then
@@ -447,7 +448,7 @@ Public Class UC_OOCDrawing
         End If
     End Sub
 
-    Private Sub CMD_DrawingDispRep_Delete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CMD_DrawingDispRep_Delete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CMD_DrawingDispRep_Delete.Click
         ' Same collection rule as CMD_DrawingDispRep_Create_Click.
         Dim tIDs(-1) As Integer
         If Not pKernelConnDoc Is Nothing Then

@@ -113,6 +113,14 @@ Namespace OOCAcad
         End Sub
 
         ''' <summary>
+        ''' Info for the entity with this handle value (ExternalID), without a kernel connection.
+        ''' </summary>
+        Public Sub New(ByVal ExternalID As Long)
+            Me.New(CType(Nothing, TORTERIO.OOC.OOCAcad.OOCKernelConnDoc))
+            ppAcadEntExternalID = ExternalID
+        End Sub
+
+        ''' <summary>
         ''' Drops all references. Afterwards every member that goes through the kernel connection
         ''' fails, so the instance must not be used again. Errors are ignored so every step runs.
         ''' </summary>
@@ -234,7 +242,7 @@ Namespace OOCAcad
         Public ReadOnly Property KernelPointColl As OOCKernel.TORTERIOArray
             Get
                 On Error Resume Next
-                KernelPointColl = OOCAcad.OOCDrawFunc.getPointsFromEntity(pAcadEnt, pOOCKernelConnDoc.Tolerance)
+                KernelPointColl = OOCDrawFunc.getPointsFromEntity(pAcadEnt, pOOCKernelConnDoc.Tolerance)
                 On Error GoTo 0
             End Get
         End Property

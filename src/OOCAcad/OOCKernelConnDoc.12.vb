@@ -381,7 +381,7 @@ Partial Public Class OOCKernelConnDoc
     ''' <summary>
     ''' Returns False when no transaction was active or when stopping raised an error.
     ''' </summary>
-    Public Function AcadDocDB_TransActionStop(ByRef TrAct As Transaction, ByVal Commit As Boolean, Optional ByVal SuppressRegen As Boolean = False) As Boolean
+    Public Function AcadDocDB_TransActionStop(ByRef TrAct As Transaction, Optional ByVal Commit As Boolean = False, Optional ByVal SuppressRegen As Boolean = False) As Boolean
         On Error Resume Next
         AcadDocDB_TransActionStop = True
         If TrAct IsNot Nothing AndAlso Not TrAct.IsDisposed Then

@@ -3,7 +3,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 Imports TORTERIO.TORTERIOTools.TORTERIOString
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcConn
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
-Imports TORTERIO.OOC.OOCAcad.OOCDrawFunc
+Imports TORTERIO.OOC.OOCDrawFunc
 
 
 Imports Autodesk.AutoCAD.ApplicationServices

@@ -23,7 +23,6 @@ Namespace OOCAcad
 Partial Public Class OOCKernelConnDoc
 
 
-    Private pKernel As OOCKernel.Application
 
     ''' <summary>
     ''' Split und Join

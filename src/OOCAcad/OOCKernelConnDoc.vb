@@ -573,7 +573,7 @@ Partial Public Class OOCKernelConnDoc
         End If
     End Function
 
-    Friend Function Kernel_FormulaEval(ByVal FormulaStr As String, ByRef OOCAttributes As Microsoft.VisualBasic.Collection, ByVal Pnt As OOCKernel.OOCGeom.OOCGeomBaseXYZR, ByVal OOCDispRepScale As Double, ByRef OOCGeomObj As OOCKernel.OOCGeom.OOCGeomBase) As String
+    Friend Function Kernel_FormulaEval(ByVal FormulaStr As String, ByRef OOCAttributes As Microsoft.VisualBasic.Collection, Optional ByVal Pnt As OOCKernel.OOCGeom.OOCGeomBaseXYZR = Nothing, Optional ByVal OOCDispRepScale As Double = 0, Optional ByRef OOCGeomObj As OOCKernel.OOCGeom.OOCGeomBase = Nothing) As String
         ' GetType.Equals matches only the exact type. Subclasses of OOCGeomPoly or OOCGeomArc take
         ' the plain branch and get no area or length values.
         Dim RetValue As String = ""

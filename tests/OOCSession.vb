@@ -1,0 +1,64 @@
+Imports System.IO
+Imports System.Reflection
+Imports AcadHost
+Imports TORTERIO.OOC.OOCAcad
+
+''' <summary>
+''' Brings up the host session behind the licence check, as the tests and tries do: the host with one drawing,
+''' the sample databases made from the shipped SQL, then the steps that Initialize runs after the check.
+''' One session serves the whole test run (the plug-in keeps its palette and configuration in shared fields).
+''' </summary>
+Public Module OOCSession
+    Private pHost As HostSession
+
+    Public ReadOnly Property RepoRoot As String = FindRepoRoot()
+    Public ReadOnly Property AppsPath As String = Path.Combine(Path.GetTempPath(), "ooc-tests-" & Process.GetCurrentProcess().Id.ToString())
+
+    Public Function Start() As HostSession
+        If pHost IsNot Nothing Then Return pHost
+        pHost = HostSession.Start()
+        Dim dbDir = Path.Combine(AppsPath, "TORTERIOOoC", "ConfigDB")
+        Directory.CreateDirectory(dbDir)
+        Directory.CreateDirectory(Path.Combine(AppsPath, "TORTERIOOoC", "AcadSupport"))
+        For Each sqlFile In Directory.GetFiles(Path.Combine(RepoRoot, "src", "ConfigDB"), "*.sql")
+            MakeDatabase(sqlFile, Path.Combine(dbDir, Path.GetFileNameWithoutExtension(sqlFile) & ".sqlite"))
+        Next
+        pHost.RegisterCommands(GetType(OOC_UiMain).Assembly)
+        ' The steps of OOCInitialize.Initialize after the licence check.
+        Assert.True(TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcConnect())
+        GetType(OOC_UiMain).GetField("pAcadProfileName", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadProfileName())
+        TORTERIO.OOC.My.Settings.TORTERIOAcadAppsPath = AppsPath & "\"
+        OOC_UiMain.OOCInitialize.InitializeValues_SupportPath(AppsPath)
+        OOC_UiMain.OOCInitialize.InitializeValues_getConfigNameFromProfile()
+        OOC_UiMain.OOCInitialize.InitializeValues_UserInterface()
+        OOC_UiMain.OOCInitialize.InitializeValues_ConfigData(False)
+        OOC_UiMain.OOCInitialize.InitializeValues_KernelConn()
+        OOC_UiMain.OOCCommands.OOCLoad()
+        Application.DoEvents()
+        Return pHost
+    End Function
+
+    ''' <summary>Types lines on the host's command line and returns what it wrote meanwhile.</summary>
+    Public Function Run(ParamArray lines() As String) As String
+        Return Start().RunLines(lines)
+    End Function
+
+    Private Sub MakeDatabase(sqlFile As String, dbFile As String)
+        If File.Exists(dbFile) Then File.Delete(dbFile)
+        Using conn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & dbFile & ";Version=3;")
+            conn.Open()
+            Using cmd = conn.CreateCommand()
+                cmd.CommandText = File.ReadAllText(sqlFile)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    Private Function FindRepoRoot() As String
+        Dim d = New DirectoryInfo(Path.GetDirectoryName(GetType(OOCSession).Assembly.Location))
+        While d IsNot Nothing AndAlso Not File.Exists(Path.Combine(d.FullName, "TORTERIOOOC.slnx"))
+            d = d.Parent
+        End While
+        Return d.FullName
+    End Function
+End Module
