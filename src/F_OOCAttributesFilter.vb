@@ -189,10 +189,13 @@ Public Class F_OOCAttributesFilter
 #Region "buttons"
     Private Sub CMD_OK_Click(sender As Object, e As EventArgs) Handles CMD_OK.Click
         If cAttribute.evalFilterInputs(Me, pAttsInternal) Then
-            ' Hide rather than close keeps this instance and the parsed pVal fields alive.
+            ' Hide rather than close keeps this instance and the parsed pVal fields alive; the
+            ' DialogResult ends the modal dialog like the Cancel button's (under Mono, Hide alone
+            ' leaves the palettes disabled).
             ' compareAsFilter reads those fields, so it gives meaningful results only after
             ' validation here has succeeded.
             Me.pButtonPressed = 1
+            Me.DialogResult = DialogResult.OK
             Me.Hide()
         End If
     End Sub

@@ -27,6 +27,8 @@ Public Class F_ThemePopup
         ' RowIndex -1 is the header row.
         If e.RowIndex >= 0 Then
             Me.pThemeSelected = Me.DGV_Themes.Rows(e.RowIndex).DataBoundItem
+            ' The DialogResult ends the modal dialog (under Mono, Hide alone leaves the palettes disabled).
+            Me.DialogResult = DialogResult.OK
             Me.Hide()
         End If
         On Error GoTo 0
@@ -36,6 +38,7 @@ Public Class F_ThemePopup
         ' KeyPreview lets the form see Escape before the grid does.
         If e.KeyChar = ChrW(Keys.Escape) Then
             Me.pThemeSelected = Nothing
+            Me.DialogResult = DialogResult.Cancel
             Me.Hide()
         End If
     End Sub

@@ -108,7 +108,7 @@ Partial Public Class OOCDocCommands
 
                     If MblPlotInfo.isForRasterOut Then
                         'Raster
-                        Dim AbsDir As String = Left(AcadDocAct.Name, AcadDocAct.Name.LastIndexOf("\"c))
+                        Dim AbsDir As String = System.IO.Path.GetDirectoryName(AcadDocAct.Name)
                         ' A "<DwgDir>" placeholder in the setting is replaced by the drawing
                         ' folder, ignoring case.
                         AbsDir = Replace(My.Settings.OOCMBPlot_TiffOutDir, "<DwgDir>", AbsDir, , , CompareMethod.Text)
@@ -116,9 +116,8 @@ Partial Public Class OOCDocCommands
                             My.Computer.FileSystem.CreateDirectory(AbsDir)
                         End If
 
-                        ' Mid is 1-based, so +2 starts just after the last backslash.
                         ' "D:\p\map.dwg" gives "map.dwg".
-                        Dim FileName As String = Mid(AcadDocAct.Name, AcadDocAct.Name.LastIndexOf("\"c) + 2)
+                        Dim FileName As String = System.IO.Path.GetFileName(AcadDocAct.Name)
                         ' The last four characters (the extension) are dropped and the sheet
                         ' number appended. "map.dwg" with sheet 12 becomes "map_12", and the
                         ' extension is added later.

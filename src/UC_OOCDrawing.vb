@@ -327,6 +327,7 @@ Public Class UC_OOCDrawing
     ''' Cancel reloads both grids from the drawing and discards unsaved edits in both.
     ''' </summary>
     Private Sub CMD_DrawingDispRep_Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CMD_DrawingDispRep_Cancel.Click
+        If Not pDrawingInfo Is Nothing Then pDrawingInfo.Lists_Reload()
         UpdateDGVs_FromDwg()
     End Sub
 
@@ -338,6 +339,7 @@ Public Class UC_OOCDrawing
     ''' Also reloads the display representation grid, not only the themes.
     ''' </summary>
     Private Sub CMD_DrawingThemes_Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CMD_DrawingThemes_Cancel.Click
+        If Not pDrawingInfo Is Nothing Then pDrawingInfo.Lists_Reload()
         UpdateDGVs_FromDwg()
     End Sub
 
@@ -562,6 +564,10 @@ Public Class UC_OOCDrawing
 
             If DGV_DrawingDispRep.Rows.Count > 0 Then
                 Dim tLineName As String = "+"
+                ' The row at the currency manager's position can't be hidden either (the grid
+                ' refuses it even with no current cell), so the position goes to a shown row first.
+                Dim tShownRow As DataGridViewRow = DGV_DrawingDispRep.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r As DataGridViewRow) Not CType(r.DataBoundItem, OOCAcad.LstItemDispRep).IsForExchange)
+                If tShownRow IsNot Nothing Then BindingContext(DGV_DrawingDispRep.DataSource).Position = tShownRow.Index
                 For Each rTempRow As DataGridViewRow In DGV_DrawingDispRep.Rows
                     If CType(rTempRow.DataBoundItem, OOCAcad.LstItemDispRep).IsForExchange Then
                         ' CurrentCell is cleared before hiding a row, because the grid refuses to

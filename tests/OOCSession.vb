@@ -20,6 +20,10 @@ Public Module OOCSession
         Dim dbDir = Path.Combine(AppsPath, "TORTERIOOoC", "ConfigDB")
         Directory.CreateDirectory(dbDir)
         Directory.CreateDirectory(Path.Combine(AppsPath, "TORTERIOOoC", "AcadSupport"))
+        ' The symbol drawings the jobs insert (found through the support path).
+        For Each dwg In Directory.GetFiles(Path.Combine(RepoRoot, "src", "AcadSupport"), "*.dwg")
+            File.Copy(dwg, Path.Combine(AppsPath, "TORTERIOOoC", "AcadSupport", Path.GetFileName(dwg)), True)
+        Next
         For Each sqlFile In Directory.GetFiles(Path.Combine(RepoRoot, "src", "ConfigDB"), "*.sql")
             MakeDatabase(sqlFile, Path.Combine(dbDir, Path.GetFileNameWithoutExtension(sqlFile) & ".sqlite"))
         Next
@@ -42,6 +46,28 @@ Public Module OOCSession
     Public Function Run(ParamArray lines() As String) As String
         Return Start().RunLines(lines)
     End Function
+
+    ''' <summary>Starts a new drawing (host command NEW), which becomes the current one with its own kernel connection.</summary>
+    Public Function NewDrawing() As Autodesk.AutoCAD.ApplicationServices.Document
+        Run("NEW")
+        Return Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+    End Function
+
+    ''' <summary>
+    ''' Answers the next modal dialog of type T as a user would: while ShowDialog runs its message loop, a timer finds
+    ''' the open form and hands it to the action (which fills it and sets DialogResult or clicks a button).
+    ''' </summary>
+    Public Sub AnswerDialog(Of T As Form)(action As Action(Of T))
+        Dim tm As New Timer With {.Interval = 50}
+        AddHandler tm.Tick, Sub()
+                                Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible AndAlso x.Modal)
+                                If f Is Nothing Then Return
+                                tm.Stop()
+                                tm.Dispose()
+                                action(f)
+                            End Sub
+        tm.Start()
+    End Sub
 
     Private Sub MakeDatabase(sqlFile As String, dbFile As String)
         If File.Exists(dbFile) Then File.Delete(dbFile)

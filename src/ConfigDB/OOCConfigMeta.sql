@@ -1,6 +1,6 @@
 -- OOC meta database (OOCConfigMeta.sqlite): the definitions the configuration refers to.
 -- Plain SQL, sqlite3-compatible. Build: sqlite3 OOCConfigMeta.sqlite < OOCConfigMeta.sql
--- or OOCConfig.OOCConfigData.CreateDatabaseFromSql(sqlPath, sqliteFile).
+-- (the start script and the tests do this).
 
 -- Theme types (OOCTheme.DefThemeTypeVID).
 CREATE TABLE OOCMetaThemeType (

@@ -1,7 +1,7 @@
 -- OOC configuration database (OOC_Config_RpOOE.sqlite): themes, objects, attribute definitions,
 -- sub-objects, display representations and scales, draw functions and their properties.
 -- Plain SQL, sqlite3-compatible. Build: sqlite3 OOC_Config_RpOOE.sqlite < OOC_Config_RpOOE.sql
--- or OOCConfig.OOCConfigData.CreateDatabaseFromSql(sqlPath, sqliteFile).
+-- (the start script and the tests do this).
 -- IDs ending in VID refer to rows of other tables; ValTypeVID, DefThemeTypeVID and
 -- DefDrawFuncVID refer to the meta database (OOCConfigMeta.sql).
 
@@ -111,7 +111,8 @@ INSERT INTO OOCTheme (ID, Name, Description, DefThemeTypeVID, DefaultObjectVID, 
  (400,       'GV_OOE_NUTZ_Nutzung', 'Nutzung (Flächenthema)',                3, 4009,    'X_RA_NU_NUTZ_G', 2),
  (800000001, 'KA_Haltungen',        'Kanalhaltungen (Linienthema)',          2, NULL,    'X_KA_HALT_G',    3),
  (300,       'GV_ALLG_Baeume',      'Bäume (Punktthema)',                    1, NULL,    'X_AL_BAUM_G',    4),
- (9910200,   'GV_ALLG_Adressen',    'Adressflächen (Flächenthema)',          3, 9910209, 'X_AL_ADR_G',     5);
+ (9910200,   'GV_ALLG_Adressen',    'Adressflächen (Flächenthema)',          3, 9910209, 'X_AL_ADR_G',     5),
+ (500,       'GV_ZV_FWG2_Geschosse', 'Mehrgeschossige Widmung (Flächenthema)', 3, 5009,  'P_RA_FW_FWG2___LP', 6);
 
 INSERT INTO OOCObject (ID, ThemeVID, Name, Description, HoldsSubObjectsSameTheme, HoldsSubObjectsOtherThemes, SortOrder) VALUES
  (1001, 100, 'Wohngebiet',                    'Bauland Wohngebiet (W)',                 0, 0, 1),
@@ -126,7 +127,10 @@ INSERT INTO OOCObject (ID, ThemeVID, Name, Description, HoldsSubObjectsSameTheme
  (3001, 300, 'Laubbaum',                      'Einzelbaum Laubholz',                    0, 0, 1),
  (3002, 300, 'Nadelbaum',                     'Einzelbaum Nadelholz',                   0, 0, 2),
  (9910201, 9910200, 'Adressfläche',           'Fläche mit Adresse',                     0, 0, 1),
- (9910209, 9910200, 'Insel/Entwidmet',        'Fläche ohne Adresse',                    0, 0, 9);
+ (9910209, 9910200, 'Insel/Entwidmet',        'Fläche ohne Adresse',                    0, 0, 9),
+ (5001, 500, 'Wohnen im Geschoss',            'Geschosswidmung Wohnen',                 0, 0, 1),
+ (5002, 500, 'Geschäft im Geschoss',          'Geschosswidmung Geschäftsnutzung',       0, 0, 2),
+ (5009, 500, 'Insel/Entwidmet',               'ohne Geschosswidmung',                   0, 0, 9);
 
 -- ValTypeVID: 1 Text, 2 Int32, 3 Double, 4 Boolean (meta OOCMetaValType).
 INSERT INTO OOCObjectAttribute (ID, ThemeVID, ObjectVID, Name, Description, ValTypeVID, ValDefault, ValList, IsConstant, SortOrder) VALUES
@@ -145,7 +149,14 @@ INSERT INTO OOCObjectAttribute (ID, ThemeVID, ObjectVID, Name, Description, ValT
  (13, 300, NULL, 'Art',                     'Baumart',                                  1, '',    '', 0, 1),
  (14, 300, NULL, 'Hoehe',                   'Baumhöhe in m',                            3, '10',  '', 0, 2),
  (15, 9910200, NULL, 'AdrStrasse',          'Straßenname',                              1, '',    '', 0, 1),
- (16, 9910200, NULL, 'AdrHausnummer',       'Hausnummer',                               1, '',    '', 0, 2);
+ (16, 9910200, NULL, 'AdrHausnummer',       'Hausnummer',                               1, '',    '', 0, 2),
+ (17, 500, NULL, 'GeschossNr',              'Geschoss',                                 2, '0',   '', 0, 1),
+ (18, 500, NULL, 'GechossName',             'Bezeichnung des Geschosses',               1, '',    '', 0, 2),
+ (19, 500, NULL, 'Z_INDEX',                 'Index der Widmung',                        1, '',    '', 0, 3),
+ (20, 500, NULL, 'Z_TEXT',                  'Beschriftung',                             1, '',    '', 0, 4),
+ (21, 500, NULL, 'Z_TEXT_LEGENDE',          'Legendentext',                             1, '',    '', 0, 5),
+ (22, 500, NULL, 'Adresse',                 'Adresse',                                  1, '',    '', 0, 6),
+ (23, 500, NULL, 'Besitzer',                'Besitzer',                                 1, '',    '', 0, 7);
 
 INSERT INTO OOCSubObject (ID, ObjectVID, SubObjectVID, SortOrder) VALUES
  (1, 1003, 1001, 1),
@@ -157,8 +168,8 @@ INSERT INTO OOCDispRep (ID, Name, Description, DispScaleVID, IsForExchange, Sort
  (3, 'Shape-Austausch', 'Shape-Import/-Export',           7,  1, 3);
 
 INSERT INTO OOCDispRepTheme (DispRepVID, ThemeVID) VALUES
- (1, 100), (1, 400), (1, 800000001), (1, 300), (1, 9910200),
- (2, 100), (2, 400), (2, 800000001), (2, 300), (2, 9910200),
+ (1, 100), (1, 400), (1, 800000001), (1, 300), (1, 9910200), (1, 500),
+ (2, 100), (2, 400), (2, 800000001), (2, 300), (2, 9910200), (2, 500),
  (3, 100), (3, 800000001);
 
 -- DefDrawFuncVID (meta OOCMetaDefDrawFunc): 1 PLine, 2 OutlineDissolved, 5 FillSingle, 10 SetBlock,
@@ -207,8 +218,8 @@ INSERT INTO OOCObjectDrawFuncProp (DrawFuncVID, PropName, PropValue) VALUES
  (8,  'LayerName', 'P_RA_FW_FLWI_I'), (8, 'EntLineType', 'DASHED'), (8, 'EntColor', '8'), (8, 'DrawOrderFinal', '55'),
  (9,  'LayerName', 'P_RA_FW_FLWI_UE'), (9, 'DissolveName', 'FLWI'), (9, 'DissolveOOCObjIDs', '1001;1002'), (9, 'Width', '0.5'), (9, 'EntColor', '1'),
  (10, 'LayerName', 'P_RA_FW_FLWI_UE'), (10, 'DissolveName', 'FLWI'), (10, 'DissolveOOCObjIDs', '1001;1002'), (10, 'Width', '0.5'), (10, 'EntColor', '1'),
- (11, 'ShpExchange_ShapeFileName', 'FLWI_Widmung'), (11, 'ShpIn_ObjectIdEval', '"[WIDMUNG]" == "W"'), (11, 'ShpIn_AttributesEval', 'Z_INDEX:[Z_INDEX]|||Z_TEXT:[Z_TEXT]'), (11, 'ShpOut_AttributesEval', 'WIDMUNG:W|||Z_INDEX:[Z_INDEX]|||Z_TEXT:[Z_TEXT]|||FLAECHE:<<OOCEntArea>>'),
- (12, 'ShpExchange_ShapeFileName', 'FLWI_Widmung'), (12, 'ShpIn_ObjectIdEval', '"[WIDMUNG]" == "GL"'), (12, 'ShpIn_AttributesEval', 'Z_INDEX:[Z_INDEX]|||Widmungsart:[ART]'), (12, 'ShpOut_AttributesEval', 'WIDMUNG:GL|||Z_INDEX:[Z_INDEX]|||ART:[Widmungsart]|||FLAECHE:<<OOCEntArea>>'),
+ (11, 'ShpExchange_ShapeFileName', 'FLWI_Widmung'), (11, 'ShpIn_ObjectIdEval', '"[WIDMUNG]" == "W"'), (11, 'ShpIn_AttributesEval', 'Z_INDEX:[Z_INDEX]|||Z_TEXT:[Z_TEXT]'), (11, 'ShpOut_AttributesEval', 'WIDMUNG:W|||Z_INDEX:<<Z_INDEX>>|||Z_TEXT:<<Z_TEXT>>|||FLAECHE:<<OOCEntArea>>'),
+ (12, 'ShpExchange_ShapeFileName', 'FLWI_Widmung'), (12, 'ShpIn_ObjectIdEval', '"[WIDMUNG]" == "GL"'), (12, 'ShpIn_AttributesEval', 'Z_INDEX:[Z_INDEX]|||Widmungsart:[ART]'), (12, 'ShpOut_AttributesEval', 'WIDMUNG:GL|||Z_INDEX:<<Z_INDEX>>|||ART:<<Widmungsart>>|||FLAECHE:<<OOCEntArea>>'),
  (13, 'ShpExchange_ShapeFileName', 'FLWI_Text'), (13, 'ShpIn_ObjectIdEval', '"[TEXT]" == "W"'), (13, 'ShpIn_RotationEval', '[ROT]'), (13, 'ShpIn_AnnoScale', '1'), (13, 'ShpIn_AnnoDisplayScaleFilter', 'Alle'), (13, 'ShpIn_DispAbs_AsAnnoPosition', '0'),
  (20, 'LayerName', 'P_RA_NU_NUTZ_F'), (20, 'HatchPatternName', 'SOLID'), (20, 'EntColor', '31'), (20, 'EntTransparency', '60'), (20, 'DrawOrderFinal', '5'),
  (21, 'LayerName', 'P_RA_NU_NUTZ_L'), (21, 'EntColor', '31'), (21, 'DrawOrderFinal', '50'),
@@ -220,7 +231,7 @@ INSERT INTO OOCObjectDrawFuncProp (DrawFuncVID, PropName, PropValue) VALUES
  (32, 'LayerName', 'P_KA_HALT_RW'), (32, 'PLineWidth1', '0.35'), (32, 'Width', '0.35'), (32, 'EntColor', '5'), (32, 'DrawOrderFinal', '70'),
  (33, 'LayerName', 'P_KA_HALT_UE'), (33, 'EntColor', '1'),
  (34, 'LayerName', 'P_KA_HALT_UE'), (34, 'EntColor', '5'),
- (35, 'ShpExchange_ShapeFileName', 'KA_Haltungen'), (35, 'ShpIn_ObjectIdEval', '"[ART]" == "MW"'), (35, 'ShpIn_AttributesEval', 'HaltungNr:[NR]|||DN:[DN]'), (35, 'ShpOut_AttributesEval', 'ART:MW|||NR:[HaltungNr]|||DN:[DN]'),
+ (35, 'ShpExchange_ShapeFileName', 'KA_Haltungen'), (35, 'ShpIn_ObjectIdEval', '"[ART]" == "MW"'), (35, 'ShpIn_AttributesEval', 'HaltungNr:[NR]|||DN:[DN]'), (35, 'ShpOut_AttributesEval', 'ART:MW|||NR:<<HaltungNr>>|||DN:<<DN>>'),
  (40, 'LayerName', 'P_AL_BAUM'), (40, 'BlockName', 'OOC_Laubbaum'), (40, 'BlockScale', '1'), (40, 'DrawOrderFinal', '80'),
  (41, 'LayerName', 'P_AL_BAUM_T'), (41, 'TextValue', 'Baum'), (41, 'TextHeight', '1.8'), (41, 'TextStyle', 'Standard'), (41, 'DrawOrderFinal', '90'),
  (42, 'LayerName', 'P_AL_BAUM'), (42, 'BlockName', 'OOC_Nadelbaum'), (42, 'BlockScale', '1'), (42, 'DrawOrderFinal', '80'),

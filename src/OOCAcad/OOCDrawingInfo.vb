@@ -524,6 +524,15 @@ Partial Public Class OOCDrawingInfo
     End Function
 
     ''' <summary>
+    ''' Drops the cached lists, so the next read takes them from the drawing again. The grids edit
+    ''' the cached items in place; Abbruch discards those edits this way.
+    ''' </summary>
+    Friend Sub Lists_Reload()
+        pIsInitialized_DispReps = False
+        pIsInitialized_Themes = False
+    End Sub
+
+    ''' <summary>
     ''' The tree is rebuilt completely when a list setter has reset pIsInitialized_MainTree. The
     ''' neighbour cache is then rebuilt from the same DispRep list.
     ''' </summary>

@@ -58,6 +58,8 @@ Public Class OOCKernelConnApp
         Call TORTERIO.HMap.HMapDGM.myFinalize()
         Call TORTERIOAcadConn.TORTERIOAcDocED.SharedExit()
         Call FinalizeKernelConnDocColl()
+        ' Unbinds the drawing events, so a released connection builds no kernels for drawings opened later.
+        pAcadDocMan = Nothing
 
         ' On Error GoTo 0
     End Sub

@@ -420,7 +420,8 @@ Partial Public Class OOCKernelConnDoc
                 AcadDocDB_TransActionStop(trans, True, False)
 
                 'add Object to Kernel (DB & GeoZoom)
-                count = Kernel_GeomAdd(NewOOCObject.OOCTheme.ID, -1, tmpPointColl, tmpAttrs, 0)
+                ' The single add returns a status (0 = added), as at the other call below.
+                count = If(Kernel_GeomAdd(NewOOCObject.OOCTheme.ID, -1, tmpPointColl, tmpAttrs, 0) = 0, 1, 0)
 
                 tmpGeomInfo = Nothing
             Else

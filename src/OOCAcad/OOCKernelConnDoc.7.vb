@@ -64,7 +64,8 @@ Partial Public Class OOCKernelConnDoc
                 getPoint(AcadDocED, "Beschriftungsposition zeigen: ", annoPos, esc, 588, False)
             End If
 
-            If esc = False Then
+            ' getPoint sets its fourth argument when a point was given (False on Enter/escape).
+            If esc Then
                 ' Kernel lookups work in WCS, so the picked point is converted first.
                 Dim pntWCS As Point3d = getWcsPoint(AcadDoc, annoPos)
                 Dim KernelGisGeom As OOCGeomBase = Nothing
@@ -296,7 +297,8 @@ Partial Public Class OOCKernelConnDoc
 
             getPoint(AcadDocED, "Element für 'Insel/entwidmen' zeigen: ", pntCAD, esc, 588, False)
 
-            If esc = False Then
+            ' getPoint sets its fourth argument when a point was given (False on Enter/escape).
+            If esc Then
                 Dim pntWCS As Point3d = getWcsPoint(AcadDoc, pntCAD)
                 Dim KernelGisGeom As OOCGeomBase = Nothing
                 Dim selOOCTheme As LstItemTheme = Nothing
@@ -426,7 +428,8 @@ Partial Public Class OOCKernelConnDoc
 
         getPoint(Editor, MsgText, pntCAD, esc, SnapMode, False)
 
-        If esc = False Then
+        ' getPoint sets its fourth argument when a point was given (False on Enter/escape).
+        If esc Then
             OOCSelectGeom_byTheme = OOCSelectGeom_byTheme(Editor, OOCTheme, MsgText, HighLight, getWcsPoint(AcadDoc, pntCAD))
         End If
 

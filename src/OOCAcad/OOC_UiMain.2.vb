@@ -802,6 +802,7 @@ Namespace OOCAcad
                                 If pDGMBPoly IsNot Nothing Then
                                     AcadModelSpaceBTR.AppendEntity(pDGMBPoly)
                                     AcadTrans.AddNewlyCreatedDBObject(pDGMBPoly, True)
+                                    AcadTrans.Commit()
                                 Else
                                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Grenzpolylinie nicht erstellbar")
                                 End If

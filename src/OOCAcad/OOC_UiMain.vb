@@ -529,7 +529,8 @@ Namespace OOCAcad
                     pOOCConfigData = Nothing
                 End If
                 ' The palette set is closed and disposed before the controls it hosts are
-                ' finalised. The controls are then handled only if they are not already disposed.
+                ' finalised. The controls are then handled only if they are not already disposed;
+                ' every field is cleared, so a new start builds new controls.
                 If pOOCPalette IsNot Nothing AndAlso Not pOOCPalette.IsDisposed Then
                     pOOCPalette.Close()
                     pOOCPalette.Dispose()
@@ -538,19 +539,20 @@ Namespace OOCAcad
 
                 If pOOCDevEnv IsNot Nothing AndAlso Not pOOCDevEnv.IsDisposed Then
                     pOOCDevEnv.myFinalize()
-                    pOOCDevEnv = Nothing
                 End If
+                pOOCDevEnv = Nothing
 
 
                 If pOOCProperties IsNot Nothing AndAlso Not pOOCProperties.IsDisposed Then
                     pOOCProperties.myFinalize()
-                    pOOCProperties = Nothing
                 End If
+                pOOCProperties = Nothing
 
                 If pOOCMainUI IsNot Nothing AndAlso Not pOOCMainUI.IsDisposed Then
                     pOOCMainUI.myFinalize()
-                    pOOCMainUI = Nothing
                 End If
+                pOOCMainUI = Nothing
+                pOOCDrawingProperties = Nothing
 
                 ' Disconnects last, after every object created while connected has been released.
                 TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcDisConnect()

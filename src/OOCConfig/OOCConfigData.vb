@@ -367,7 +367,9 @@ Namespace OOCConfig
                     tObjNode.Name = "OOCObject_" & tObj.ID.ToString
                     tObjNode.ToolTipText = tObj.Description
                     tObjNode.Tag = tObj
-                    tObj.Node = tObjNode
+                    ' The object keeps the node of the tree that shows it (the palette's); a tree
+                    ' built later by a form does not take it over while that node is in its tree.
+                    If tObj.Node Is Nothing OrElse tObj.Node.TreeView Is Nothing Then tObj.Node = tObjNode
                     If ShowAttributes Then
                         For Each tAtt As OOCObjectAttribute In tObj.OOCAttributeColl
                             Dim tAttNode As New TreeNode("Attribut: " & tAtt("Name").ToString & If(tAtt.IsGlobal, " (Thema)", ""))
@@ -437,32 +439,6 @@ Namespace OOCConfig
             If pDBConn_Config IsNot Nothing Then pDBConn_Config.Close()
             If pDBConn_Meta IsNot Nothing AndAlso Not pDBConn_Meta Is pDBConn_Config Then pDBConn_Meta.Close()
         End Sub
-
-        ''' <summary>
-        ''' Builds the SQLite file SqliteFile from the SQL script SqlPath (schema and data, as
-        ''' shipped in ConfigDB\*.sql). An existing file is replaced. Returns False and reports the
-        ''' error when the script fails.
-        ''' </summary>
-        Public Shared Function CreateDatabaseFromSql(SqlPath As String, SqliteFile As String) As Boolean
-            Try
-                Dim tScript As String = IO.File.ReadAllText(SqlPath, Text.Encoding.UTF8)
-                Dim tDir As String = IO.Path.GetDirectoryName(IO.Path.GetFullPath(SqliteFile))
-                If Not IO.Directory.Exists(tDir) Then IO.Directory.CreateDirectory(tDir)
-                If IO.File.Exists(SqliteFile) Then IO.File.Delete(SqliteFile)
-                Using tConn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & SqliteFile & ";Version=3;")
-                    tConn.Open()
-                    Using tCmd As Mono.Data.Sqlite.SqliteCommand = tConn.CreateCommand
-                        tCmd.CommandText = tScript
-                        tCmd.ExecuteNonQuery()
-                    End Using
-                    tConn.Close()
-                End Using
-                Return True
-            Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Datenbank '" & SqliteFile & "' konnte nicht aus '" & SqlPath & "' erstellt werden: " & ex.Message, ex, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
-                Return False
-            End Try
-        End Function
 
     End Class
 End Namespace

@@ -92,7 +92,8 @@ Namespace OOCKernel
             Dim tCount As Integer = 0
             For i As Integer = 0 To ThemeIDArr.Count - 1
                 Dim tAtts As Collection = If(AttributesArr IsNot Nothing AndAlso i < AttributesArr.Count, TryCast(AttributesArr(i), Collection), Nothing)
-                If GeomModifiedSingle(MsgID, CInt(ThemeIDArr(i)), CLng(ExternalIDArr(i)), TryCast(PointArrArr(i), TORTERIOArray), tAtts, doCutting, tDrawList) = 0 Then tCount += 1
+                Dim tPts As TORTERIOArray = If(PointArrArr IsNot Nothing AndAlso i < PointArrArr.Count, TryCast(PointArrArr(i), TORTERIOArray), Nothing)
+                If GeomModifiedSingle(MsgID, CInt(ThemeIDArr(i)), CLng(ExternalIDArr(i)), tPts, tAtts, doCutting, tDrawList) = 0 Then tCount += 1
             Next
             FlushParents()
             DrawObjects(MsgID, tDrawList, True)
@@ -335,14 +336,15 @@ Namespace OOCKernel
             End If
         End Sub
 
+        ''' <summary>Adds one annotation; returns the number added (1; 0 for an unknown theme, an ExternalID already present or no object at the points).</summary>
         Public Function GeomAnnotationAdd(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal Points As TORTERIOArray) As Integer
             Dim tTheme As cOOCTheme = ThemeOrMsg(ThemeID)
-            If tTheme Is Nothing Then Return 1
-            If FindAnno(tTheme, ExternalID) IsNot Nothing Then Return -1
+            If tTheme Is Nothing Then Return 0
+            If FindAnno(tTheme, ExternalID) IsNot Nothing Then Return 0
             Dim tAnno As OOCGeomAnnotation = AnnotationAttach(tTheme, ExternalID, Points, ExternalID < 0, Nothing, Nothing, Nothing)
-            If tAnno Is Nothing Then Return 2
+            If tAnno Is Nothing Then Return 0
             If tAnno.GeomObject IsNot Nothing Then DrawObjects(MsgID, New TORTERIOArray From {tAnno.GeomObject}, False)
-            Return 0
+            Return 1
         End Function
 
         ''' <summary>Annotations from parallel arrays; IsNew annotations are created as blocks when their object is drawn. Returns the number added.</summary>

@@ -405,6 +405,7 @@ Namespace OOCKernel
             Dim L As Double = gRing.Length
             Dim sA As Double = tIdx.Project(New Coordinate(StartPnt.X, StartPnt.Y)), sB As Double = tIdx.Project(New Coordinate(EndPnt.X, EndPnt.Y))
             Dim len1 As Double = If(sB >= sA, sB - sA, L - sA + sB)
+            If len1 <= Tol Then len1 = L / 2 'one point for both ends: the two halves of the outline from it
             Dim len2 As Double = L - len1
             Dim n As Integer = Math.Max(2, CInt(Math.Min(500, Math.Ceiling(Math.Max(len1, len2) / Math.Max(Tol * 100, L / 400)))))
             Dim RetArr As New TORTERIOArray

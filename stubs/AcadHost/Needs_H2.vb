@@ -37,6 +37,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim app = TryCast(Autodesk.AutoCAD.ApplicationServices.Core.Application.AcadApplication, Autodesk.AutoCAD.Interop.AcadApplication)
             If app IsNot Nothing Then dirs.AddRange(app.Preferences.Files.SupportPath.Split(";"c).Select(Function(d) d.Trim()).Where(Function(d) d.Length > 0))
             dirs.Add(IO.Directory.GetCurrentDirectory())
+            dirs.Add(IO.Path.GetDirectoryName(GetType(HostApplicationServices).Assembly.Location)) ' the host's own support files (acad.lin)
             For Each n In names
                 If IO.Path.IsPathRooted(n) AndAlso IO.File.Exists(n) Then Return IO.Path.GetFullPath(n)
                 For Each d In dirs

@@ -318,7 +318,15 @@ Namespace TORTERIO.TORTERIOAcadConn
         Public Function getBlockRefExtents(ByRef TrAct As Transaction, ByRef BlockRef As BlockReference, ByVal IncludeAttributes As Boolean,
                                            ByRef MinPoint As Point3d, ByRef MaxPoint As Point3d, ByVal OnlyVisible As Boolean) As Boolean
             If BlockRef Is Nothing Then Return False
-            Dim ext As Extents3d = BlockRef.GeometricExtents
+            Dim ext As Extents3d
+            If IncludeAttributes Then
+                ext = BlockRef.GeometricExtents
+            Else
+                ' the host's extents of a reference hold its attributes: without them, the definition's geometry as placed
+                Dim d() As Point3d = BlockDefExtents(TrAct, BlockRef.BlockTableRecord, False)
+                ext = New Extents3d(d(0), d(1))
+                ext.TransformBy(BlockRef.BlockTransform)
+            End If
             If IncludeAttributes Then
                 For Each id As ObjectId In BlockRef.AttributeCollection
                     If id.IsErased Then Continue For

@@ -53,9 +53,16 @@ Namespace TORTERIO.TORTERIOAcadConn
             Return getObjectByObjectID(TrAct, getObjectIDByHandle(AcadDB, HandleValue), Mode)
         End Function
 
-        ''' <summary>Opens the object in the transaction (also on locked layers); Nothing for null or erased ids.</summary>
+        ''' <summary>Opens the object in the transaction (also on locked layers); Nothing for null or erased ids. Without a transaction the object is read in a short one of its own.</summary>
         Public Function getObjectByObjectID(ByRef TrAct As Transaction, ByVal ObjID As ObjectId, ByVal Mode As OpenMode) As DBObject
-            If TrAct Is Nothing OrElse ObjID.IsNull OrElse Not ObjID.IsValid OrElse ObjID.IsErased Then Return Nothing
+            If ObjID.IsNull OrElse Not ObjID.IsValid OrElse ObjID.IsErased Then Return Nothing
+            If TrAct Is Nothing Then
+                Using tOwn As Transaction = ObjID.Database.TransactionManager.StartTransaction()
+                    Dim tObj As DBObject = tOwn.GetObject(ObjID, Mode, False, True)
+                    tOwn.Commit()
+                    Return tObj
+                End Using
+            End If
             Return TrAct.GetObject(ObjID, Mode, False, True)
         End Function
 

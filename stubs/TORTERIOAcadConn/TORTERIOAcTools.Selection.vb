@@ -13,8 +13,9 @@ Namespace TORTERIO.TORTERIOAcadConn
 #Region "Prompts"
 
         ''' <summary>
-        ''' Asks for a point (UCS). SnapMode sets OSMODE for the prompt (-1 keeps the current one). With AllowNone an empty
-        ''' input keeps the given point and counts as OK. Returns (and sets PointOK to) True when a point was given.
+        ''' Asks for a point (UCS). SnapMode sets OSMODE for the prompt (-1 keeps the current one). An empty input (Enter) ends
+        ''' the prompt: with AllowNone it keeps the given point and counts as OK, without it counts as no point. Returns (and
+        ''' sets PointOK to) True when a point was given.
         ''' </summary>
         Public Function getPoint(ByRef Ed As Editor, ByVal PromptText As String, ByRef Pnt As Point3d,
                                  Optional ByRef PointOK As Boolean = False,
@@ -28,7 +29,7 @@ Namespace TORTERIO.TORTERIOAcadConn
             End If
             Try
                 Dim ppo As New PromptPointOptions(vbLf & PromptText)
-                ppo.AllowNone = AllowNone
+                ppo.AllowNone = True
                 Dim res As PromptPointResult = Ed.GetPoint(ppo)
                 If res.Status = PromptStatus.OK Then
                     Pnt = res.Value
@@ -195,7 +196,8 @@ Namespace TORTERIO.TORTERIOAcadConn
 
         ''' <summary>Selection of block references with the given block name(s).</summary>
         Public Function getSelectionSet_ByBlockNames(ByRef Ed As Editor, ByVal BlockNames As String, ByVal LayerFilter As String, ByVal UseImplied As Boolean, ByVal UserSelect As Boolean, ByVal PromptText As String) As SelectionSet
-            Dim names As String = BlockNames
+            ' Names may be given as symbol drawing files ("OOCAnnotation.dwg", with or without folder): the block is named after the file.
+            Dim names As String = String.Join(",", If(BlockNames, "").Split(","c).Select(Function(n) If(n.Trim().EndsWith(".dwg", StringComparison.OrdinalIgnoreCase), IO.Path.GetFileNameWithoutExtension(n.Trim()), n.Trim())))
             Dim baseTest As Func(Of ObjectId, Boolean) = typeLayerTest("INSERT", LayerFilter)
             Dim accept As Func(Of ObjectId, Boolean) =
                 Function(id As ObjectId)

@@ -33,7 +33,7 @@ Namespace TORTERIO.TORTERIOAcadConn
             files.RemoveAll(Function(f) Not String.IsNullOrEmpty(own) AndAlso String.Equals(IO.Path.GetFullPath(f), IO.Path.GetFullPath(own), StringComparison.OrdinalIgnoreCase))
 
             If ShowForm Then
-                buildForm(files, If(String.IsNullOrEmpty(Folder), IO.Path.GetDirectoryName(If(own, "")), Folder))
+                buildForm(files, If(String.IsNullOrEmpty(Folder), If(String.IsNullOrEmpty(own), "", IO.Path.GetDirectoryName(own)), Folder))
                 If AcApp.ShowModalDialog(pForm) <> DialogResult.OK Then Return 0
                 files = pList.Items.Cast(Of String).ToList()
             End If

@@ -559,6 +559,7 @@ Namespace TORTERIO
             Dim opts As New ShapefileWriterOptions(Kind, dbfFields.ToArray())
             If Not String.IsNullOrEmpty(Projection) Then opts.Projection = Projection
             Dim count As Integer = 0
+            Dim nullCells As New List(Of KeyValuePair(Of Integer, Integer))
             Using w = Shapefile.OpenWrite(LocalPath(Path), opts)
                 For i As Integer = 0 To Geoms.Count - 1
                     Dim g As NTS.Geometry = FitGeometry(Geoms(i), Kind)
@@ -566,13 +567,35 @@ Namespace TORTERIO
                     w.Geometry = g
                     For j As Integer = 0 To dbfFields.Count - 1
                         dbfFields(j).Value = DbfValue(dbfFields(j), If(Values(i) IsNot Nothing AndAlso j < Values(i).Length, Values(i)(j), Nothing), ClipStrings)
+                        If dbfFields(j).Value Is Nothing Then nullCells.Add(New KeyValuePair(Of Integer, Integer)(count, j))
                     Next
                     w.Write()
                     count += 1
                 Next
             End Using
+            BlankNullCells(IO.Path.ChangeExtension(LocalPath(Path), ".dbf"), dbfFields, nullCells)
             Return count
         End Function
+
+        ''' <summary>
+        ''' Empty values are stored as blanks, which every dBASE reader takes as "no value" (the
+        ''' shapefile package leaves other bytes there under Mono).
+        ''' </summary>
+        Private Sub BlankNullCells(ByVal DbfPath As String, ByVal Fields As List(Of DbfField), ByVal Cells As List(Of KeyValuePair(Of Integer, Integer)))
+            If Cells.Count = 0 Then Exit Sub
+            Using fs As New IO.FileStream(DbfPath, IO.FileMode.Open, IO.FileAccess.ReadWrite)
+                Dim head(11) As Byte
+                fs.Read(head, 0, 12)
+                Dim headerLength As Integer = BitConverter.ToUInt16(head, 8), recordLength As Integer = BitConverter.ToUInt16(head, 10)
+                For Each cell In Cells
+                    Dim offset As Integer = 1 + Fields.Take(cell.Value).Sum(Function(f) f.Length)
+                    fs.Seek(CLng(headerLength) + CLng(cell.Key) * recordLength + offset, IO.SeekOrigin.Begin)
+                    Dim blanks(Fields(cell.Value).Length - 1) As Byte
+                    For k As Integer = 0 To blanks.Length - 1 : blanks(k) = 32 : Next
+                    fs.Write(blanks, 0, blanks.Length)
+                Next
+            End Using
+        End Sub
 
         ''' <summary>Shape type for a geometry kind (1 point, 2 line, 3 and more polygon) and Z.</summary>
         Friend Function ShapeTypeFor(ByVal Kind As Integer, ByVal WithZ As Boolean) As ShapeType

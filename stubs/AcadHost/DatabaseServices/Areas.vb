@@ -422,17 +422,18 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return LoopTools.NetArea(_loops)
             End Get
         End Property
-        ''' <summary>Boolean operation with another region (the other region is emptied, as in AutoCAD).
-        ''' Works on regions that lie inside each other or apart; overlapping boundaries are not supported.</summary>
+        ''' <summary>Boolean operation with another region (the other region is emptied, as in AutoCAD).</summary>
         Public Sub BooleanOperation(operation As BooleanOperationType, otherRegion As Region)
             WillChange()
             Dim mine = _loops, other = otherRegion._loops
             Dim res As New List(Of LoopRec)
-            For Each a In mine
-                For Each b In other
-                    If LoopTools.Crosses(a.Segs, b.Segs) Then Throw AcErr("NotImplementedYet")
-                Next
-            Next
+            If mine.Any(Function(a) other.Any(Function(b) LoopTools.Crosses(a.Segs, b.Segs))) Then
+                ' the boundaries cross: split and rejoin them
+                _loops = RegionBool.Compute(mine, other, operation)
+                otherRegion.WillChange()
+                otherRegion._loops = New List(Of LoopRec)
+                Return
+            End If
             Dim inAny = Function(l As LoopRec, set2 As List(Of LoopRec)) set2.Any(Function(o) LoopTools.Inside(l.Segs, o.Segs))
             Select Case operation
                 Case BooleanOperationType.BoolUnite

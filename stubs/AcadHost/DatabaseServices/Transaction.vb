@@ -64,9 +64,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return _tm
             End Get
         End Property
+        ' Commit/Abort end the transaction; only Dispose disposes the object.
+        Private _disposed As Boolean
+
         Public ReadOnly Property IsDisposed As Boolean
             Get
-                Return _done
+                Return _disposed
             End Get
         End Property
 
@@ -154,6 +157,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub Dispose() Implements IDisposable.Dispose
             If Not _done Then Abort()
+            _disposed = True
         End Sub
     End Class
 End Namespace

@@ -418,6 +418,15 @@ Namespace Autodesk.AutoCAD.EditorInput
                     Dim ids As New List(Of ObjectId)
                     For Each i As ObjectId In def : ids.Add(i) : Next
                     res = Nearest(tr, ids, local)
+                    ' Its attribute references lie in the drawing itself (world coordinates): the nearest one wins when it is closer.
+                    Dim atts As New List(Of ObjectId)
+                    For Each a As ObjectId In br.AttributeCollection : atts.Add(a) : Next
+                    Dim att As ObjectId = Nearest(tr, atts, picked)
+                    If Not att.IsNull AndAlso (res.IsNull OrElse DistanceTo(CType(tr.GetObject(att, OpenMode.ForRead), Entity), picked) <=
+                            DistanceTo(CType(tr.GetObject(res, OpenMode.ForRead), Entity), local) * Math.Abs(br.ScaleFactors.X)) Then
+                        res = att
+                        xf = Matrix3d.Identity
+                    End If
                 End If
                 tr.Commit()
                 Return res

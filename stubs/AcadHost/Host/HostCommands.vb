@@ -8,7 +8,7 @@ Imports Autodesk.AutoCAD.Runtime
 
 Namespace AcadHost
 
-    ''' <summary>Host commands: LINE PLINE CIRCLE TEXT POINT INSERT LAYER SELECT LIST ERASE SAVEAS OPEN NEW CLOSE QUIT REGEN REGENALL REDRAW.</summary>
+    ''' <summary>Host commands: LINE PLINE CIRCLE TEXT POINT INSERT LAYER SELECT LIST ERASE MOVE COPY SAVEAS OPEN NEW CLOSE QUIT REGEN REGENALL REDRAW.</summary>
     Friend Module HostCommands
         Private ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
 
@@ -23,6 +23,8 @@ Namespace AcadHost
             s.AddBuiltin("SELECT", AddressOf CmdSelect)
             s.AddBuiltin("LIST", AddressOf CmdList)
             s.AddBuiltin("ERASE", AddressOf CmdErase)
+            s.AddBuiltin("MOVE", Sub(d) CmdMoveCopy(d, False))
+            s.AddBuiltin("COPY", Sub(d) CmdMoveCopy(d, True))
             s.AddBuiltin("SAVEAS", AddressOf CmdSaveAs)
             s.AddBuiltin("OPEN", AddressOf CmdOpen, CommandFlags.Session)
             s.AddBuiltin("NEW", Sub(d) Core.Application.DocumentManager.Add(""), CommandFlags.Session)
@@ -281,6 +283,36 @@ Namespace AcadHost
                 tr.Commit()
             End Using
             HostSession.WriteOut(ids.Length & " erased." & vbLf)
+        End Sub
+
+        ''' <summary>Objects (pick-first set or prompt), base point, second point: moves them, or appends moved copies (XData kept).</summary>
+        Private Sub CmdMoveCopy(doc As Document, copy As Boolean)
+            If Not Need(doc) Then Return
+            Dim ed = doc.Editor
+            Dim ids = SelectOrImplied(ed)
+            If ids Is Nothing Then Return
+            Dim p1 = ed.GetPoint("Specify base point: ")
+            If p1.Status <> PromptStatus.OK Then Return
+            Dim p2 = ed.GetPoint(New PromptPointOptions("Specify second point: ") With {.BasePoint = p1.Value, .UseBasePoint = True})
+            If p2.Status <> PromptStatus.OK Then Return
+            Dim m As Matrix3d = Matrix3d.Displacement(p1.Value.GetVectorTo(p2.Value))
+            Dim made As New List(Of ObjectId)
+            Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+                For Each id In ids
+                    Dim e = CType(tr.GetObject(id, OpenMode.ForWrite), Entity)
+                    If copy Then
+                        Dim c = CType(e.Clone(), Entity)
+                        c.TransformBy(m)
+                        Dim space = CType(tr.GetObject(e.OwnerId, OpenMode.ForWrite), BlockTableRecord)
+                        made.Add(space.AppendEntity(c))
+                        tr.AddNewlyCreatedDBObject(c, True)
+                    Else
+                        e.TransformBy(m)
+                    End If
+                Next
+                tr.Commit()
+            End Using
+            If copy Then Created(made.ToArray()) Else HostSession.WriteOut(ids.Length & " moved." & vbLf)
         End Sub
 
         Private Function F(v As Double) As String

@@ -145,6 +145,14 @@ Namespace AcadHost
             Return pOutput.ToString(start, pOutput.Length - start)
         End Function
 
+        ''' <summary>Types lines ahead without running them: the prompts of the next command (also one that a palette
+        ''' button starts) take them, as when a user types before the prompt shows.</summary>
+        Public Sub TypeAhead(ParamArray lines() As String)
+            For Each l In lines
+                pQueue.AddLast(If(l, ""))
+            Next
+        End Sub
+
         ''' <summary>Reads command lines from the reader until QUIT or end of input; windows stay responsive meanwhile.</summary>
         Public Sub RunInteractive(input As IO.TextReader)
             pInteractive = True

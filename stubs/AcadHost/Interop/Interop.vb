@@ -61,7 +61,14 @@ Namespace Autodesk.AutoCAD.Interop
     Public Class IAcadPreferencesFiles
         ''' <summary>Support file search path, entries separated by ";"; the host looks for drawings (INSERT) there.</summary>
         Public Property SupportPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Support")
-        Public Property PrinterConfigPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Plotters")
+        ''' <summary>The host's plotter configuration folder (.pc3) with its "PMP Files" subfolder, made at first use as an install has it.</summary>
+        Public Property PrinterConfigPath As String = PlotterFolder()
+
+        Private Shared Function PlotterFolder() As String
+            Dim dir As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Plotters")
+            IO.Directory.CreateDirectory(IO.Path.Combine(dir, "PMP Files"))
+            Return dir
+        End Function
     End Class
 
     Public Class AcadPreferencesFiles
@@ -213,6 +220,8 @@ Namespace Autodesk.AutoCAD.Interop
             Dim layoutName As String = CStr(AcadHost.SystemVariables.GetValue("CTAB", doc))
             Dim cfg As AcadLayout = pOwner.LayoutConfig(layoutName)
             Dim inv As CultureInfo = CultureInfo.InvariantCulture
+            ' a file name without extension gets the device's file type
+            If IO.Path.GetExtension(plotFile) = "" Then plotFile &= DeviceExtension(If(plotConfig, cfg.ConfigName))
             Dim sb As New Text.StringBuilder()
             sb.AppendLine("PLOT")
             sb.AppendLine("Drawing: " & doc.Name)
@@ -283,6 +292,16 @@ Namespace Autodesk.AutoCAD.Interop
                 If Not QuietErrorMode Then AcadHost.HostSession.WriteOut("Plot failed: " & ex.Message & vbLf)
                 Return False
             End Try
+        End Function
+
+        ''' <summary>File extension a plot device writes: PDF, TIFF, PNG, JPEG devices by their name, else .plt.</summary>
+        Private Shared Function DeviceExtension(device As String) As String
+            Dim d As String = If(device, "").ToUpperInvariant()
+            If d.Contains("PDF") Then Return ".pdf"
+            If d.Contains("TIF") Then Return ".tif"
+            If d.Contains("PNG") Then Return ".png"
+            If d.Contains("JPG") OrElse d.Contains("JPEG") Then Return ".jpg"
+            Return ".plt"
         End Function
 
         ''' <summary>Block table record holding the entities of a layout (model space for "Model").</summary>
