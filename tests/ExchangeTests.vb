@@ -69,6 +69,22 @@ Public Class ExchangeTests
 
     ''' <summary>Clicks a palette button and returns what the command line showed meanwhile (a dialog left unanswered is cancelled after 4 s, so a failing test cannot hang the run).</summary>
     Private Shared Function Click(b As Button) As String
+        ' the user shows the button's palette tab first (a hidden button takes no click); the tab shown before comes back
+        Dim page As Control = b
+        While page IsNot Nothing AndAlso Not TypeOf page Is TabPage
+            page = page.Parent
+        End While
+        Dim tabs = If(page Is Nothing, Nothing, CType(page.Parent, TabControl))
+        Dim shown = If(tabs Is Nothing, Nothing, tabs.SelectedTab)
+        If tabs IsNot Nothing Then tabs.SelectedTab = CType(page, TabPage)
+        Try
+            Return ClickShown(b)
+        Finally
+            If tabs IsNot Nothing Then tabs.SelectedTab = shown
+        End Try
+    End Function
+
+    Private Shared Function ClickShown(b As Button) As String
         Dim o = OOCSession.Start().Output
         Dim start = o.Length
         Dim wd As New Timer With {.Interval = 4000}
@@ -87,21 +103,11 @@ Public Class ExchangeTests
 
     <Fact>
     Public Sub ShapeImport_BothTypes_BringWidmungenIntoTheKernel_AndUnknownOnesToTheErrorLayer()
-        OOCSession.NewDrawing()
         Dim ui = OOC_UiMain.OOCMainUI
-        Assert.True(ui.CMD_Exchange_ShapeImport.Enabled)   ' D2: the exchange representation "Shape-Austausch" exists
-        Dim dir = NewDir("shpin")
-        WriteShape(Path.Combine(dir, "FLWI_Widmung.shp"), ShapeType.Polygon, {"WIDMUNG", "Z_INDEX", "Z_TEXT", "ART"},
-                   {Square(0, 0, 10), Square(20, 0, 10), Square(40, 0, 10)},
-                   {"W", "7", "W7", ""}, {"GL", "3", "", "Erholung"}, {"XX", "1", "", ""})
         Dim saved = TORTERIO.OOC.My.Settings.OOCExchange_ExportType
         Try
-            TORTERIO.OOC.My.Settings.OOCExchange_ExportType = 2
-            OOCSession.AnswerDialog(Of F_Exchange_ShapeTORTERIO)(Sub(f)
-                                                                     f.SourceDir = dir
-                                                                     f.DialogResult = DialogResult.OK
-                                                                 End Sub)
-            Dim outp = Click(ui.CMD_Exchange_ShapeImport)
+            ImportWidmungen()   ' type 2 (F_Exchange_ShapeTORTERIO answered with the folder)
+            Assert.True(ui.CMD_Exchange_ShapeImport.Enabled)   ' D2: the exchange representation "Shape-Austausch" exists
             Dim w = At(100, 5, 5).Single()
             Assert.Equal("1001", Att(w, "OOCObjectID"))
             Assert.Equal("7", Att(w, "Z_INDEX"))
@@ -116,10 +122,10 @@ Public Class ExchangeTests
             OOCSession.NewDrawing()
             TORTERIO.OOC.My.Settings.OOCExchange_ExportType = 1
             OOCSession.AnswerDialog(Of F_Exchange_ShapeTORTERIO)(Sub(f)
-                                                                     f.SourceDir = dir
+                                                                     f.SourceDir = Path.Combine(OOCSession.AppsPath, "shpin")
                                                                      f.DialogResult = DialogResult.OK
                                                                  End Sub)
-            outp = Click(ui.CMD_Exchange_ShapeImport)
+            Click(ui.CMD_Exchange_ShapeImport)
             Assert.Equal("7", Att(At(100, 5, 5).Single(), "Z_INDEX"))
             Assert.Equal("Erholung", Att(At(100, 25, 5).Single(), "Widmungsart"))
             Assert.Empty(At(100, 45, 5))
@@ -129,7 +135,7 @@ Public Class ExchangeTests
         End Try
     End Sub
 
-    ''' <summary>Imports the Widmung shape of J1 (W, GL, and one unknown) through export type 2 into a new drawing.</summary>
+    ''' <summary>Makes the Widmung shape (W, GL and one unknown WIDMUNG "XX") and imports it through the palette with ExportType 2 into a new drawing.</summary>
     Private Shared Function ImportWidmungen() As String
         OOCSession.NewDrawing()
         Dim dir = NewDir("shpin")
@@ -172,6 +178,7 @@ Public Class ExchangeTests
                                                                      f.DialogResult = DialogResult.OK
                                                                  End Sub)
             Dim outp = Click(OOC_UiMain.OOCMainUI.CMD_Exchange_ShapeExport)
+            Assert.Contains("2 Objekt(e) nach '" & Path.Combine(out2, "FLWI_Widmung.SHP") & "' exportiert", outp)
             Dim recs = ReadShape(Path.Combine(out2, "FLWI_Widmung.shp"))
             Assert.Equal(2, recs.Count)
             Dim w = recs.Single(Function(r) CStr(r("WIDMUNG")) = "W")
@@ -194,6 +201,7 @@ Public Class ExchangeTests
                                                                      f.DialogResult = DialogResult.OK
                                                                  End Sub)
             outp = Click(OOC_UiMain.OOCMainUI.CMD_Exchange_ShapeExport)
+            Assert.Contains("2 Objekte geschrieben", outp)
             recs = ReadShape(Path.Combine(fdo, "FLWI_Widmung.shp"))
             Assert.Equal(4, recs.Count)
             Assert.Equal(2, recs.Where(Function(r) CStr(r("WIDMUNG")) = "W").Count())
@@ -252,11 +260,7 @@ Public Class ExchangeTests
         TORTERIO.TORTERIOMapConn.importShape(Path.Combine(a, "Vergleich.shp"), "FDOA", "FDOA")
         TORTERIO.TORTERIOMapConn.importShape(Path.Combine(b, "Vergleich.shp"), "FDOB", "FDOB")
 
-        Dim dgv = OOC_UiMain.OOCDrawingProperties.DGV_DrawingDispRep   ' D2: "Standard" aktiv + SICHERN
-        For Each r As DataGridViewRow In dgv.Rows
-            If CStr(r.Cells(0).Value) = "Standard" Then r.Cells("DGV_DrawingDispRep_Active").Value = 1
-        Next
-        OOC_UiMain.OOCDrawingProperties.CMD_DrawingDispRep_Save.PerformClick()
+        DispRepStandardOn()
         Dim outp = OOCSession.Run("OOCFdoColorize")
         Assert.Contains("Bauland Wohngebiet (W)", outp)
 
@@ -427,6 +431,47 @@ Public Class ExchangeTests
         End Using
         Assert.Contains(100.0, areas)   ' W inside
         Assert.Contains(50.0, areas)    ' GL clipped at x = 25
+    End Sub
+
+    ''' <summary>D2: turns the display representation "Standard" on in the drawing-settings palette (aktiv + SICHERN).</summary>
+    Private Shared Sub DispRepStandardOn()
+        For Each r As DataGridViewRow In OOC_UiMain.OOCDrawingProperties.DGV_DrawingDispRep.Rows
+            If CStr(r.Cells(0).Value) = "Standard" Then r.Cells("DGV_DrawingDispRep_Active").Value = 1
+        Next
+        OOC_UiMain.OOCDrawingProperties.CMD_DrawingDispRep_Save.PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub MultiStoreyOptionsForm_ShowsTheLastConfirmedValues_AndCancelKeepsThem()
+        OOCSession.NewDrawing()
+        Assign(5001, PlineSquare(0, 0, 10))   ' a multi-storey Widmung (GeschossNr), so F9 opens the options form
+        Dim f9 = OOC_UiMain.OOCDevEnvUI.CMD_MehrgeschossigLayoutsCreate
+        ' OK with the prefix left empty: the values are kept, the job stops (harmless mistake)
+        OOCSession.AnswerDialog(Of F_OOCExportMehrgeschossWidmungen)(Sub(f)
+                                                                         f.TXT_TemplateFile.Text = "C:\Vorlagen\MG.dwg"
+                                                                         f.TXT_TemplateLayout.Text = "Anhang 4"
+                                                                         f.TXT_TemplateBlockName_GeschossBlatt.Text = "SK_GeschossBlatt"
+                                                                         f.TXT_DestDirName.Text = "C:\Export"
+                                                                         f.TXT_FileNamePrefix.Text = ""
+                                                                         f.CMD_OK.PerformClick()
+                                                                     End Sub)
+        Assert.Contains("fehlende Angaben in Abfragedialog", Click(f9))
+        ' opened again: the confirmed values; a change is cancelled
+        Dim seen As String = ""
+        OOCSession.AnswerDialog(Of F_OOCExportMehrgeschossWidmungen)(Sub(f)
+                                                                         seen = f.TXT_TemplateFile.Text & "|" & f.TXT_TemplateLayout.Text & "|" & f.TXT_TemplateBlockName_GeschossBlatt.Text & "|" & f.TXT_DestDirName.Text & "|" & f.TXT_FileNamePrefix.Text
+                                                                         f.TXT_DestDirName.Text = "D:\Anderswo"
+                                                                         f.DialogResult = DialogResult.Cancel
+                                                                     End Sub)
+        Dim outp = Click(f9)
+        Assert.Equal("C:\Vorlagen\MG.dwg|Anhang 4|SK_GeschossBlatt|C:\Export|", seen)
+        Assert.DoesNotContain("fehlende Angaben", outp)
+        OOCSession.AnswerDialog(Of F_OOCExportMehrgeschossWidmungen)(Sub(f)
+                                                                         seen = f.TXT_DestDirName.Text
+                                                                         f.DialogResult = DialogResult.Cancel
+                                                                     End Sub)
+        Click(f9)
+        Assert.Equal("C:\Export", seen)
     End Sub
 
 End Class

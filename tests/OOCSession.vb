@@ -17,6 +17,7 @@ Public Module OOCSession
     Public Function Start() As HostSession
         If pHost IsNot Nothing Then Return pHost
         pHost = HostSession.Start()
+        TORTERIO.OOC.My.Settings.Reset() ' no settings saved by an earlier run
         Dim dbDir = Path.Combine(AppsPath, "TORTERIOOoC", "ConfigDB")
         Directory.CreateDirectory(dbDir)
         Directory.CreateDirectory(Path.Combine(AppsPath, "TORTERIOOoC", "AcadSupport"))
@@ -46,6 +47,14 @@ Public Module OOCSession
     Public Function Run(ParamArray lines() As String) As String
         Return Start().RunLines(lines)
     End Function
+
+    ''' <summary>The user clicks the palette tab that holds the control (another job may have left another tab in front).</summary>
+    Public Sub ShowTab(c As Control)
+        Do Until c Is Nothing OrElse TypeOf c Is TabPage
+            c = c.Parent
+        Loop
+        If c IsNot Nothing Then CType(c.Parent, TabControl).SelectedTab = CType(c, TabPage)
+    End Sub
 
     ''' <summary>Starts a new drawing (host command NEW), which becomes the current one with its own kernel connection.</summary>
     Public Function NewDrawing() As Autodesk.AutoCAD.ApplicationServices.Document

@@ -26,6 +26,7 @@ Public Class StartTests
     <Fact>
     Public Sub SessionBehindTheCheck_ShowsThePaletteWithTheConfigurationTree()
         OOCSession.Start()
+        OOCSession.ShowTab(OOC_UiMain.OOCMainUI)
         Assert.True(OOC_UiMain.OOCMainUI.TREE_OOCObjectStructure.Nodes.Count > 0)
         Assert.True(OOC_UiMain.OOCMainUI.Visible)
     End Sub
