@@ -7,34 +7,6 @@ Imports TORTERIO.OOC.OOCAcad
 ''' <summary>Jobs B (typed stand-alone commands) and F (developer palette UC_OOCDevEnv).</summary>
 Public Class CommandsDevTests
 
-    ''' <summary>Handles of the entities the host commands reported as created.</summary>
-    Private Shared Function Created(output As String) As String()
-        Return Regex.Matches(output, "(\w+) ([0-9A-F]+) created\.").Cast(Of Match)().Select(Function(m) m.Groups(2).Value).ToArray()
-    End Function
-
-    ''' <summary>The model-space entities of the current drawing of type T.</summary>
-    Private Shared Function ModelSpace(Of T As Entity)() As List(Of T)
-        Dim db = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-        Dim res As New List(Of T)
-        Using tr = db.TransactionManager.StartTransaction()
-            Dim bt = CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
-            Dim ms = CType(tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord)
-            For Each id As ObjectId In ms
-                Dim e = TryCast(tr.GetObject(id, OpenMode.ForRead), T)
-                If e IsNot Nothing Then res.Add(e)
-            Next
-            tr.Commit()
-        End Using
-        Return res
-    End Function
-
-    Private Shared Function Pline(ParamArray pts() As String) As String
-        Dim lines As New List(Of String) From {"PLINE"}
-        lines.AddRange(pts)
-        lines.Add("")
-        Return Created(OOCSession.Run(lines.ToArray())).Single()
-    End Function
-
     <Fact>
     Public Sub FindEqualVertices_MarksNearVertices_AndRefusesAZeroDistance()
         OOCSession.NewDrawing()
@@ -251,14 +223,6 @@ Public Class CommandsDevTests
                 p.WaitForExit(5000)
             Next
         End Try
-    End Sub
-
-    ''' <summary>Lines waiting on the host's command line: the prompts of a command started by a palette click take them.</summary>
-    Private Shared Sub TypeAhead(ParamArray lines() As String)
-        Dim q = CType(GetType(AcadHost.HostSession).GetField("pQueue", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(OOCSession.Start()), LinkedList(Of String))
-        For Each l In lines
-            q.AddLast(l)
-        Next
     End Sub
 
     ''' <summary>Clicks a palette control after typing ahead the answers of its prompts; returns the command-line output.</summary>

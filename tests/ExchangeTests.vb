@@ -211,11 +211,6 @@ Public Class ExchangeTests
         End Try
     End Sub
 
-    ''' <summary>Handles of the entities the host commands reported as created.</summary>
-    Private Shared Function Created(output As String) As String()
-        Return System.Text.RegularExpressions.Regex.Matches(output, "(\w+) ([0-9A-F]+) created\.").Cast(Of System.Text.RegularExpressions.Match)().Select(Function(m) m.Groups(2).Value).ToArray()
-    End Function
-
     ''' <summary>A closed square polyline drawn with the host's PLINE; returns its handle.</summary>
     Private Shared Function PlineSquare(x As Integer, y As Integer, size As Integer) As String
         Return Created(OOCSession.Run("PLINE", x & "," & y, (x + size) & "," & y, (x + size) & "," & (y + size), x & "," & (y + size), "C")).Single()

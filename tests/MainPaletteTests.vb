@@ -21,14 +21,6 @@ Public Class MainPaletteTests
         End Get
     End Property
 
-    ''' <summary>Lines waiting on the host's command line: the prompts of a command a palette click starts take them.</summary>
-    Private Shared Sub TypeAhead(ParamArray lines() As String)
-        Dim q = CType(GetType(AcadHost.HostSession).GetField("pQueue", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(OOCSession.Start()), LinkedList(Of String))
-        For Each l In lines
-            q.AddLast(l)
-        Next
-    End Sub
-
     ''' <summary>Runs the palette action after typing ahead the answers of its prompts; returns the command-line output.</summary>
     Private Shared Function Act(action As Action, ParamArray answers() As String) As String
         Dim out = AcadHost.HostSession.Current.Output
@@ -45,33 +37,6 @@ Public Class MainPaletteTests
 
     Private Shared Function Menu(item As ToolStripMenuItem, ParamArray answers() As String) As String
         Return Act(Sub() item.PerformClick(), answers)
-    End Function
-
-    Private Shared Function Created(output As String) As String()
-        Return Regex.Matches(output, "(\w+) ([0-9A-F]+) created\.").Cast(Of Match)().Select(Function(m) m.Groups(2).Value).ToArray()
-    End Function
-
-    Private Shared Function Pline(ParamArray pts() As String) As String
-        Dim lines As New List(Of String) From {"PLINE"}
-        lines.AddRange(pts)
-        lines.Add("")
-        Return Created(OOCSession.Run(lines.ToArray())).Single()
-    End Function
-
-    ''' <summary>The model-space entities of the current drawing of type T.</summary>
-    Private Shared Function ModelSpace(Of T As Entity)() As List(Of T)
-        Dim db = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-        Dim res As New List(Of T)
-        Using tr = db.TransactionManager.StartTransaction()
-            Dim bt = CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
-            Dim ms = CType(tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord)
-            For Each id As ObjectId In ms
-                Dim e = TryCast(tr.GetObject(id, OpenMode.ForRead), T)
-                If e IsNot Nothing Then res.Add(e)
-            Next
-            tr.Commit()
-        End Using
-        Return res
     End Function
 
     Private Shared Function OnLayer(layer As String) As String()

@@ -48,6 +48,40 @@ Public Module OOCSession
         Return Start().RunLines(lines)
     End Function
 
+    ''' <summary>Lines typed ahead: the prompts of the next command (also one a palette click starts) take them.</summary>
+    Public Sub TypeAhead(ParamArray lines() As String)
+        Start().TypeAhead(lines)
+    End Sub
+
+    ''' <summary>Handles of the entities the host commands reported as created.</summary>
+    Public Function Created(output As String) As String()
+        Return Text.RegularExpressions.Regex.Matches(output, "(\w+) ([0-9A-F]+) created\.").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(2).Value).ToArray()
+    End Function
+
+    ''' <summary>An open polyline typed with the host's PLINE; returns its handle.</summary>
+    Public Function Pline(ParamArray pts() As String) As String
+        Dim lines As New List(Of String) From {"PLINE"}
+        lines.AddRange(pts)
+        lines.Add("")
+        Return Created(Run(lines.ToArray())).Single()
+    End Function
+
+    ''' <summary>The model-space entities of the current drawing of type T.</summary>
+    Public Function ModelSpace(Of T As Autodesk.AutoCAD.DatabaseServices.Entity)() As List(Of T)
+        Dim db = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+        Dim res As New List(Of T)
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim bt = CType(tr.GetObject(db.BlockTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.BlockTable)
+            Dim ms = CType(tr.GetObject(bt(Autodesk.AutoCAD.DatabaseServices.BlockTableRecord.ModelSpace), Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.BlockTableRecord)
+            For Each id As Autodesk.AutoCAD.DatabaseServices.ObjectId In ms
+                Dim e = TryCast(tr.GetObject(id, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), T)
+                If e IsNot Nothing Then res.Add(e)
+            Next
+            tr.Commit()
+        End Using
+        Return res
+    End Function
+
     ''' <summary>The user clicks the palette tab that holds the control (another job may have left another tab in front).</summary>
     Public Sub ShowTab(c As Control)
         Do Until c Is Nothing OrElse TypeOf c Is TabPage

@@ -19,14 +19,6 @@ Public Class SessionJobsTests
     End Sub
 
 #Region "helpers"
-    ''' <summary>Lines typed ahead: the prompts of the next palette click take them (the host reads typed input first).</summary>
-    Private Shared Sub TypeAhead(ParamArray lines() As String)
-        Dim q = CType(GetType(AcadHost.HostSession).GetField("pQueue", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(AcadHost.HostSession.Current), LinkedList(Of String))
-        For Each l In lines
-            q.AddLast(l)
-        Next
-    End Sub
-
     ''' <summary>The user clicks the palette tab holding the control.</summary>
     Private Shared Sub ShowTab(c As Control)
         Dim page = CType(c.Parent, TabPage)
