@@ -185,27 +185,26 @@ Public Class UC_OOCConfig
     End Sub
 
     Private Sub CMD_ObjectAdd_Click(sender As Object, e As EventArgs) Handles CMD_ObjectAdd.Click
-        Dim tTheme As OOCTheme = selectedItemOf(Of OOCTheme)()
-        If pConfigData Is Nothing OrElse tTheme Is Nothing Then Exit Sub
-        Dim tObj As OOCObject = pConfigData.addObject(tTheme)
-        setChanged(True)
-        fillTree(tObj)
+        addBelowSelected(Of OOCTheme)(Function(tTheme) pConfigData.addObject(tTheme), True)
     End Sub
 
     Private Sub CMD_AttributeAdd_Click(sender As Object, e As EventArgs) Handles CMD_AttributeAdd.Click
-        Dim tObj As OOCObject = selectedItemOf(Of OOCObject)()
-        If pConfigData Is Nothing OrElse tObj Is Nothing Then Exit Sub
-        Dim tAtt As OOCObjectAttribute = pConfigData.addAttribute(tObj)
-        setChanged(True)
-        fillTree(tAtt)
+        addBelowSelected(Of OOCObject)(Function(tObj) pConfigData.addAttribute(tObj), True)
     End Sub
 
     Private Sub CMD_DrawFuncAdd_Click(sender As Object, e As EventArgs) Handles CMD_DrawFuncAdd.Click
-        Dim tObj As OOCObject = selectedItemOf(Of OOCObject)()
-        If pConfigData Is Nothing OrElse tObj Is Nothing Then Exit Sub
-        Dim tDrawFunc As OOCObjectDrawFunc = pConfigData.addDrawFunc(tObj)
-        setChanged(False)
-        fillTree(tDrawFunc)
+        addBelowSelected(Of OOCObject)(Function(tObj) pConfigData.addDrawFunc(tObj), False)
+    End Sub
+
+    ''' <summary>
+    ''' Adds a new item (AddItem) below the selected item of type T, marks the configuration changed and shows the item in the tree.
+    ''' </summary>
+    Private Sub addBelowSelected(Of T As Class)(AddItem As Func(Of T, Object), StructureChanged As Boolean)
+        Dim tOwner As T = selectedItemOf(Of T)()
+        If pConfigData Is Nothing OrElse tOwner Is Nothing Then Exit Sub
+        Dim tItem As Object = AddItem(tOwner)
+        setChanged(StructureChanged)
+        fillTree(tItem)
     End Sub
 
     Private Sub CMD_ItemDelete_Click(sender As Object, e As EventArgs) Handles CMD_ItemDelete.Click

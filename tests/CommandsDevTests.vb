@@ -111,10 +111,7 @@ Public Class CommandsDevTests
         OOCSession.NewDrawing()
         OOCSession.Run("LINE", "0,0", "5,5")
         OOCSession.Run("CIRCLE", "3,3", "1")
-        Dim src = Path.Combine(OOCSession.AppsPath, "DwgQuerySource.dwg")
-        If File.Exists(src) Then File.Delete(src)
-        OOCSession.Run("SAVEAS", src)
-        OOCSession.NewDrawing()
+        Dim src = OOCSession.SaveAndStartNew("DwgQuerySource.dwg")
         Dim asked As String = Nothing
         OOCSession.AnswerDialog(Of Form)(Sub(f)
                                              f.Controls.OfType(Of ListBox)().Single().Items.Add(src)
@@ -140,10 +137,7 @@ Public Class CommandsDevTests
         OOCSession.NewDrawing()
         OOCSession.Run("LINE", "0,0", "1,0")
         OOCSession.Run("CIRCLE", "0,0", "0.5")
-        Dim blk = Path.Combine(OOCSession.AppsPath, "ExplodeBlk.dwg")
-        If File.Exists(blk) Then File.Delete(blk)
-        OOCSession.Run("SAVEAS", blk)
-        OOCSession.NewDrawing()
+        Dim blk = OOCSession.SaveAndStartNew("ExplodeBlk.dwg")
         OOCSession.Run("INSERT", blk, "10,10", "1", "0")
         OOCSession.Run("INSERT", "ExplodeBlk", "20,10", "2", "0")
         Assert.Equal(2, ModelSpace(Of BlockReference)().Count)
@@ -227,24 +221,21 @@ Public Class CommandsDevTests
 
     ''' <summary>Clicks a palette control after typing ahead the answers of its prompts; returns the command-line output.</summary>
     Private Shared Function Click(btn As Control, ParamArray answers() As String) As String
-        Dim out = AcadHost.HostSession.Current.Output
-        Dim start = out.Length
-        TypeAhead(answers)
-        ' the user shows the button's palette tab first (a hidden button takes no click); the tab shown before comes back
-        Dim page As Control = btn
-        While Not TypeOf page Is TabPage
-            page = page.Parent
-        End While
-        Dim tabs = CType(page.Parent, TabControl)
-        Dim shown = tabs.SelectedTab
-        tabs.SelectedTab = CType(page, TabPage)
-        Try
-            CType(btn, IButtonControl).PerformClick()
-        Finally
-            tabs.SelectedTab = shown
-        End Try
-        OOCSession.Run()
-        Return out.ToString(start, out.Length - start)
+        Return Act(Sub()
+                       ' the user shows the button's palette tab first (a hidden button takes no click); the tab shown before comes back
+                       Dim page As Control = btn
+                       While Not TypeOf page Is TabPage
+                           page = page.Parent
+                       End While
+                       Dim tabs = CType(page.Parent, TabControl)
+                       Dim shown = tabs.SelectedTab
+                       tabs.SelectedTab = CType(page, TabPage)
+                       Try
+                           CType(btn, IButtonControl).PerformClick()
+                       Finally
+                           tabs.SelectedTab = shown
+                       End Try
+                   End Sub, answers)
     End Function
 
     Private Shared ReadOnly Property DevEnv As UC_OOCDevEnv

@@ -135,6 +135,16 @@ Public Class ExchangeTests
         End Try
     End Sub
 
+    ''' <summary>ImportWidmungen, then the ExportType setting as it was before.</summary>
+    Private Shared Sub ImportWidmungenKeepingExportType()
+        Dim saved = TORTERIO.OOC.My.Settings.OOCExchange_ExportType
+        Try
+            ImportWidmungen()
+        Finally
+            TORTERIO.OOC.My.Settings.OOCExchange_ExportType = saved
+        End Try
+    End Sub
+
     ''' <summary>Makes the Widmung shape (W, GL and one unknown WIDMUNG "XX") and imports it through the palette with ExportType 2 into a new drawing.</summary>
     Private Shared Function ImportWidmungen() As String
         OOCSession.NewDrawing()
@@ -219,7 +229,7 @@ Public Class ExchangeTests
     ''' <summary>Assigns the drawn entity to the OOC object as a user does: drop of its tree node with "Zuweisen CAD", pick, attributes OK.</summary>
     Private Shared Function Assign(objectId As Integer, handle As String) As String
         Dim ui = OOC_UiMain.OOCMainUI
-        Dim obj = FindTreeObject(objectId, ui.TREE_OOCObjectStructure.Nodes)
+        Dim obj = CType(ObjectTreeNode(ui.TREE_OOCObjectStructure.Nodes, objectId)?.Tag, TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
         ui.COMB_DrawEdit_ActionType.SelectedItem = "Zuweisen CAD"
         OOCSession.AnswerDialog(Of F_OOCAttributes)(Sub(f) f.UC_OOCAttributes.CMD_OK.PerformClick())
         Dim o = OOCSession.Start().Output
@@ -231,16 +241,6 @@ Public Class ExchangeTests
         Call New OOCDropTarget().OnDrop(New DragEventArgs(data, 0, 10, 10, DragDropEffects.Copy, DragDropEffects.Copy))
         OOCSession.Run()
         Return o.ToString(start, o.Length - start)
-    End Function
-
-    Private Shared Function FindTreeObject(id As Integer, nodes As TreeNodeCollection) As TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject
-        For Each n As TreeNode In nodes
-            Dim o = TryCast(n.Tag, TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
-            If o IsNot Nothing AndAlso o.ID = id Then Return o
-            Dim r = FindTreeObject(id, n.Nodes)
-            If r IsNot Nothing Then Return r
-        Next
-        Return Nothing
     End Function
 
     <Fact>
@@ -314,12 +314,7 @@ Public Class ExchangeTests
 
     <Fact>
     Public Sub AttributesFromTextsAndFromFile_ReachTheKernelObjects()
-        Dim saved = TORTERIO.OOC.My.Settings.OOCExchange_ExportType
-        Try
-            ImportWidmungen()
-        Finally
-            TORTERIO.OOC.My.Settings.OOCExchange_ExportType = saved
-        End Try
+        ImportWidmungenKeepingExportType()
         ' J8: texts on one layer, one of them outside every Widmung
         OOCSession.Run("LAYER", "TXT")
         Dim t1 = Created(OOCSession.Run("TEXT", "5,5", "1", "Neu W")).Single()
@@ -388,12 +383,7 @@ Public Class ExchangeTests
 
     <Fact>
     Public Sub DwgExport_WritesOneClippedDrawingPerBoundary()
-        Dim saved = TORTERIO.OOC.My.Settings.OOCExchange_ExportType
-        Try
-            ImportWidmungen()
-        Finally
-            TORTERIO.OOC.My.Settings.OOCExchange_ExportType = saved
-        End Try
+        ImportWidmungenKeepingExportType()
         Dim dir = NewDir("dwgexp")
         OOCSession.Run("SAVEAS", Path.Combine(dir, "Plan.dwg"))
         Dim cut = Created(OOCSession.Run("PLINE", "-1,-1", "25,-1", "25,15", "-1,15", "C")).Single()    ' W whole, GL half

@@ -21,16 +21,7 @@ Public Class MainPaletteTests
         End Get
     End Property
 
-    ''' <summary>Runs the palette action after typing ahead the answers of its prompts; returns the command-line output.</summary>
-    Private Shared Function Act(action As Action, ParamArray answers() As String) As String
-        Dim out = AcadHost.HostSession.Current.Output
-        Dim start = out.Length
-        TypeAhead(answers)
-        action()
-        OOCSession.Run()
-        Return out.ToString(start, out.Length - start)
-    End Function
-
+    ''' <summary>Clicks the palette button after typing ahead the answers of its prompts; returns the command-line output.</summary>
     Private Shared Function Click(btn As Button, ParamArray answers() As String) As String
         Return Act(Sub() btn.PerformClick(), answers)
     End Function
@@ -39,18 +30,8 @@ Public Class MainPaletteTests
         Return Act(Sub() item.PerformClick(), answers)
     End Function
 
-    Private Shared Function OnLayer(layer As String) As String()
-        Return ModelSpace(Of Entity)().Where(Function(e) e.Layer = layer).Select(Function(e) e.Handle.ToString()).ToArray()
-    End Function
-
-    Private Shared Function TreeNode(id As Integer, Optional nodes As TreeNodeCollection = Nothing) As TreeNode
-        For Each n As TreeNode In If(nodes, UI.TREE_OOCObjectStructure.Nodes)
-            Dim o = TryCast(n.Tag, OOCObject)
-            If o IsNot Nothing AndAlso o.ID = id Then Return n
-            Dim r = TreeNode(id, n.Nodes)
-            If r IsNot Nothing Then Return r
-        Next
-        Return Nothing
+    Private Shared Function TreeNode(id As Integer) As TreeNode
+        Return ObjectTreeNode(UI.TREE_OOCObjectStructure.Nodes, id)
     End Function
 
     ''' <summary>A mouse event on the object tree, as the control gets it from the window.</summary>

@@ -19,27 +19,18 @@ Public Class MainPaletteToolsTests
 
     ''' <summary>Clicks a palette button after typing ahead the answers of its prompts; returns the command-line output.</summary>
     Private Shared Function Click(btn As Button, ParamArray answers() As String) As String
-        Dim out = AcadHost.HostSession.Current.Output
-        Dim start = out.Length
-        TypeAhead(answers)
-        Assert.True(UI.Enabled AndAlso btn.Enabled AndAlso Doc().Editor.IsQuiescent, "palette enabled/button enabled/editor quiescent: " & UI.Enabled & "/" & btn.Enabled & "/" & Doc().Editor.IsQuiescent)
-        btn.PerformClick()
-        OOCSession.Run()
-        Return out.ToString(start, out.Length - start)
+        Return Act(Sub()
+                       Assert.True(UI.Enabled AndAlso btn.Enabled AndAlso Doc().Editor.IsQuiescent, "palette enabled/button enabled/editor quiescent: " & UI.Enabled & "/" & btn.Enabled & "/" & Doc().Editor.IsQuiescent)
+                       btn.PerformClick()
+                   End Sub, answers)
     End Function
 
     Private Shared Function ByHandle(Of T As Entity)(h As String) As T
         Return ModelSpace(Of T)().FirstOrDefault(Function(e) e.Handle.ToString() = h)
     End Function
 
-    Private Shared Function TreeObject(id As Integer, Optional nodes As TreeNodeCollection = Nothing) As OOCObject
-        For Each n As TreeNode In If(nodes, UI.TREE_OOCObjectStructure.Nodes)
-            Dim o = TryCast(n.Tag, OOCObject)
-            If o IsNot Nothing AndAlso o.ID = id Then Return o
-            Dim r = TreeObject(id, n.Nodes)
-            If r IsNot Nothing Then Return r
-        Next
-        Return Nothing
+    Private Shared Function TreeObject(id As Integer) As OOCObject
+        Return CType(ObjectTreeNode(UI.TREE_OOCObjectStructure.Nodes, id)?.Tag, OOCObject)
     End Function
 
     ''' <summary>Drops the tree node of the object on the drawing with action "Zuweisen CAD" and picks the entity;
@@ -60,19 +51,11 @@ Public Class MainPaletteToolsTests
     ''' <summary>Drops the tree node of the object with action "Zuweisen CAD"; the answers are typed ahead for the prompts.</summary>
     Private Shared Function DropTyping(objectId As Integer, ParamArray answers() As String) As String
         UI.COMB_DrawEdit_ActionType.SelectedItem = "Zuweisen CAD"
-        Dim out = AcadHost.HostSession.Current.Output
-        Dim start = out.Length
-        TypeAhead(answers)
-        Dim data As New DataObject()
-        data.SetData(GetType(OOCObject), TreeObject(objectId))
-        Call New OOCDropTarget().OnDrop(New DragEventArgs(data, 0, 10, 10, DragDropEffects.Copy, DragDropEffects.Copy))
-        OOCSession.Run()
-        Return out.ToString(start, out.Length - start)
-    End Function
-
-    ''' <summary>Handles of the model-space entities on the layer.</summary>
-    Private Shared Function OnLayer(layer As String) As String()
-        Return ModelSpace(Of Entity)().Where(Function(e) e.Layer = layer).Select(Function(e) e.Handle.ToString()).ToArray()
+        Return Act(Sub()
+                       Dim data As New DataObject()
+                       data.SetData(GetType(OOCObject), TreeObject(objectId))
+                       Call New OOCDropTarget().OnDrop(New DragEventArgs(data, 0, 10, 10, DragDropEffects.Copy, DragDropEffects.Copy))
+                   End Sub, answers)
     End Function
 
     ''' <summary>Answers the next message box with the button of the result.</summary>
@@ -358,16 +341,21 @@ Public Class MainPaletteToolsTests
         End Try
     End Sub
 
+    ''' <summary>Assigns object 2001 (Haltung) to the entity with HaltungNr "H1" and the DN entered in the attribute form.</summary>
+    Private Shared Sub AssignH1(handle As String, dn As String)
+        Assign(2001, handle, Sub(f)
+                                 SetGridValue(f.UC_OOCAttributes.PG_Attributes, "HaltungNr", "H1")
+                                 SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", dn)
+                             End Sub)
+    End Sub
+
     <Fact>
     Public Sub AttributeForm_ValuesEnteredGoToTheNewObject_AndCancelAssignsNothing()
         OOCSession.NewDrawing()
         Dim a = Pline("0,0", "100,0")
         Dim b = Pline("0,10", "100,10")
         KeepingDefaults(2001, Sub()
-                                  Assign(2001, a, Sub(f)
-                                                      SetGridValue(f.UC_OOCAttributes.PG_Attributes, "HaltungNr", "H1")
-                                                      SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "400")
-                                                  End Sub)
+                                  AssignH1(a, "400")
                                   OOCSession.AnswerDialog(Of F_OOCAttributes)(Sub(f) f.UC_OOCAttributes.CMD_Cancel.PerformClick())
                                   DropTyping(2001, b)
                               End Sub)
@@ -383,10 +371,7 @@ Public Class MainPaletteToolsTests
         Dim a = Pline("0,0", "100,0")
         Dim b = Pline("0,10", "100,10")
         KeepingDefaults(2001, Sub()
-                                  Assign(2001, a, Sub(f)
-                                                      SetGridValue(f.UC_OOCAttributes.PG_Attributes, "HaltungNr", "H1")
-                                                      SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "500")
-                                                  End Sub)
+                                  AssignH1(a, "500")
                                   OOCSession.AnswerDialog(Of F_OOCAttributes)(Sub(f)
                                                                                   SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "200")
                                                                                   f.UC_OOCAttributes.CMD_getDataFromExistingObject.PerformClick()

@@ -33,6 +33,12 @@ Public Module OOCSession
         Assert.True(TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcConnect())
         GetType(OOC_UiMain).GetField("pAcadProfileName", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadProfileName())
         TORTERIO.OOC.My.Settings.TORTERIOAcadAppsPath = AppsPath & "\"
+        InitializeValues()
+        Return pHost
+    End Function
+
+    ''' <summary>The InitializeValues steps of OOCInitialize.Initialize (after the connection), then the palette loaded.</summary>
+    Public Sub InitializeValues()
         OOC_UiMain.OOCInitialize.InitializeValues_SupportPath(AppsPath)
         OOC_UiMain.OOCInitialize.InitializeValues_getConfigNameFromProfile()
         OOC_UiMain.OOCInitialize.InitializeValues_UserInterface()
@@ -40,8 +46,7 @@ Public Module OOCSession
         OOC_UiMain.OOCInitialize.InitializeValues_KernelConn()
         OOC_UiMain.OOCCommands.OOCLoad()
         Application.DoEvents()
-        Return pHost
-    End Function
+    End Sub
 
     ''' <summary>Types lines on the host's command line and returns what it wrote meanwhile.</summary>
     Public Function Run(ParamArray lines() As String) As String
@@ -52,6 +57,16 @@ Public Module OOCSession
     Public Sub TypeAhead(ParamArray lines() As String)
         Start().TypeAhead(lines)
     End Sub
+
+    ''' <summary>Types ahead the answers, runs the action (a palette click, a drop...) and the prompts it starts; returns the command-line output meanwhile.</summary>
+    Public Function Act(action As Action, ParamArray answers() As String) As String
+        Dim out = AcadHost.HostSession.Current.Output
+        Dim startLen = out.Length
+        TypeAhead(answers)
+        action()
+        Run()
+        Return out.ToString(startLen, out.Length - startLen)
+    End Function
 
     ''' <summary>Handles of the entities the host commands reported as created.</summary>
     Public Function Created(output As String) As String()
@@ -82,6 +97,22 @@ Public Module OOCSession
         Return res
     End Function
 
+    ''' <summary>Handles of the model-space entities on the layer.</summary>
+    Public Function OnLayer(layer As String) As String()
+        Return ModelSpace(Of Autodesk.AutoCAD.DatabaseServices.Entity)().Where(Function(e) e.Layer = layer).Select(Function(e) e.Handle.ToString()).ToArray()
+    End Function
+
+    ''' <summary>The node of the OOC object with the ID among the tree nodes and all their children; Nothing if there is none.</summary>
+    Public Function ObjectTreeNode(nodes As TreeNodeCollection, id As Integer) As TreeNode
+        For Each n As TreeNode In nodes
+            Dim o = TryCast(n.Tag, TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+            If o IsNot Nothing AndAlso o.ID = id Then Return n
+            Dim r = ObjectTreeNode(n.Nodes, id)
+            If r IsNot Nothing Then Return r
+        Next
+        Return Nothing
+    End Function
+
     ''' <summary>The user clicks the palette tab that holds the control (another job may have left another tab in front).</summary>
     Public Sub ShowTab(c As Control)
         Do Until c Is Nothing OrElse TypeOf c Is TabPage
@@ -94,6 +125,15 @@ Public Module OOCSession
     Public Function NewDrawing() As Autodesk.AutoCAD.ApplicationServices.Document
         Run("NEW")
         Return Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+    End Function
+
+    ''' <summary>Saves the current drawing as fileName in the apps folder (an earlier file replaced) and starts a new drawing; returns the saved file's path.</summary>
+    Public Function SaveAndStartNew(fileName As String) As String
+        Dim saved = Path.Combine(AppsPath, fileName)
+        If File.Exists(saved) Then File.Delete(saved)
+        Run("SAVEAS", saved)
+        NewDrawing()
+        Return saved
     End Function
 
     ''' <summary>

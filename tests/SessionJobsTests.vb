@@ -161,13 +161,7 @@ Public Class SessionJobsTests
     ''' <summary>The steps Initialize runs after the licence check (as OOCSession.Start does), to bring the session back.</summary>
     Private Shared Sub InitializeAgain()
         Assert.True(TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcConnect())
-        OOC_UiMain.OOCInitialize.InitializeValues_SupportPath(OOCSession.AppsPath)
-        OOC_UiMain.OOCInitialize.InitializeValues_getConfigNameFromProfile()
-        OOC_UiMain.OOCInitialize.InitializeValues_UserInterface()
-        OOC_UiMain.OOCInitialize.InitializeValues_ConfigData(False)
-        OOC_UiMain.OOCInitialize.InitializeValues_KernelConn()
-        OOC_UiMain.OOCCommands.OOCLoad()
-        Application.DoEvents()
+        OOCSession.InitializeValues()
     End Sub
 
     Private Shared Function Palette() As Autodesk.AutoCAD.Windows.PaletteSet

@@ -50,6 +50,21 @@ Namespace OOCConfig
 
 #Region "Base"
         ''' <summary>
+        ''' Sets a field of a configuration item from a property setter; a new value marks the item changed.
+        ''' </summary>
+        Private Shared Sub setTracked(Of T)(ByRef Field As T, Value As T, ByRef Changed As Boolean)
+            If Not EqualityComparer(Of T).Default.Equals(Value, Field) Then Changed = True
+            Field = Value
+        End Sub
+        ''' <summary>
+        ''' As setTracked for text fields: Nothing is stored as "".
+        ''' </summary>
+        Private Shared Sub setTracked(ByRef Field As String, Value As String, ByRef Changed As Boolean)
+            If Value Is Nothing Then Value = ""
+            If Value <> Field Then Changed = True
+            Field = Value
+        End Sub
+        ''' <summary>
         ''' ID, name and description of every configuration item. Setting Name or Description
         ''' marks the item as changed, so SaveAll writes it.
         ''' </summary>
@@ -69,9 +84,7 @@ Namespace OOCConfig
                     Return pName
                 End Get
                 Set(value As String)
-                    If value Is Nothing Then value = ""
-                    If value <> pName Then pChanged = True
-                    pName = value
+                    setTracked(pName, value, pChanged)
                 End Set
             End Property
             Public Property Description As String
@@ -79,9 +92,7 @@ Namespace OOCConfig
                     Return pDescription
                 End Get
                 Set(value As String)
-                    If value Is Nothing Then value = ""
-                    If value <> pDescription Then pChanged = True
-                    pDescription = value
+                    setTracked(pDescription, value, pChanged)
                 End Set
             End Property
         End Class
@@ -150,8 +161,7 @@ Namespace OOCConfig
                     Return pDefThemeTypeVID
                 End Get
                 Set(value As Integer)
-                    If value <> pDefThemeTypeVID Then pChanged = True
-                    pDefThemeTypeVID = value
+                    setTracked(pDefThemeTypeVID, value, pChanged)
                 End Set
             End Property
             ''' <summary>
@@ -162,8 +172,7 @@ Namespace OOCConfig
                     Return pDefaultObjectVID
                 End Get
                 Set(value As Integer)
-                    If value <> pDefaultObjectVID Then pChanged = True
-                    pDefaultObjectVID = value
+                    setTracked(pDefaultObjectVID, value, pChanged)
                 End Set
             End Property
             ''' <summary>
@@ -197,9 +206,7 @@ Namespace OOCConfig
                     Return pOOCLayerName
                 End Get
                 Set(value As String)
-                    If value Is Nothing Then value = ""
-                    If value <> pOOCLayerName Then pChanged = True
-                    pOOCLayerName = value
+                    setTracked(pOOCLayerName, value, pChanged)
                 End Set
             End Property
         End Class
@@ -289,8 +296,7 @@ Namespace OOCConfig
                     Return pHoldsSubObjectsSameTheme
                 End Get
                 Set(value As Boolean)
-                    If value <> pHoldsSubObjectsSameTheme Then pChanged = True
-                    pHoldsSubObjectsSameTheme = value
+                    setTracked(pHoldsSubObjectsSameTheme, value, pChanged)
                 End Set
             End Property
             Public Property HoldsSubObjectsOtherThemes As Boolean
@@ -298,8 +304,7 @@ Namespace OOCConfig
                     Return pHoldsSubObjectsOtherThemes
                 End Get
                 Set(value As Boolean)
-                    If value <> pHoldsSubObjectsOtherThemes Then pChanged = True
-                    pHoldsSubObjectsOtherThemes = value
+                    setTracked(pHoldsSubObjectsOtherThemes, value, pChanged)
                 End Set
             End Property
             ''' <summary>
@@ -545,8 +550,7 @@ Namespace OOCConfig
                     Return pDispScaleVID
                 End Get
                 Set(value As Integer)
-                    If value <> pDispScaleVID Then pChanged = True
-                    pDispScaleVID = value
+                    setTracked(pDispScaleVID, value, pChanged)
                 End Set
             End Property
             <Browsable(False)>
@@ -561,8 +565,7 @@ Namespace OOCConfig
                     Return pIsForExchange
                 End Get
                 Set(value As Boolean)
-                    If value <> pIsForExchange Then pChanged = True
-                    pIsForExchange = value
+                    setTracked(pIsForExchange, value, pChanged)
                 End Set
             End Property
             ''' <summary>
@@ -648,8 +651,7 @@ Namespace OOCConfig
                     Return pDispReprVID
                 End Get
                 Set(value As Integer)
-                    If value <> pDispReprVID Then pChanged = True
-                    pDispReprVID = value
+                    setTracked(pDispReprVID, value, pChanged)
                 End Set
             End Property
             <Browsable(False)>
@@ -698,9 +700,7 @@ Namespace OOCConfig
                     Return pDescription
                 End Get
                 Set(value As String)
-                    If value Is Nothing Then value = ""
-                    If value <> pDescription Then pChanged = True
-                    pDescription = value
+                    setTracked(pDescription, value, pChanged)
                 End Set
             End Property
             ''' <summary>
@@ -711,8 +711,7 @@ Namespace OOCConfig
                     Return pIsNeighbourDepending
                 End Get
                 Set(value As Boolean)
-                    If value <> pIsNeighbourDepending Then pChanged = True
-                    pIsNeighbourDepending = value
+                    setTracked(pIsNeighbourDepending, value, pChanged)
                 End Set
             End Property
             ''' <summary>
@@ -723,9 +722,7 @@ Namespace OOCConfig
                     Return pGridTxt
                 End Get
                 Set(value As String)
-                    If value Is Nothing Then value = ""
-                    If value <> pGridTxt Then pChanged = True
-                    pGridTxt = value
+                    setTracked(pGridTxt, value, pChanged)
                 End Set
             End Property
             ''' <summary>
@@ -736,8 +733,7 @@ Namespace OOCConfig
                     Return pIsErased
                 End Get
                 Set(value As Boolean)
-                    If value <> pIsErased Then pChanged = True
-                    pIsErased = value
+                    setTracked(pIsErased, value, pChanged)
                 End Set
             End Property
 

@@ -74,12 +74,7 @@ Namespace OOCConfig
         Private Function getBool(Name As String, DefaultValue As Boolean) As Boolean
             Dim tVal As String = getStr(Name, Nothing)
             If tVal Is Nothing OrElse tVal.Trim.Length = 0 Then Return DefaultValue
-            Select Case tVal.Trim.ToUpperInvariant
-                Case "1", "-1", "TRUE", "JA", "YES", "WAHR"
-                    Return True
-                Case Else
-                    Return False
-            End Select
+            Return isTrueText(tVal)
         End Function
         ''' <summary>
         ''' Enum values may be stored by name or by number.
@@ -121,12 +116,7 @@ Namespace OOCConfig
         <Browsable(False)>
         Public ReadOnly Property OOCObjIDsNeighboursNoDispRep_AsHashtable As Hashtable
             Get
-                If pNeighbours Is Nothing Then
-                    pNeighbours = New Hashtable
-                    For Each tPart As String In OOCObjIDsNeighboursNoDispRep.Split(";"c)
-                        If tPart.Trim.Length > 0 AndAlso Not pNeighbours.ContainsKey(tPart.Trim) Then pNeighbours.Add(tPart.Trim, tPart.Trim)
-                    Next
-                End If
+                If pNeighbours Is Nothing Then pNeighbours = entryTable(OOCObjIDsNeighboursNoDispRep, "")
                 Return pNeighbours
             End Get
         End Property
@@ -137,15 +127,21 @@ Namespace OOCConfig
         <Browsable(False)>
         Public ReadOnly Property OOCObjIDsNeighboursNoDispRep_AsHashtable2 As Hashtable
             Get
-                If pNeighbours2 Is Nothing Then
-                    pNeighbours2 = New Hashtable
-                    For Each tPart As String In OOCObjIDsNeighboursNoDispRep2.Split(";"c)
-                        If tPart.Trim.Length > 0 AndAlso tPart.Contains("@") AndAlso Not pNeighbours2.ContainsKey(tPart.Trim) Then pNeighbours2.Add(tPart.Trim, tPart.Trim)
-                    Next
-                End If
+                If pNeighbours2 Is Nothing Then pNeighbours2 = entryTable(OOCObjIDsNeighboursNoDispRep2, "@")
                 Return pNeighbours2
             End Get
         End Property
+
+        ''' <summary>
+        ''' The ";"-separated entries of Text that contain Mark, trimmed and each once, keyed by themselves.
+        ''' </summary>
+        Private Shared Function entryTable(Text As String, Mark As String) As Hashtable
+            Dim RetTable As New Hashtable
+            For Each tPart As String In Text.Split(";"c)
+                If tPart.Trim.Length > 0 AndAlso tPart.Contains(Mark) AndAlso Not RetTable.ContainsKey(tPart.Trim) Then RetTable.Add(tPart.Trim, tPart.Trim)
+            Next
+            Return RetTable
+        End Function
 
         Public Overrides Function ToString() As String
             Return pVals.Count.ToString & " Eigenschaften gesetzt"

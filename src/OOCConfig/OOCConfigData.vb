@@ -116,7 +116,13 @@ Namespace OOCConfig
             If Not Row.Table.Columns.Contains(Column) OrElse Row.IsNull(Column) Then Return False
             Dim tVal As Object = Row(Column)
             If TypeOf tVal Is Boolean Then Return CBool(tVal)
-            Select Case Convert.ToString(tVal, Globalization.CultureInfo.InvariantCulture).Trim.ToUpperInvariant
+            Return isTrueText(Convert.ToString(tVal, Globalization.CultureInfo.InvariantCulture))
+        End Function
+        ''' <summary>
+        ''' True for the texts the configuration stores for yes: 1, -1, TRUE, JA, YES, WAHR (any case, blanks around).
+        ''' </summary>
+        Private Shared Function isTrueText(Text As String) As Boolean
+            Select Case Text.Trim.ToUpperInvariant
                 Case "1", "-1", "TRUE", "JA", "YES", "WAHR"
                     Return True
                 Case Else

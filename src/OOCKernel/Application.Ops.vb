@@ -148,15 +148,21 @@ Namespace OOCKernel
             Return tCount
         End Function
 
-        ''' <summary>Cuts every polygon of the theme by the closed outlines of PolyArr (inside and outside parts).</summary>
-        Public Function SplitPolys(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal PolyArr As TORTERIOArray, Optional ByVal ExternalIDs As TORTERIOArray = Nothing, Optional ByVal DeleteOutside As Boolean = False) As Integer
-            Dim tTheme As cOOCTheme = ThemeOrMsg(ThemeID)
-            If tTheme Is Nothing OrElse PolyArr Is Nothing Then Return 0
+        ''' <summary>The outlines of the closed polygons in PolyArr (vertex arrays that make no polygon are left out).</summary>
+        Private Shared Function CutterOutlines(ByVal PolyArr As TORTERIOArray) As List(Of Geometry)
             Dim tCutters As New List(Of Geometry)
             For Each tVerts As Object In PolyArr
                 Dim g As Geometry = KernelGeom.ToPolygon(TryCast(tVerts, TORTERIOArray))
                 If g IsNot Nothing Then tCutters.Add(g.Boundary)
             Next
+            Return tCutters
+        End Function
+
+        ''' <summary>Cuts every polygon of the theme by the closed outlines of PolyArr (inside and outside parts).</summary>
+        Public Function SplitPolys(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal PolyArr As TORTERIOArray, Optional ByVal ExternalIDs As TORTERIOArray = Nothing, Optional ByVal DeleteOutside As Boolean = False) As Integer
+            Dim tTheme As cOOCTheme = ThemeOrMsg(ThemeID)
+            If tTheme Is Nothing OrElse PolyArr Is Nothing Then Return 0
+            Dim tCutters As List(Of Geometry) = CutterOutlines(PolyArr)
             Dim tDrawList As New TORTERIOArray
             Dim tCount As Integer = 0
             For Each tObj As OOCGeomBase In tTheme.GeomObjects.ToArray
@@ -196,11 +202,7 @@ Namespace OOCKernel
         Public Function SplitArcs(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal PolyArr As TORTERIOArray) As Integer
             Dim tTheme As cOOCTheme = ThemeOrMsg(ThemeID)
             If tTheme Is Nothing OrElse PolyArr Is Nothing Then Return 0
-            Dim tCutters As New List(Of Geometry)
-            For Each tVerts As Object In PolyArr
-                Dim g As Geometry = KernelGeom.ToPolygon(TryCast(tVerts, TORTERIOArray))
-                If g IsNot Nothing Then tCutters.Add(g.Boundary)
-            Next
+            Dim tCutters As List(Of Geometry) = CutterOutlines(PolyArr)
             Dim gCut As Geometry = KernelGeom.UnionAll(tCutters)
             If gCut Is Nothing Then Return 0
             Dim tDrawList As New TORTERIOArray

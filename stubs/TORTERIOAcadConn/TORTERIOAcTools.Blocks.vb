@@ -109,6 +109,20 @@ Namespace TORTERIO.TORTERIOAcadConn
             End Using
         End Function
 
+        ''' <summary>Widens ext by the extents of the entity (the first entity found sets ext and have); an entity without extents is passed over.</summary>
+        Private Sub addEntityExtents(ByRef ext As Extents3d, ByRef have As Boolean, ByVal ent As Entity)
+            Try
+                Dim e As Extents3d = ent.GeometricExtents
+                If have Then
+                    ext.AddExtents(e)
+                Else
+                    ext = e
+                    have = True
+                End If
+            Catch ex As System.Exception
+            End Try
+        End Sub
+
         Public Function BlockDefExtents(ByRef TrAct As Transaction, ByVal BlockDefID As ObjectId, ByVal IncludeAttDefs As Boolean) As Point3d()
             Dim btr As BlockTableRecord = CType(TrAct.GetObject(BlockDefID, OpenMode.ForRead), BlockTableRecord)
             Dim have As Boolean = False
@@ -118,16 +132,7 @@ Namespace TORTERIO.TORTERIOAcadConn
                 Dim ent As Entity = TryCast(TrAct.GetObject(id, OpenMode.ForRead), Entity)
                 If ent Is Nothing Then Continue For
                 If TypeOf ent Is AttributeDefinition AndAlso Not IncludeAttDefs Then Continue For
-                Try
-                    Dim e As Extents3d = ent.GeometricExtents
-                    If have Then
-                        ext.AddExtents(e)
-                    Else
-                        ext = e
-                        have = True
-                    End If
-                Catch ex As System.Exception
-                End Try
+                addEntityExtents(ext, have, ent)
             Next
             If Not have Then Return New Point3d() {Point3d.Origin, Point3d.Origin}
             Return New Point3d() {ext.MinPoint, ext.MaxPoint}

@@ -310,16 +310,7 @@ Namespace TORTERIO.TORTERIOAcadConn
                         If id.IsErased Then Continue For
                         Dim ent As Entity = TryCast(tr.GetObject(id, OpenMode.ForRead), Entity)
                         If ent Is Nothing Then Continue For
-                        Try
-                            Dim e As Extents3d = ent.GeometricExtents
-                            If have Then
-                                ext.AddExtents(e)
-                            Else
-                                ext = e
-                                have = True
-                            End If
-                        Catch ex As System.Exception
-                        End Try
+                        addEntityExtents(ext, have, ent)
                     Next
                 End Using
             End If

@@ -22,11 +22,7 @@ Namespace TORTERIO.TORTERIOAcadConn
                                  Optional ByVal SnapMode As Integer = -1,
                                  Optional ByVal AllowNone As Boolean = False) As Boolean
             PointOK = False
-            Dim oldSnap As Object = Nothing
-            If SnapMode >= 0 Then
-                oldSnap = AcApp.GetSystemVariable("OSMODE")
-                AcApp.SetSystemVariable("OSMODE", SnapMode)
-            End If
+            Dim oldSnap As Object = setSnapMode(SnapMode)
             Try
                 Dim ppo As New PromptPointOptions(vbLf & PromptText)
                 ppo.AllowNone = True
@@ -38,10 +34,22 @@ Namespace TORTERIO.TORTERIOAcadConn
                     PointOK = True
                 End If
             Finally
-                If oldSnap IsNot Nothing Then AcApp.SetSystemVariable("OSMODE", oldSnap)
+                restoreSnapMode(oldSnap)
             End Try
             Return PointOK
         End Function
+
+        ''' <summary>Sets OSMODE to SnapMode for a prompt (SnapMode &lt; 0 keeps it); returns the value restoreSnapMode gives back (Nothing: unchanged).</summary>
+        Private Function setSnapMode(ByVal SnapMode As Integer) As Object
+            If SnapMode < 0 Then Return Nothing
+            Dim oldSnap As Object = AcApp.GetSystemVariable("OSMODE")
+            AcApp.SetSystemVariable("OSMODE", SnapMode)
+            Return oldSnap
+        End Function
+
+        Private Sub restoreSnapMode(ByVal oldSnap As Object)
+            If oldSnap IsNot Nothing Then AcApp.SetSystemVariable("OSMODE", oldSnap)
+        End Sub
 
         ''' <summary>UCS point of the document's editor in world coordinates.</summary>
         Public Function getWcsPoint(ByRef AcadDoc As Document, ByVal UcsPoint As Point3d) As Point3d
@@ -65,11 +73,7 @@ Namespace TORTERIO.TORTERIOAcadConn
 
         ''' <summary>Asks for a rotation angle (radians) from the base point; 0 when cancelled.</summary>
         Public Function getRotAngle(ByRef Ed As Editor, ByVal PromptText As String, ByVal BasePoint As Point3d, ByVal UseBasePoint As Boolean, ByVal SnapMode As Integer) As Double
-            Dim oldSnap As Object = Nothing
-            If SnapMode >= 0 Then
-                oldSnap = AcApp.GetSystemVariable("OSMODE")
-                AcApp.SetSystemVariable("OSMODE", SnapMode)
-            End If
+            Dim oldSnap As Object = setSnapMode(SnapMode)
             Try
                 Dim pao As New PromptAngleOptions(vbLf & PromptText)
                 pao.BasePoint = BasePoint
@@ -78,7 +82,7 @@ Namespace TORTERIO.TORTERIOAcadConn
                 If res.Status = PromptStatus.OK Then Return res.Value
                 Return 0
             Finally
-                If oldSnap IsNot Nothing Then AcApp.SetSystemVariable("OSMODE", oldSnap)
+                restoreSnapMode(oldSnap)
             End Try
         End Function
 

@@ -183,6 +183,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         ''' <summary>Area of loops with holes: loops inside an odd number of other loops are holes.</summary>
+        ''' <summary>Throws InvalidInput for an empty loop or one without area.</summary>
+        Friend Sub CheckLoops(loops As List(Of LoopRec))
+            For Each l In loops
+                If l.Segs.Count = 0 OrElse Math.Abs(SignedArea(l.Segs)) < SegTools.Eps Then Throw AcErr("InvalidInput")
+            Next
+        End Sub
         Friend Function NetArea(loops As List(Of LoopRec)) As Double
             Dim a = 0.0
             For Each l In loops
@@ -353,9 +359,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         ''' <summary>Checks that every loop is closed and not degenerate.</summary>
         Public Sub EvaluateHatch(underEstimateNumLines As Boolean)
-            For Each l In _loops
-                If l.Segs.Count = 0 OrElse Math.Abs(LoopTools.SignedArea(l.Segs)) < SegTools.Eps Then Throw AcErr("InvalidInput")
-            Next
+            LoopTools.CheckLoops(_loops)
             _evaluated = True
         End Sub
         Public ReadOnly Property Area As Double
@@ -505,9 +509,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _loops.Add(New LoopRec With {.LoopType = HatchLoopTypes.Polyline, .Segs = s})
         End Sub
         Public Sub EvaluateHatch(underEstimateNumLines As Boolean)
-            For Each l In _loops
-                If l.Segs.Count = 0 OrElse Math.Abs(LoopTools.SignedArea(l.Segs)) < SegTools.Eps Then Throw AcErr("InvalidInput")
-            Next
+            LoopTools.CheckLoops(_loops)
         End Sub
         Public ReadOnly Property Area As Double
             Get
@@ -565,20 +567,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub New()
         End Sub
         Public Function AppendVertex(vertexToAppend As PolyFaceMeshVertex) As ObjectId
-            If Database Is Nothing Then Throw AcErr("NotInDatabase")
-            WillChange()
-            Dim id = Database.AddObject(vertexToAppend, ObjectId, False)
-            _verts.Add(id)
-            Database.FireAppended(vertexToAppend)
-            Return id
+            Return AppendOwned(vertexToAppend, _verts)
         End Function
         Public Function AppendFaceRecord(faceRecord As FaceRecord) As ObjectId
-            If Database Is Nothing Then Throw AcErr("NotInDatabase")
-            WillChange()
-            Dim id = Database.AddObject(faceRecord, ObjectId, False)
-            _faces.Add(id)
-            Database.FireAppended(faceRecord)
-            Return id
+            Return AppendOwned(faceRecord, _faces)
         End Function
         Private Function Points() As List(Of Point3d)
             Return _verts.Where(Function(i) i.IsValid AndAlso Not i.IsErased).Select(Function(i) CType(i.Target, PolyFaceMeshVertex).Position).ToList

@@ -155,6 +155,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If _db IsNot Nothing Then _db.TransactionManager.TopTransaction?.NoteModified(Me)
         End Sub
 
+        ''' <summary>Adds obj to this object's database as owned by this object, lists its id in ids, then fires ObjectAppended.</summary>
+        Friend Function AppendOwned(obj As DBObject, ids As List(Of ObjectId)) As ObjectId
+            If _db Is Nothing Then Throw AcErr("NotInDatabase")
+            WillChange()
+            Dim id = _db.AddObject(obj, ObjectId, False)
+            ids.Add(id)
+            _db.FireAppended(obj)
+            Return id
+        End Function
+
         Public ReadOnly Property Database As Database
             Get
                 Return _db

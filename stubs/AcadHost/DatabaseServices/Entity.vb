@@ -203,6 +203,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return SegTools.Extents(Outline())
             End Get
         End Property
+        ''' <summary>The geometric extents; False for an entity that has none.</summary>
+        Friend Function TryGetExtents(ByRef ext As Extents3d) As Boolean
+            Try
+                ext = GeometricExtents
+                Return True
+            Catch
+                Return False
+            End Try
+        End Function
 
         Public Overridable Sub TransformBy(transform As Matrix3d)
             Throw AcErr("NotApplicable")

@@ -39,11 +39,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return AddRecord(value)
         End Function
         Friend Function AddRecord(value As SymbolTableRecord) As ObjectId
-            WillChange()
-            Dim id = Database.AddObject(value, ObjectId, False)
-            _records.Add(id)
-            Database.FireAppended(value)
-            Return id
+            Return AppendOwned(value, _records)
         End Function
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
             Return Live().ToList.GetEnumerator
@@ -220,12 +216,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Function AppendEntity(entity As Entity) As ObjectId
-            If Database Is Nothing Then Throw AcErr("NotInDatabase")
-            WillChange()
-            Dim id = Database.AddObject(entity, ObjectId, False)
-            _ents.Add(id)
-            Database.FireAppended(entity)
-            Return id
+            Return AppendOwned(entity, _ents)
         End Function
 
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator

@@ -166,30 +166,11 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
 
         Public Function GetDouble(options As PromptDoubleOptions) As PromptDoubleResult
-            Dim msg As String = options.FullMessage(If(options.UseDefaultValue, options.DefaultValue.ToString(Inv), Nothing))
-            Do
-                Dim a As String = Ask(msg)
-                If a Is Nothing Then Return New PromptDoubleResult(PromptStatus.Cancel, "", 0)
-                Dim v As Double
-                If a.Trim().Length = 0 Then
-                    If options.UseDefaultValue Then Return New PromptDoubleResult(PromptStatus.OK, "", options.DefaultValue)
-                    If options.AllowNone Then Return New PromptDoubleResult(PromptStatus.None, "", 0)
-                    WriteMessage("Requires numeric value." & vbLf)
-                ElseIf TryParseDouble(a, v) Then
-                    If Not options.AllowZero AndAlso v = 0 Then
-                        WriteMessage("Value must be nonzero." & vbLf)
-                    ElseIf Not options.AllowNegative AndAlso v < 0 Then
-                        WriteMessage("Value must be positive." & vbLf)
-                    Else
-                        Return New PromptDoubleResult(PromptStatus.OK, "", v)
-                    End If
-                Else
-                    Dim kw As String = options.Keywords.Match(a)
-                    If kw IsNot Nothing Then Return New PromptDoubleResult(PromptStatus.Keyword, kw, 0)
-                    If options.AllowArbitraryInput Then Return New PromptDoubleResult(PromptStatus.Keyword, a.Trim(), 0)
-                    WriteMessage("Requires numeric value." & vbLf)
-                End If
-            Loop
+            Return AskNumber(options, options.DefaultValue, options.DefaultValue.ToString(Inv), "Requires numeric value.",
+                             Function(a)
+                                 Dim v As Double
+                                 Return If(TryParseDouble(a, v), New PromptDoubleResult(PromptStatus.OK, "", v), Nothing)
+                             End Function)
         End Function
 
         Public Function GetInteger(message As String) As PromptIntegerResult
@@ -197,30 +178,12 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
 
         Public Function GetInteger(options As PromptIntegerOptions) As PromptIntegerResult
-            Dim msg As String = options.FullMessage(If(options.UseDefaultValue, options.DefaultValue.ToString(Inv), Nothing))
-            Do
-                Dim a As String = Ask(msg)
-                If a Is Nothing Then Return New PromptIntegerResult(PromptStatus.Cancel, "", 0)
-                Dim v As Integer
-                If a.Trim().Length = 0 Then
-                    If options.UseDefaultValue Then Return New PromptIntegerResult(PromptStatus.OK, "", options.DefaultValue)
-                    If options.AllowNone Then Return New PromptIntegerResult(PromptStatus.None, "", 0)
-                    WriteMessage("Requires an integer value." & vbLf)
-                ElseIf Integer.TryParse(a.Trim(), NumberStyles.Integer, Inv, v) Then
-                    If Not options.AllowZero AndAlso v = 0 Then
-                        WriteMessage("Value must be nonzero." & vbLf)
-                    ElseIf Not options.AllowNegative AndAlso v < 0 Then
-                        WriteMessage("Value must be positive." & vbLf)
-                    Else
-                        Return New PromptIntegerResult(PromptStatus.OK, "", v)
-                    End If
-                Else
-                    Dim kw As String = options.Keywords.Match(a)
-                    If kw IsNot Nothing Then Return New PromptIntegerResult(PromptStatus.Keyword, kw, 0)
-                    If options.AllowArbitraryInput Then Return New PromptIntegerResult(PromptStatus.Keyword, a.Trim(), 0)
-                    WriteMessage("Requires an integer value." & vbLf)
-                End If
-            Loop
+            Dim r As PromptDoubleResult = AskNumber(options, options.DefaultValue, options.DefaultValue.ToString(Inv), "Requires an integer value.",
+                                                    Function(a)
+                                                        Dim v As Integer
+                                                        Return If(Integer.TryParse(a.Trim(), NumberStyles.Integer, Inv, v), New PromptDoubleResult(PromptStatus.OK, "", v), Nothing)
+                                                    End Function)
+            Return New PromptIntegerResult(r.Status, r.StringResult, CInt(r.Value))
         End Function
 
         Public Function GetDistance(message As String) As PromptDoubleResult
@@ -229,39 +192,54 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         ''' <summary>A number, or a point: its distance from the base point (or from a second point asked for).</summary>
         Public Function GetDistance(options As PromptDistanceOptions) As PromptDoubleResult
-            Dim msg As String = options.FullMessage(If(options.UseDefaultValue, options.DefaultValue.ToString(Inv), Nothing))
+            Return AskNumber(options, options.DefaultValue, options.DefaultValue.ToString(Inv), "Requires numeric distance or two points.",
+                             Function(a) ReadDistance(a, options))
+        End Function
+
+        ''' <summary>A typed distance: a number, or a point measured from the base point (or from a second point asked for);
+        ''' Nothing when the text is neither, a non-OK result when the second point is not given.</summary>
+        Private Function ReadDistance(a As String, options As PromptDistanceOptions) As PromptDoubleResult
+            Dim v As Double
+            Dim p As Point3d
+            If TryParseDouble(a, v) Then Return New PromptDoubleResult(PromptStatus.OK, "", v)
+            If Not TryParsePoint(a, p) Then Return Nothing
+            Dim b As Point3d = options.BasePoint
+            If Not options.UseBasePoint Then
+                SetLastPoint(p)
+                Dim second As PromptPointResult = GetPoint(New PromptPointOptions("Specify second point: "))
+                If second.Status <> PromptStatus.OK Then Return New PromptDoubleResult(second.Status, "", 0)
+                b = p : p = second.Value
+            End If
+            Return New PromptDoubleResult(PromptStatus.OK, "", p.DistanceTo(b))
+        End Function
+
+        ''' <summary>The asking loop shared by GetDouble, GetInteger and GetDistance: an empty answer gives the default (or none),
+        ''' read turns the text into a value (Nothing: not a number; a non-OK result is handed back as it is), the value must keep
+        ''' the options' zero/negative limits; other text may be a keyword or, if allowed, arbitrary input. Asks again otherwise.</summary>
+        Private Function AskNumber(options As PromptNumericalOptions, defaultValue As Double, defaultText As String, notNumber As String,
+                                   read As Func(Of String, PromptDoubleResult)) As PromptDoubleResult
+            Dim msg As String = options.FullMessage(If(options.UseDefaultValue, defaultText, Nothing))
             Do
                 Dim a As String = Ask(msg)
                 If a Is Nothing Then Return New PromptDoubleResult(PromptStatus.Cancel, "", 0)
-                Dim v As Double
-                Dim p As Point3d
                 If a.Trim().Length = 0 Then
-                    If options.UseDefaultValue Then Return New PromptDoubleResult(PromptStatus.OK, "", options.DefaultValue)
+                    If options.UseDefaultValue Then Return New PromptDoubleResult(PromptStatus.OK, "", defaultValue)
                     If options.AllowNone Then Return New PromptDoubleResult(PromptStatus.None, "", 0)
-                    WriteMessage("Requires numeric distance or two points." & vbLf)
-                    Continue Do
-                ElseIf TryParseDouble(a, v) Then
-                ElseIf TryParsePoint(a, p) Then
-                    Dim b As Point3d = options.BasePoint
-                    If Not options.UseBasePoint Then
-                        SetLastPoint(p)
-                        Dim second As PromptPointResult = GetPoint(New PromptPointOptions("Specify second point: "))
-                        If second.Status <> PromptStatus.OK Then Return New PromptDoubleResult(second.Status, "", 0)
-                        b = p : p = second.Value
-                    End If
-                    v = p.DistanceTo(b)
-                Else
-                    Dim kw As String = options.Keywords.Match(a)
-                    If kw IsNot Nothing Then Return New PromptDoubleResult(PromptStatus.Keyword, kw, 0)
-                    WriteMessage("Requires numeric distance or two points." & vbLf)
+                    WriteMessage(notNumber & vbLf)
                     Continue Do
                 End If
-                If Not options.AllowZero AndAlso v = 0 Then
+                Dim r As PromptDoubleResult = read(a)
+                If r Is Nothing Then
+                    Dim kw As String = options.Keywords.Match(a)
+                    If kw IsNot Nothing Then Return New PromptDoubleResult(PromptStatus.Keyword, kw, 0)
+                    If options.AllowArbitraryInput Then Return New PromptDoubleResult(PromptStatus.Keyword, a.Trim(), 0)
+                    WriteMessage(notNumber & vbLf)
+                ElseIf r.Status = PromptStatus.OK AndAlso Not options.AllowZero AndAlso r.Value = 0 Then
                     WriteMessage("Value must be nonzero." & vbLf)
-                ElseIf Not options.AllowNegative AndAlso v < 0 Then
+                ElseIf r.Status = PromptStatus.OK AndAlso Not options.AllowNegative AndAlso r.Value < 0 Then
                     WriteMessage("Value must be positive." & vbLf)
                 Else
-                    Return New PromptDoubleResult(PromptStatus.OK, "", v)
+                    Return r
                 End If
             Loop
         End Function

@@ -234,11 +234,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         ''' <summary>mode 1: entity lies inside the polygon; mode 2: inside or crossing its boundary.</summary>
         Private Function InRegion(ent As Entity, poly() As Point2d, mode As Integer) As Boolean
             Dim ext As Extents3d
-            Try
-                ext = ent.GeometricExtents
-            Catch
-                Return False
-            End Try
+            If Not ent.TryGetExtents(ext) Then Return False
             Dim cs() As Point2d = Corners(ext)
             If cs.All(Function(p) Inside(poly, p.X, p.Y)) Then Return True
             If mode <> 2 Then Return False

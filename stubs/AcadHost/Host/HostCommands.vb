@@ -330,8 +330,7 @@ Namespace AcadHost
             Dim sb As New Text.StringBuilder()
             Dim count As Integer = 0
             Using tr As Transaction = db.TransactionManager.StartTransaction()
-                Dim bt = CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
-                Dim ms = CType(tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord)
+                Dim ms = CType(tr.GetObject(db.ModelSpaceId, OpenMode.ForRead), BlockTableRecord)
                 For Each id As ObjectId In ms
                     Dim e = TryCast(tr.GetObject(id, OpenMode.ForRead), Entity)
                     If e Is Nothing OrElse e.IsErased Then Continue For
@@ -390,12 +389,9 @@ Namespace AcadHost
                     Next
                     Return sb.ToString()
                 Case Else
-                    Try
-                        Dim ext = e.GeometricExtents
-                        Return "  extents=" & P(ext.MinPoint) & "-" & P(ext.MaxPoint) & vbLf
-                    Catch ex As System.Exception
-                        Return "  (no extents)" & vbLf
-                    End Try
+                    Dim ext As Extents3d
+                    If Not e.TryGetExtents(ext) Then Return "  (no extents)" & vbLf
+                    Return "  extents=" & P(ext.MinPoint) & "-" & P(ext.MaxPoint) & vbLf
             End Select
         End Function
 

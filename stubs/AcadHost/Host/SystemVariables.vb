@@ -206,17 +206,12 @@ Namespace AcadHost
             Dim minX = Double.MaxValue, minY = Double.MaxValue, minZ = Double.MaxValue
             Dim maxX = Double.MinValue, maxY = Double.MinValue, maxZ = Double.MinValue
             Using tr As Transaction = db.TransactionManager.StartTransaction()
-                Dim bt = CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
-                Dim ms = CType(tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord)
+                Dim ms = CType(tr.GetObject(db.ModelSpaceId, OpenMode.ForRead), BlockTableRecord)
                 For Each id As ObjectId In ms
                     Dim e = TryCast(tr.GetObject(id, OpenMode.ForRead), Entity)
                     If e Is Nothing OrElse e.IsErased Then Continue For
                     Dim ext As Extents3d
-                    Try
-                        ext = e.GeometricExtents
-                    Catch
-                        Continue For
-                    End Try
+                    If Not e.TryGetExtents(ext) Then Continue For
                     minX = Math.Min(minX, ext.MinPoint.X) : minY = Math.Min(minY, ext.MinPoint.Y) : minZ = Math.Min(minZ, ext.MinPoint.Z)
                     maxX = Math.Max(maxX, ext.MaxPoint.X) : maxY = Math.Max(maxY, ext.MaxPoint.Y) : maxZ = Math.Max(maxZ, ext.MaxPoint.Z)
                 Next

@@ -249,11 +249,7 @@ Namespace Autodesk.AutoCAD.Interop
                     Dim e = TryCast(tr.GetObject(id, OpenMode.ForRead), Entity)
                     If e Is Nothing OrElse e.IsErased Then Continue For
                     Dim ext As Extents3d
-                    Try
-                        ext = e.GeometricExtents
-                    Catch
-                        Continue For
-                    End Try
+                    If Not e.TryGetExtents(ext) Then Continue For
                     If cfg.PlotType = AcPlotType.acWindow AndAlso cfg.pWindow IsNot Nothing Then
                         Dim w = cfg.pWindow
                         If ext.MaxPoint.X < w(0) OrElse ext.MinPoint.X > w(2) OrElse ext.MaxPoint.Y < w(1) OrElse ext.MinPoint.Y > w(3) Then Continue For
