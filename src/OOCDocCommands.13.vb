@@ -300,7 +300,7 @@ Partial Public Class OOCDocCommands
             Dim hPoly As Polyline = TryCast(hTA.GetObject(cPolyID, OpenMode.ForRead, False), Polyline)
             If hPoly Is Nothing Then Exit Try
 
-            Dim DistRes As PromptDoubleResult = hACDoc.Editor.GetDistance("Pufferabstand <" & My.Settings.GeomBufferDist & ">: ")
+            Dim DistRes As PromptDoubleResult = hACDoc.Editor.GetDistance(New PromptDistanceOptions("Pufferabstand <" & My.Settings.GeomBufferDist & ">: ") With {.AllowNone = True})
             If DistRes.Status = PromptStatus.OK AndAlso DistRes.Value > 0 Then My.Settings.GeomBufferDist = DistRes.Value
             If DistRes.Status = PromptStatus.Cancel OrElse My.Settings.GeomBufferDist <= 0 Then Exit Try
 

@@ -190,6 +190,11 @@ Public Class MainPaletteToolsTests
         Assert.Equal(-5, ext.MinPoint.Y, 3)
         Assert.Equal(305, ext.MaxPoint.X, 3)
         Assert.Equal(105, ext.MaxPoint.Y, 3)
+        ' Enter takes the shown default: the distance given before
+        Assert.Contains("Pufferabstand <5>", Click(UI.CMD_GeomTemp_BufferCreate, line, ""))
+        Dim bufs = OnLayer("P_XX_XX_HELP")
+        Assert.Equal(2, bufs.Length)
+        Assert.Equal(buf.Area, ByHandle(Of Polyline)(bufs(1)).Area, 6)
     End Sub
 
     ''' <summary>An OOC line ("Mischwasserkanal") made from a new polyline; returns the handle of its GIS geometry.</summary>
