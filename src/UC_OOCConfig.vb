@@ -46,12 +46,13 @@ Public Class UC_OOCConfig
 
     ''' <summary>
     ''' True when themes, objects or attribute definitions were added, removed or renamed in
-    ''' this session, so the configuration and the kernels have to be read again.
+    ''' this session and are saved, so the configuration and the kernels have to be read again
+    ''' (a re-read over unsaved edits would drop them).
     ''' </summary>
     <Browsable(False)>
     Public ReadOnly Property ObjectStructureChanged As Boolean
         Get
-            Return pObjectStructureChanged
+            Return pObjectStructureChanged AndAlso Not pChangesNotSaved
         End Get
     End Property
 #End Region

@@ -271,10 +271,9 @@ Public Class ExchangeTests
             Dim bt = CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
             Dim ents = CType(tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord).Cast(Of ObjectId)().Select(Function(id) CType(tr.GetObject(id, OpenMode.ForRead), Entity)).ToList()
             Assert.Equal(3, ents.OfType(Of Polyline2d)().Where(Function(e) e.Layer.EndsWith("fdoB_Vergleich.shp__")).Count())
-            ' the colorized features got the colour of their style (the sample config sets no EntTrueColor, so W and GL share it)
+            ' the colorized features got the true colour of their style: W the configured colour 30, GL 3
             Dim flwi = ents.Where(Function(e) e.Layer = "FDOC_FLWI").ToList()
-            Assert.Equal(2, flwi.Count)
-            Assert.DoesNotContain(flwi, Function(e) e.Color.IsByLayer)
+            Assert.Equal({30S, 3S}, flwi.Select(Function(e) e.Color.ColorIndex).ToArray())
             tr.Commit()
         End Using
     End Sub
@@ -325,11 +324,13 @@ Public Class ExchangeTests
         Assert.Equal("Neu W", Att(At(100, 5, 5).Single(), "Z_TEXT"))
         Assert.Equal("Neu GL", Att(At(100, 25, 5).Single(), "Z_TEXT"))
 
-        ' J9: Z_INDEX identifies the objects; the file is chosen in the file dialog
+        ' J9: Z_INDEX identifies the objects; the file is chosen in the file dialog; it ends with a line break, and one object has no Z_INDEX
+        Assign(1001, PlineSquare(60, 0, 10))
         Dim f = Path.Combine(NewDir("attfile"), "att.txt")
-        File.WriteAllText(f, "Z_INDEX;Z_TEXT;Widmungsart" & vbCrLf & "7;Aus Datei 7;" & vbCrLf & "3;Aus Datei 3;Grünzug" & vbCrLf & "99;Niemand;")
+        File.WriteAllText(f, "Z_INDEX;Z_TEXT;Widmungsart" & vbCrLf & "7;Aus Datei 7;" & vbCrLf & "3;Aus Datei 3;Grünzug" & vbCrLf & "99;Niemand;" & vbCrLf)
         AnswerFileDialog(f)
         outp = OOCSession.Run("OOCAttFromFile", "100", "-1")
+        Assert.DoesNotContain("Exception", outp)
         Assert.Equal("Aus Datei 7", Att(At(100, 5, 5).Single(), "Z_TEXT"))
         Assert.Equal("Aus Datei 3", Att(At(100, 25, 5).Single(), "Z_TEXT"))
         Assert.Equal("Grünzug", Att(At(100, 25, 5).Single(), "Widmungsart"))

@@ -285,6 +285,10 @@ Public Class SessionJobsTests
         Assert.Equal(drawings, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
         Assert.Equal(2, KernelGeoms(Kcd(), 100).Count)
         Assert.True(OOC_UiMain.OOCMainUI.TREE_OOCObjectStructure.Nodes.Count > 0)
+        ' after OOCUnLoad it ends in its own message
+        OOCSession.Run("OOCUnLoad")
+        Assert.Contains("Fehler bei Einlesen der DatenbankConfig.", OOCSession.Run("OOCConfigReinit_doNotUse"))
+        InitializeAgain()
     End Sub
 #End Region
 

@@ -34,11 +34,11 @@ Public Class SettingsPlotTests
         Return tm
     End Function
 
-    ''' <summary>Answers the next message box with the button of the result and keeps its text.</summary>
+    ''' <summary>Answers the next message box with the button of the result (the last one: Mono marks No as Cancel too) and keeps its text.</summary>
     Private Shared Function AnswerMsgBox(result As DialogResult, Optional texts As List(Of String) = Nothing, Optional repeat As Boolean = False) As Timer
         Return AnswerForm("MessageBoxForm", Sub(f)
                                          texts?.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
-                                         Dim b = f.Controls.OfType(Of Button).FirstOrDefault(Function(x) x.DialogResult = result)
+                                         Dim b = f.Controls.OfType(Of Button).LastOrDefault(Function(x) x.DialogResult = result)
                                          If b IsNot Nothing Then b.PerformClick() Else f.DialogResult = result
                                      End Sub, repeat)
     End Function
@@ -235,11 +235,20 @@ Public Class SettingsPlotTests
         Assert.False(uc.ChangesNotSaved)
         Assert.Equal("Testthema J11", ConfigDbScalar("SELECT Name FROM OOCTheme WHERE ID = " & theme.ID))
 
-        ' G9: an unsaved edit, then closing: the question, Yes saves, and the changed structure is read again
+        ' G9: a renamed theme, closing answered with Abbrechen: the editor keeps the edit and the configuration
         Dim oldConfig = OOC_UiMain.OOCConfigData
+        GridEdit(uc.PG_Config, "Name", "Testthema G9")
+        AnswerMsgBox(DialogResult.Cancel)
+        f.Close()
+        Application.DoEvents()
+        Assert.True(f.Visible)
+        Assert.Same(oldConfig, OOC_UiMain.OOCConfigData)
+        Assert.Same(oldConfig, uc.ConfigData)
+        ' then an unsaved edit, closing: the question, Yes saves both, and the changed structure is read again
         GridEdit(uc.PG_Config, "Description", "vom Test")
         Assert.StartsWith("Änderungen nicht gesichert", CloseEditorSaving(f))
         Assert.Equal("vom Test", ConfigDbScalar("SELECT Description FROM OOCTheme WHERE ID = " & theme.ID))
+        Assert.Equal("Testthema G9", ConfigDbScalar("SELECT Name FROM OOCTheme WHERE ID = " & theme.ID))
         Assert.NotSame(oldConfig, OOC_UiMain.OOCConfigData)
         Assert.True(OOC_UiMain.OOCConfigData.OOCThemeColl.Contains(theme.ID.ToString))
 

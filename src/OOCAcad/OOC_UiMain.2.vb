@@ -111,7 +111,7 @@ Namespace OOCAcad
                 Try
                     OOCInitialize.InitializeValues_ConfigData(True)
                     pKernelConnApp.InitializeValues(True)
-                Catch ex As Exception
+                Catch ex As System.Exception
                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Einlesen der DatenbankConfig.)")
                 End Try
 
@@ -1109,9 +1109,10 @@ Namespace OOCAcad
 
                             ' Keys are the trimmed, upper-cased first column with the
                             ' "TORTERIOKey_" prefix. The first occurrence wins and later
-                            ' duplicates are only reported. An empty line is stored under the bare
-                            ' prefix, so a second empty line is reported as a duplicate.
+                            ' duplicates are only reported. Empty lines (as after a last line
+                            ' break) are skipped.
                             For Each myDataLine As String In pDataTexts
+                                If myDataLine.Trim.Length = 0 Then Continue For
                                 Dim pLineSplitted As String() = myDataLine.Split(";"c)
                                 Dim pAttCollSearch As New ArrayList
                                 Dim myKey As String = "TORTERIOKey_" & pLineSplitted(0).Trim.ToUpper
@@ -1222,7 +1223,7 @@ Namespace OOCAcad
                                         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("OOCThemeID ist ungültig (" & pThemeID.ToString & ")")
                                     End If
                                 End If
-                            Catch ex As Exception
+                            Catch ex As System.Exception
 
                                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unbekannter Fehler aufgetreten", ex)
                             Finally
