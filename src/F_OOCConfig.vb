@@ -89,8 +89,8 @@ Public Class F_OOCConfig
             End Select
         End If
         ' Reloading the configuration and kernel connection runs only when the object structure
-        ' changed.
-        If (Me.Visible Or pCloseFromAutoCAD_Quit) AndAlso UC_OOCConfig.ObjectStructureChanged Then
+        ' changed and the editor closes.
+        If Not e.Cancel AndAlso (Me.Visible Or pCloseFromAutoCAD_Quit) AndAlso UC_OOCConfig.ObjectStructureChanged Then
             Try
                 OOC_UiMain.OOCInitialize.InitializeValues_ConfigData(True)
                 OOC_UiMain.pKernelConnApp.InitializeValues(True)

@@ -46,13 +46,12 @@ Public Class UC_OOCConfig
 
     ''' <summary>
     ''' True when themes, objects or attribute definitions were added, removed or renamed in
-    ''' this session and are saved, so the configuration and the kernels have to be read again
-    ''' (a re-read over unsaved edits would drop them).
+    ''' this session, so the configuration and the kernels have to be read again.
     ''' </summary>
     <Browsable(False)>
     Public ReadOnly Property ObjectStructureChanged As Boolean
         Get
-            Return pObjectStructureChanged AndAlso Not pChangesNotSaved
+            Return pObjectStructureChanged
         End Get
     End Property
 #End Region
