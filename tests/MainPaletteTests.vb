@@ -254,6 +254,11 @@ Public Class MainPaletteTests
         Drop(1002, "Zuweisen OOC", "")
         Assert.Equal({2500.0, 2500.0, 2500.0, 2500.0}, Gis(1001))
         Assert.Equal(6, Gis(1002).Length)
+        ' It carries the attributes of Grünland only (none of Wohngebiet's), in its XData and in the kernel.
+        Dim gl = ModelSpace(Of Polyline)().Single(Function(e) HasApp(e, "ISHXOOC_GISGeom") AndAlso OOCObjectOf(e) = 1002 AndAlso e.GeometricExtents.MinPoint.Y > 199)
+        Assert.DoesNotContain(gl.XData.AsArray(), Function(t) TypeOf t.Value Is String AndAlso (CStr(t.Value).StartsWith("Bebauungsdichte:") OrElse CStr(t.Value).StartsWith("Kategorie:")))
+        Dim glAtts = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Cast(Of TORTERIO.OOC.OOCKernel.cOOCTheme).SelectMany(Function(th) th.GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)).Single(Function(g) Hex(g.ExternalID) = gl.Handle.ToString()).Attributes
+        Assert.True(glAtts.Contains("TORTERIOKey_Widmungsart") AndAlso Not glAtts.Contains("TORTERIOKey_Bebauungsdichte") AndAlso Not glAtts.Contains("TORTERIOKey_Kategorie"))
         ' Zuweisen OOC aus ConfigInfo: a text on layer BEZ gives the area around it object 1002 and the text as value.
         OOCSession.Run("LAYER", "BEZ")
         OOCSession.Run("TEXT", "75,125", "2", "Erholung")

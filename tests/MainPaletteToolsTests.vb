@@ -209,6 +209,11 @@ Public Class MainPaletteToolsTests
         Dim expected = {New Point2d(200, 0), New Point2d(250, 1), New Point2d(300, 0), New Point2d(300, 60), New Point2d(300, 100)}
         Assert.Equal(expected, Verts(ByHandle(Of Polyline)(OnLayer("X_KA_HALT_G").Single())))
         Assert.Equal(5, KernelObjects(800000001).Single().Vertizes.Count)
+        ' An area of 4 vertices gets exactly one more.
+        Assign(1001, Pline("0,200", "100,200", "100,250", "0,250", "C"))
+        Dim a = OnLayer("X_RA_FW_FLWI_G").Last()
+        Click(UI.CMD_GeomEdit_PLineVertexAdd, a, "50,199", "")
+        Assert.Equal(5, ByHandle(Of Polyline)(a).NumberOfVertices)
     End Sub
 
     <Fact>
@@ -220,6 +225,11 @@ Public Class MainPaletteToolsTests
         Dim first = CType(KernelObjects(800000001).Single().Vertizes(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)
         Assert.Equal(300.0, first.X)
         Assert.Equal(100.0, first.Y)
+        ' A triangle area keeps its 3 vertices.
+        Assign(1001, Pline("0,200", "100,200", "100,250", "C"))
+        Dim a = OnLayer("X_RA_FW_FLWI_G").Last()
+        Click(UI.CMD_GeomEdit_PLineReorder, a)
+        Assert.Equal({New Point2d(0, 200), New Point2d(100, 250), New Point2d(100, 200)}, Verts(ByHandle(Of Polyline)(a)))
     End Sub
 
     <Fact>

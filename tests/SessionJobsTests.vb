@@ -313,6 +313,17 @@ Public Class SessionJobsTests
         Assert.Equal(before, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
         Assert.Null(k.OOCKernel)
         Assert.NotSame(k, OOC_UiMain.OOCDrawingProperties.OOCKernelConnDoc)
+        ' An edited copy whose first GIS polyline is no longer closed: that area is refused, the other loads.
+        Dim lines = IO.File.ReadAllLines(file)
+        Dim ix = Array.FindIndex(lines, Function(l) l.StartsWith("Polyline ") AndAlso l.Contains("ISHXOOC_GISGeom") AndAlso l.Contains("_layer=sX_RA_FW_FLWI_G "))
+        lines(ix) = lines(ix).Replace("_closed=b1", "_closed=b0")
+        Dim edited = Path.Combine(OOCSession.AppsPath, "h1_open_area.dwg")
+        IO.File.WriteAllLines(edited, lines)
+        Assert.Contains("Polygon nicht geschlossen", OOCSession.Run("OPEN", edited))
+        Assert.Equal(before + 1, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
+        Assert.Single(KernelGeoms(Kcd(), 100))
+        Assert.Same(Kcd(), OOC_UiMain.OOCMainUI.OOCKernelConnDoc)
+        OOCSession.Run("CLOSE")
     End Sub
 
     ''' <summary>H2: switching the current drawing binds the palettes to that drawing's kernel.</summary>
@@ -347,6 +358,10 @@ Public Class SessionJobsTests
         Assert.Equal(10.0, xs.Min(), 6)
         Assert.Equal(5.0, ys.Min(), 6)
         Assert.Equal(2, KernelGeoms(k, 100).Count)
+        ' The rebuilt GIS polyline keeps its 4 vertices (no repeated closing vertex), also after a further move.
+        Assert.Equal(4, CType(Ents(doc).First(Function(e) e.Handle = h).Obj, Polyline).NumberOfVertices)
+        OOCSession.Run("MOVE", h, "", "0,0", "15,-7")
+        Assert.Equal(4, CType(Ents(doc).First(Function(e) e.Handle = h).Obj, Polyline).NumberOfVertices)
     End Sub
 
     ''' <summary>H5, H6, H7: COPY of an OOC area leaves a plain copy (OOC data removed); ERASE removes the area from the kernel.</summary>

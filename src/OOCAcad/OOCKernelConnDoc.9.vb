@@ -64,7 +64,7 @@ Partial Public Class OOCKernelConnDoc
                         ' ix advances only for vertices that are read, so skipped vertices leave
                         ' no gap in the indices.
                         Dim ix As Integer = 1
-                        For jx As Integer = 0 To GeomObject.Vertizes.Count - 1
+                        For jx As Integer = 0 To GeomObject.Vertizes.Count - If(GeomObject.Theme.Type = enumOOCThemeTypes.ePolygon, 2, 1)
                             Dim vertexOOBXYZR As OOCGeomBaseXYZR = CType(GeomObject.Vertizes(jx), OOCGeomBaseXYZR)
                             If vertexOOBXYZR IsNot Nothing Then
                                 PolyEnt.AddVertexAt(ix, New Point2d(vertexOOBXYZR.X, vertexOOBXYZR.Y), vertexOOBXYZR.Buldge, 0, 0)

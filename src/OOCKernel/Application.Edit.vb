@@ -46,7 +46,7 @@ Namespace OOCKernel
                 Return 2
             End If
             If tTheme.IsPoly AndAlso Not KernelGeom.IsClosed(PointArr, Tol) Then
-                MessageAdd2("Kernel: Polygon nicht geschlossen (Thema " & ThemeID & ", '" & Hex(ExternalID) & "')", Nothing, MsgTypes.Kernel)
+                MessageAdd2("Kernel: Polygon nicht geschlossen (Thema " & ThemeID & ", '" & Hex(ExternalID) & "')", Nothing, MsgTypes.Kernel Or MsgTypes.Warning Or MsgTypes.MsgLine)
                 Return 2
             End If
             If ExternalID >= 0 AndAlso FindObj(ExternalID) IsNot Nothing Then Return -1
@@ -200,7 +200,7 @@ Namespace OOCKernel
             For i As Integer = 0 To ExternalIDs.Count - 1
                 Dim tObj As OOCGeomBase = FindObjOrMsg(tTheme, CLng(ExternalIDs(i)))
                 If tObj Is Nothing OrElse AttributesArr Is Nothing OrElse i >= AttributesArr.Count Then Continue For
-                MergeAtts(tObj, TryCast(AttributesArr(i), Collection))
+                MergeAtts(tObj, TryCast(AttributesArr(i), Collection), True)
                 tObj.IsChanged = True
                 AddDraw(tDrawList, tObj)
             Next

@@ -247,10 +247,11 @@ Namespace OOCKernel
             Return RetColl
         End Function
 
-        'sets the given attributes (by name) on the object, adding missing ones
-        Private Shared Sub MergeAtts(ByVal GeomObj As OOCGeomBase, ByVal Atts As Collection)
+        'sets the given attributes (by name) on the object, adding missing ones; with Replace the object keeps no others
+        Private Shared Sub MergeAtts(ByVal GeomObj As OOCGeomBase, ByVal Atts As Collection, Optional ByVal Replace As Boolean = False)
             If Atts Is Nothing OrElse Atts Is GeomObj.Attributes Then Exit Sub
             If GeomObj.Attributes Is Nothing Then GeomObj.Attributes = New Collection
+            If Replace Then GeomObj.Attributes.Clear()
             For Each tAtt As Object In Atts
                 If TypeOf tAtt Is TORTERIOAttribute Then
                     Dim tA As TORTERIOAttribute = tAtt
