@@ -14,6 +14,7 @@ Public Class UC_OOCConfig
     Private pChangesNotSaved As Boolean = False
     Private pObjectStructureChanged As Boolean = False
     Private pDeleted As New List(Of Object)
+    Private pIDBeforeEdit As Object ' the selected attribute definition's ID, set back after an edit of it
 
 #Region "Properties"
     ''' <summary>
@@ -144,6 +145,7 @@ Public Class UC_OOCConfig
 #Region "Events"
     Private Sub TREE_Config_AfterSelect(sender As Object, e As TreeViewEventArgs) Handles TREE_Config.AfterSelect
         PG_Config.SelectedObject = If(e.Node Is Nothing, Nothing, e.Node.Tag)
+        If TypeOf PG_Config.SelectedObject Is OOCObjectAttribute Then pIDBeforeEdit = CType(PG_Config.SelectedObject, OOCObjectAttribute)("ID")
         setButtonEnable()
     End Sub
 
@@ -155,8 +157,8 @@ Public Class UC_OOCConfig
             If TypeOf tItem Is OOCObjectAttribute Then
                 CType(tItem, OOCObjectAttribute).pChanged = True
                 If tPropName = "ID" Then
-                    ' The ID identifies the row in the database and is not edited.
-                    CType(tItem, OOCObjectAttribute)("ID") = e.OldValue
+                    ' The ID identifies the row in the database and is not edited (Mono's grid passes the new value as e.OldValue).
+                    CType(tItem, OOCObjectAttribute)("ID") = pIDBeforeEdit
                     PG_Config.Refresh()
                 ElseIf tPropName = "Name" Then
                     ' The attribute collection is keyed by name.

@@ -11,4 +11,9 @@ Partial Public Class UC_OOCDrawing
         PAN_DrawingDispRep_CancelSave.Controls.AddRange(New Control() {CMD_DrawingDispRep_Create, CMD_DrawingDispRep_Delete})
     End Sub
 
+    ''' <summary>Mono's combo cell commits the name picked from the drop-down, not its ValueMember ("aktiv" raises DataError, a scale's text would land in M2): the pick's SelectedValue goes into the cell instead and the edit ends.</summary>
+    Private Sub DGV_DrawingDispRep_ComboPicked(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles DGV_DrawingDispRep.DataError, DGV_DrawingDispRep.CellValidating
+        If TypeOf DGV_DrawingDispRep.EditingControl Is ComboBox Then DGV_DrawingDispRep.CurrentCell.Value = CType(DGV_DrawingDispRep.EditingControl, ComboBox).SelectedValue : DGV_DrawingDispRep.CancelEdit() : e.Cancel = True
+    End Sub
+
 End Class

@@ -105,6 +105,15 @@ Public Class SessionJobsTests
         Return doc
     End Function
 
+    ''' <summary>The user picks the entry from the cell's drop-down and leaves the cell (the grid ends the edit).</summary>
+    Private Shared Sub PickInCombo(g As DataGridView, cell As DataGridViewCell, text As String)
+        g.CurrentCell = cell
+        g.BeginEdit(False)
+        Dim cb = CType(g.EditingControl, ComboBox)
+        cb.SelectedIndex = cb.FindStringExact(text)
+        g.EndEdit()
+    End Sub
+
     ''' <summary>The user clicks the first cell of the row.</summary>
     Private Shared Sub ClickCell(g As DataGridView, row As DataGridViewRow)
         g.CurrentCell = row.Cells(0)
@@ -417,6 +426,7 @@ Public Class SessionJobsTests
         GridSet(dp.PG_DrawingProperties, "DocSegment_MinCircleSegments", "24")
         Assert.Equal(24, k.OOCKernel.MinCircleSegments)
         GridSet(dp.PG_DrawingProperties, "DocDescription", "Flächenwidmungsplan")
+        GridSet(dp.PG_DrawingProperties, "DocSegmentedAngleSpeed", "0.35")
         Dim msg = AnswerMsgBox()
         GridSet(dp.PG_DrawingProperties, "DocSegment_MinCircleSegments", "2")
         Assert.Contains("Wert muss >= 4 sein", msg())
@@ -424,11 +434,12 @@ Public Class SessionJobsTests
         Assert.Equal(24, k.OOCKernel.MinCircleSegments)
         ' kept in the drawing: a saved and opened copy reads the values back
         Dim file = Path.Combine(OOCSession.AppsPath, "d1_props.dwg")
-        OOCSession.Run("SAVEAS", file, "OPEN", file)
+        OOCSession.Run("SAVEAS", file, "CLOSE", "OPEN", file)
         Dim info2 = Kcd().OOCDrawingInfo
         Assert.Equal(0.05, CDbl(info2("DocTolerance")), 9)
         Assert.Equal("Flächenwidmungsplan", CStr(info2("DocDescription")))
         Assert.Equal(0.05, Kcd().OOCKernel.GeomTolerance, 9)
+        Assert.Equal(0.35, Kcd().OOCKernel.SegmentPolyAngleSpeed, 9)
     End Sub
 
     ''' <summary>D2: display representations switched on/off with a scale override and SICHERN are kept in the drawing; the exchange one is hidden and enables the shape exchange.</summary>
@@ -447,9 +458,10 @@ Public Class SessionJobsTests
         dp.CMD_DrawingDispRep_Cancel.PerformClick()
         rowUe = dp.DGV_DrawingDispRep.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, LstItemDispRep).Name = "Übersicht")
         Assert.Equal(0, CInt(rowUe.Cells("DGV_DrawingDispRep_Active").Value))
-        DispRepsActivate("Übersicht")
+        ' picked from the drop-downs: "aktiv" lands as 1, the scale "2000" as its ID 8
         rowUe = dp.DGV_DrawingDispRep.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, LstItemDispRep).Name = "Übersicht")
-        rowUe.Cells("DGV_DrawingDispRep_ScaleOverwrite").Value = 8
+        PickInCombo(dp.DGV_DrawingDispRep, rowUe.Cells("DGV_DrawingDispRep_Active"), "aktiv")
+        PickInCombo(dp.DGV_DrawingDispRep, rowUe.Cells("DGV_DrawingDispRep_ScaleOverwrite"), "2000")
         dp.CMD_DrawingDispRep_Save.PerformClick()
         ' the themes of the active representation are listed; the drawing keeps the setting
         Assert.True(dp.DGV_DrawingThemes.Rows.Count > 0)

@@ -227,6 +227,12 @@ Public Class SettingsPlotTests
         Dim f = Application.OpenForms.OfType(Of F_OOCConfig)().Single(Function(x) x.Visible)
         Dim uc = f.UC_OOCConfig
         Assert.True(uc.TREE_Config.Nodes.Count > 0)
+        ' a number typed over an attribute definition's ID is set back, and nothing is saved under it
+        uc.TREE_Config.SelectedNode = OOCSession.ObjectTreeNode(uc.TREE_Config.Nodes, 1001).Nodes.Cast(Of TreeNode).First(Function(n) TypeOf n.Tag Is TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectAttribute)
+        Dim att = CType(uc.TREE_Config.SelectedNode.Tag, TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectAttribute)
+        Dim attID = att("ID")
+        GridEdit(uc.PG_Config, "ID", 4711)
+        Assert.Equal(attID, att("ID"))
         uc.CMD_ThemeAdd.PerformClick()
         Dim theme = CType(uc.TREE_Config.SelectedNode.Tag, TORTERIO.OOC.OOCConfig.OOCConfigData.OOCTheme)
         GridEdit(uc.PG_Config, "Name", "Testthema J11")
@@ -234,6 +240,7 @@ Public Class SettingsPlotTests
         uc.CMD_SaveAll.PerformClick()
         Assert.False(uc.ChangesNotSaved)
         Assert.Equal("Testthema J11", ConfigDbScalar("SELECT Name FROM OOCTheme WHERE ID = " & theme.ID))
+        Assert.Null(ConfigDbScalar("SELECT Name FROM OOCObjectAttribute WHERE ID = 4711"))
 
         ' G9: an unsaved edit, then closing: the question, Yes saves, and the changed structure is read again
         Dim oldConfig = OOC_UiMain.OOCConfigData

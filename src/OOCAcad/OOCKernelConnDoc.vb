@@ -307,6 +307,7 @@ Partial Public Class OOCKernelConnDoc
             Call Kernel_setGeomTolerance(Tolerance)
             Call Kernel_setGeomTol_MaxBulgeDist(pDrawingInfo.Item("DocSegment_MaxBulgeDist"))
             Call Kernel_setGeomTol_MinCircleSegments(pDrawingInfo.Item("DocSegment_MinCircleSegments"))
+            Call Kernel_setSegmentPolyAngleSpeed(pDrawingInfo.Item("DocSegmentedAngleSpeed"))
         End If
     End Sub
 
