@@ -13,7 +13,11 @@ Partial Public Class UC_OOCDrawing
 
     ''' <summary>Mono's combo cell commits the name picked from the drop-down, not its ValueMember ("aktiv" raises DataError, a scale's text would land in M2): the pick's SelectedValue goes into the cell instead and the edit ends.</summary>
     Private Sub DGV_DrawingDispRep_ComboPicked(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles DGV_DrawingDispRep.DataError, DGV_DrawingDispRep.CellValidating
-        If TypeOf DGV_DrawingDispRep.EditingControl Is ComboBox Then DGV_DrawingDispRep.CurrentCell.Value = CType(DGV_DrawingDispRep.EditingControl, ComboBox).SelectedValue : DGV_DrawingDispRep.CancelEdit() : e.Cancel = True
+        If TypeOf DGV_DrawingDispRep.EditingControl Is ComboBox Then
+            DGV_DrawingDispRep.CurrentCell.Value = CType(DGV_DrawingDispRep.EditingControl, ComboBox).SelectedValue
+            DGV_DrawingDispRep.CancelEdit()
+            e.Cancel = True
+        End If
     End Sub
 
 End Class
