@@ -364,6 +364,11 @@ Public Class MainPaletteTests
         TreeMenu(1001, UI.MenPop_Dissolve_byTheme)
         Assert.Equal({10000.0}, Gis(1001))
         Assert.Equal({10000.0}, Gis(1002))
+        ' Alle: every object of every theme is drawn again, also where nothing merges (a group of one).
+        TreeMenu(1001, UI.MenPop_Dissolve_All)
+        Assert.NotEmpty(DispRep(1001))
+        Assert.NotEmpty(DispRep(1002))
+        Assert.NotEmpty(DispRep(4001))
     End Sub
 
     <Fact>

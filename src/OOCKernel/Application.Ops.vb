@@ -256,7 +256,7 @@ Namespace OOCKernel
         ''' </summary>
         Public Function DissolvePolys(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal MatchAttNames As String(), ByVal AllAttributes As Boolean, ByVal ExcludeObjectsArr As TORTERIOArray) As Integer
             Dim tTheme As cOOCTheme = ThemeOrMsg(ThemeID)
-            If tTheme Is Nothing OrElse Not tTheme.IsPoly Then Return 0
+            If tTheme Is Nothing Then Return 0
             Dim tKeyOf = Function(o As OOCGeomBase) As String
                              Dim tParts As New List(Of String)
                              For Each tA As TORTERIOAttribute In o.Attributes
@@ -268,19 +268,21 @@ Namespace OOCKernel
                              Return String.Join("|", tParts)
                          End Function
             Dim tCount As Integer = 0
-            Dim tDone As New HashSet(Of OOCGeomBase)
+            Dim tDone As New HashSet(Of OOCGeomBase), tMerged As New HashSet(Of OOCGeomBase)
             If tTheme.ParentsDirty Then CalcParents(tTheme)
-            'objects grouped by their attribute key (excluded objects left out)
-            Dim tByKey As Dictionary(Of String, List(Of OOCGeomBase)) = tTheme.GeomObjects.Cast(Of OOCGeomBase).Where(Function(o) Not AttsMatchAny(o.Attributes, ExcludeObjectsArr)).GroupBy(Function(o) tKeyOf(o)).ToDictionary(Function(g) g.Key, Function(g) g.ToList)
+            'polygons grouped by their attribute key (excluded objects left out)
+            Dim tByKey As Dictionary(Of String, List(Of OOCGeomBase)) = tTheme.GeomObjects.Cast(Of OOCGeomBase).Where(Function(o) tTheme.IsPoly AndAlso Not AttsMatchAny(o.Attributes, ExcludeObjectsArr)).GroupBy(Function(o) tKeyOf(o)).ToDictionary(Function(g) g.Key, Function(g) g.ToList)
             For Each tKey As String In tByKey.Keys
                 For Each tObj As OOCGeomBase In tByKey(tKey)
                     If tDone.Contains(tObj) OrElse Not tTheme.GeomObjects.Contains(tObj) Then Continue For
                     Dim tCand As List(Of OOCGeomBase) = tByKey(tKey).Where(Function(o) o.ParentObject Is tObj.ParentObject AndAlso tTheme.GeomObjects.Contains(o)).ToList
                     Dim tGroup As List(Of OOCGeomBase) = ConnectedGroup(tObj, tCand)
                     For Each o In tGroup : tDone.Add(o) : Next
-                    If tGroup.Count > 1 AndAlso ConnectPolys(MsgID, tGroup) Then tCount += tGroup.Count - 1
+                    If tGroup.Count > 1 AndAlso ConnectPolys(MsgID, tGroup) Then tCount += tGroup.Count - 1 : tMerged.Add(tGroup(0))
                 Next
             Next
+            'merged groups are drawn by ConnectPolys; every other object of the theme (a group of one is its own outline) as they are
+            DrawObjects(MsgID, New TORTERIOArray(tTheme.GeomObjects.Cast(Of OOCGeomBase).Where(Function(o) Not tMerged.Contains(o)).ToArray), True)
             Return tCount
         End Function
 
