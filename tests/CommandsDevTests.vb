@@ -169,19 +169,23 @@ Public Class CommandsDevTests
     <Fact>
     Public Sub CreateAnnoFromGeoms_TurnsPointsInAreasIntoAnnotations()
         OOCSession.NewDrawing()
-        OOCArea(1001, "0,0", "10,0", "10,10", "0,10")
-        OOCArea(1002, "10,0", "20,0", "20,10", "10,10")
+        Dim a1 = OOCArea(1001, "0,0", "10,0", "10,10", "0,10")
+        Dim a2 = OOCArea(1002, "10,0", "20,0", "20,10", "10,10")
         Dim p1 = Created(OOCSession.Run("POINT", "5,5")).Single()
         Dim t2 = Created(OOCSession.Run("TEXT", "15,5", "1", "GL")).Single()
         Dim p3 = Created(OOCSession.Run("POINT", "50,50")).Single()
+        Dim b4 = Created(OOCSession.Run("INSERT", "OOC_Laubbaum", "5,8", "", "", "")).Single()
         Assert.Contains("Kein (gültiges) Thema ausgewählt", OOCSession.Run("OOCCreateAnnoFromGeoms", p1, "abc"))
-        Dim outp = OOCSession.Run("OOCCreateAnnoFromGeoms", p1 & " " & t2 & " " & p3, "100")
-        Assert.Contains("2 Annotations uebernommen", outp)
+        Dim outp = OOCSession.Run("OOCCreateAnnoFromGeoms", p1 & " " & t2 & " " & p3 & " " & b4, "100")
+        Assert.Contains("3 Annotations uebernommen", outp)
         Assert.Empty(ModelSpace(Of DBPoint)())
         Assert.Empty(ModelSpace(Of DBText)())
-        Dim annos = ModelSpace(Of BlockReference)().Select(Function(b) b.Position).ToList()
-        Assert.Contains(New Point3d(5, 5, 0), annos)
-        Assert.Contains(New Point3d(15, 5, 0), annos)
+        ' One block per annotation, each the one the kernel knows.
+        Dim annos = ModelSpace(Of BlockReference)().Where(Function(b) b.Name = "OOCAnnotation").ToList()
+        Assert.Equal({New Point3d(5, 5, 0), New Point3d(5, 8, 0), New Point3d(15, 5, 0)}, annos.Select(Function(b) b.Position).OrderBy(Function(p) p.X * 100 + p.Y))
+        Dim kc = OOC_UiMain.OOCMainUI.OOCKernelConnDoc
+        Dim known = {a1, a2}.SelectMany(Function(h) kc.Kernel_GetAnnotations(100, Convert.ToInt64(h, 16)).Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomAnnotation)).Select(Function(a) a.ExternalID)
+        Assert.Equal(annos.Select(Function(b) b.Handle.Value).OrderBy(Function(h) h), known.OrderBy(Function(h) h))
     End Sub
 
     ''' <summary>Running formula testers (under Mono their process carries the runtime's name; the command line names the exe).</summary>

@@ -347,7 +347,8 @@ Namespace OOCKernel
             Return 1
         End Function
 
-        ''' <summary>Annotations from parallel arrays; IsNew annotations are created as blocks when their object is drawn. Returns the number added.</summary>
+        ''' <summary>Annotations from parallel arrays; IsNew: their objects are drawn, with OffsetArr (ExternalID = a source entity) the drawing
+        ''' makes their blocks, without it the caller has made them (ExternalID = the block). Returns the number added.</summary>
         Public Function GeomAnnotationAdd(ByVal MsgID As OOCKernelMessage, ByVal ThemeIDArr As TORTERIOArray, ByVal ExternalIDArr As TORTERIOArray, ByVal VertizesArr As TORTERIOArray, ByVal IsNew As Boolean,
                                           Optional ByVal OffsetArr As TORTERIOArray = Nothing, Optional ByVal DisplayScaleFilterArr As TORTERIOArray = Nothing, Optional ByVal ScaleFactorArr As TORTERIOArray = Nothing) As Integer
             Dim tCount As Integer = 0
@@ -357,7 +358,7 @@ Namespace OOCKernel
                 If tTheme Is Nothing Then Continue For
                 Dim tID As Long = CLng(ExternalIDArr(i))
                 If tID >= 0 AndAlso FindAnno(tTheme, tID) IsNot Nothing Then Continue For
-                Dim tAnno As OOCGeomAnnotation = AnnotationAttach(tTheme, tID, VertizesArr(i), IsNew OrElse tID < 0,
+                Dim tAnno As OOCGeomAnnotation = AnnotationAttach(tTheme, tID, VertizesArr(i), (IsNew AndAlso OffsetArr IsNot Nothing) OrElse tID < 0,
                                                                   If(OffsetArr IsNot Nothing AndAlso i < OffsetArr.Count, TryCast(OffsetArr(i), OOCGeomBaseXYZR), Nothing),
                                                                   If(DisplayScaleFilterArr IsNot Nothing AndAlso i < DisplayScaleFilterArr.Count, DisplayScaleFilterArr(i), Nothing),
                                                                   If(ScaleFactorArr IsNot Nothing AndAlso i < ScaleFactorArr.Count, ScaleFactorArr(i), Nothing))
