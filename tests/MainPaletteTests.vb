@@ -466,11 +466,15 @@ Public Class MainPaletteTests
     Public Sub M13_M14_IslandAndDeDedication()
         AreasDrawing(1001, "0 0 100 50", 1002, "100 0 200 50")
         Dim hole = Pline("20,10", "40,10", "40,30", "20,30", "C")
-        Click(UI.CMD_DrawEdit_Island, "30,20", hole, "")
+        Dim outp = Click(UI.CMD_DrawEdit_Island, "30,20", hole, "")
         Assert.Equal({400.0}, Gis(1009))
         ' A point outside every area: the code says so and asks again.
-        Assert.Contains("Kein Objekt für 'Insel/entwidmen'", Click(UI.CMD_DrawEdit_Entwidmen, "500,500", "150,25", ""))
+        outp &= Click(UI.CMD_DrawEdit_Entwidmen, "500,500", "150,25", "")
+        Assert.Contains("Kein Objekt für 'Insel/entwidmen'", outp)
         Assert.Equal({400.0, 5000.0}, Gis(1009))
+        ' Both outlines drawn DASHED (from the host's acad.lin), without a message.
+        Assert.DoesNotContain("GeomDraw", outp)
+        Assert.Equal({"DASHED", "DASHED"}, DispRep(1009).OfType(Of Polyline).Select(Function(p) p.Linetype))
         Assert.Empty(Gis(1002))
     End Sub
 

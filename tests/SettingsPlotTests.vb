@@ -271,7 +271,8 @@ Public Class SettingsPlotTests
         Directory.CreateDirectory(Path.Combine(OOCSession.AppsPath, "TORTERIOOoC", "PlotDescriptions"))
         Dim doc = OOCSession.NewDrawing()
         OOCSession.Run("SAVEAS", Path.Combine(dir, "karte.dwg"))
-        OOCSession.Run("PLINE", "100,100", "900,700", "")
+        Dim pl = OOCSession.Pline("100,100", "900,700")
+        Dim hilf = Created(OOCSession.Run("LAYER", "HILFSLINIEN", "LINE", "200,200", "300,300", "LAYER", "0")).Single() ' on a layer the sheet leaves out of the plot
         Dim vorlage = Path.Combine(OOCSession.RepoRoot, "src", "AcadSupport", "OOCPlotVorlage.dwg")
         Dim sheet = Path.Combine(OOCSession.RepoRoot, "src", "AcadSupport", "OOCMappenblatt.dwg")
         OOCSession.Run("INSERT", sheet, "0,0", "", "", "12", "34", "TIFF Version 6 (uncompressed).pc3", "monochrome.ctb", "ISO A3 (420.00 x 297.00 mm)", "HILFS*", vorlage, "MBL")
@@ -298,6 +299,8 @@ Public Class SettingsPlotTests
         Dim plot = File.ReadAllText(plotFile)
         Assert.Contains("Device: TIFF Version 6 (uncompressed).pc3", plot)
         Assert.Contains("Area: (0,0)-(1000,800)", plot)
+        Assert.Contains(pl & " LWPOLYLINE", plot)
+        Assert.DoesNotContain(hilf & " ", plot)
         Dim tfw = File.ReadAllLines(Path.Combine(dir, "karte_1234.tfw"))
         Assert.Equal(6, tfw.Length)
         ' 420 x 297 paper, 3 pixels cut off: 1000 units over 416 pixel steps, 800 over 293

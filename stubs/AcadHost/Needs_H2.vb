@@ -27,7 +27,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         ''' <summary>
         ''' Full path of a file: as given (if it exists), else in the drawing's folder, the support folders
-        ''' (Preferences.Files.SupportPath) and the current folder; ".dwg" is tried for drawings. eFileNotFound otherwise.
+        ''' (Preferences.Files.SupportPath) and the current folder, its name in any case as on the real host's file system;
+        ''' ".dwg" is tried for drawings. eFileNotFound otherwise.
         ''' </summary>
         Public Function FindFile(fileName As String, database As Database, hint As FindFileHint) As String
             Dim names As New List(Of String) From {fileName}
@@ -42,6 +43,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 If IO.Path.IsPathRooted(n) AndAlso IO.File.Exists(n) Then Return IO.Path.GetFullPath(n)
                 For Each d In dirs
                     Dim f As String = IO.Path.Combine(d, n)
+                    If Not IO.File.Exists(f) AndAlso IO.Directory.Exists(IO.Path.GetDirectoryName(f)) Then f = If(IO.Directory.GetFiles(IO.Path.GetDirectoryName(f)).FirstOrDefault(Function(x) String.Equals(IO.Path.GetFileName(x), IO.Path.GetFileName(f), StringComparison.OrdinalIgnoreCase)), f)
                     If IO.File.Exists(f) Then Return IO.Path.GetFullPath(f)
                 Next
             Next

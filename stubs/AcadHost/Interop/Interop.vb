@@ -209,7 +209,7 @@ Namespace Autodesk.AutoCAD.Interop
 
         ''' <summary>
         ''' Plots the active layout into the file: a text description of device, paper, area, rotation, scale
-        ''' and every plotted entity (handle, type, layer, extents). Returns False when it cannot be written.
+        ''' and every plotted entity (handle, type, layer, extents; none on layers not plotted, off or frozen). Returns False when it cannot be written.
         ''' </summary>
         Public Function PlotToFile(plotFile As String) As Boolean
             Return PlotToFile(plotFile, Nothing)
@@ -248,6 +248,8 @@ Namespace Autodesk.AutoCAD.Interop
                 For Each id As ObjectId In space
                     Dim e = TryCast(tr.GetObject(id, OpenMode.ForRead), Entity)
                     If e Is Nothing OrElse e.IsErased Then Continue For
+                    Dim lay = If(e.LayerId.IsNull, Nothing, CType(tr.GetObject(e.LayerId, OpenMode.ForRead), LayerTableRecord)) ' not plotted: layers not plottable, off or frozen
+                    If lay IsNot Nothing AndAlso (Not lay.IsPlottable OrElse lay.IsOff OrElse lay.IsFrozen) Then Continue For
                     Dim ext As Extents3d
                     If Not e.TryGetExtents(ext) Then Continue For
                     If cfg.PlotType = AcPlotType.acWindow AndAlso cfg.pWindow IsNot Nothing Then
