@@ -133,7 +133,7 @@ Partial Class F_OOCAttributesFilter
         Me.OPT_CaseIgnore.Size = New System.Drawing.Size(209, 16)
         Me.OPT_CaseIgnore.TabIndex = 2
         Me.OPT_CaseIgnore.TabStop = True
-        Me.OPT_CaseIgnore.Text = "Groß-/Kleinschreibung beachten"
+        Me.OPT_CaseIgnore.Text = "Gr.-/Kl. ignorieren"
         Me.OPT_CaseIgnore.UseVisualStyleBackColor = True
         '
         'OPT_CaseUse
@@ -145,7 +145,7 @@ Partial Class F_OOCAttributesFilter
         Me.OPT_CaseUse.Name = "OPT_CaseUse"
         Me.OPT_CaseUse.Size = New System.Drawing.Size(209, 16)
         Me.OPT_CaseUse.TabIndex = 3
-        Me.OPT_CaseUse.Text = "Gr.-/Kl. ignorieren"
+        Me.OPT_CaseUse.Text = "Groß-/Kleinschreibung beachten"
         Me.OPT_CaseUse.UseVisualStyleBackColor = True
         '
         'PAN_Wertebereich

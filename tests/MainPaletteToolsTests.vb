@@ -398,6 +398,13 @@ Public Class MainPaletteToolsTests
         Assert.Equal({"Wohngebiet", "Grünland"}, before)
         Dim subs = Attributes(OnLayer("X_RA_FW_FLWI_G").Single()).Where(Function(x) x.StartsWith("OOCSubObj") AndAlso x.EndsWith(":") AndAlso x.Split({"||||"}, StringSplitOptions.None).Length = 2).ToArray()
         Assert.Equal({"OOCSubObj||||1002:", "OOCSubObj||||1001:"}, subs)
+        ' Reading the composed entity leaves the configuration as read: the next drop offers the configured sub-objects.
+        OOCSession.AnswerDialog(Of F_OOCMultipleObjects)(Sub(f)
+                                                             before = f.LST_OOCSubObjects.Items.Cast(Of ListViewItem).Select(Function(x) x.Text).ToArray()
+                                                             f.CMD_OK.PerformClick()
+                                                         End Sub)
+        Drop(1003, Pline("0,100", "100,100", "100,150", "0,150", "C"))
+        Assert.Equal({"Wohngebiet", "Grünland"}, before)
     End Sub
 
     <Fact>
@@ -441,6 +448,16 @@ Public Class MainPaletteToolsTests
         Assert.True(UI.Enabled)
         Assert.Contains("DN", names)
         Assert.Equal({g(0), g(2)}, Doc().Editor.SelectImplied().Value.GetObjectIds().Select(Function(id) id.Handle.ToString()).OrderBy(Function(h) h).ToArray())
+        ' The option reading "ignorieren" finds "Beton" for "beton".
+        OOCSession.AnswerDialog(Of F_OOCAttributesFilter)(Sub(f)
+                                                              f.PAN_GrossKleinSchreibung.Controls.OfType(Of RadioButton).Single(Function(o) o.Text.Contains("ignorieren")).Checked = True
+                                                              Dim mat As Object = f.DGV_Properties.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("PropName").Value) = "Material").DataBoundItem
+                                                              mat.PropEval = True
+                                                              mat.PropValStart = "beton"
+                                                              f.CMD_OK.PerformClick()
+                                                          End Sub)
+        UI.MenPop_GeomGrip_byTypeFiltered.PerformClick()
+        Assert.Equal(g.OrderBy(Function(h) h).ToArray(), Doc().Editor.SelectImplied().Value.GetObjectIds().Select(Function(id) id.Handle.ToString()).OrderBy(Function(h) h).ToArray())
     End Sub
     <Fact>
     Public Sub ThemePopup_ChoosesTheThemeForTheIsland()

@@ -1228,7 +1228,7 @@ Namespace OOCAcad
                                 ' info keeps only the entity and the type unknown, and nothing
                                 ' else is read.
                                 If OOC_UiMain.OOCConfigData.OOCObjectColl.Contains(TempOOCObjectID) Then
-                                    ReturnValue.OOCObject = TryCast(OOC_UiMain.OOCConfigData.OOCObjectColl.Item(TempOOCObjectID), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+                                    ReturnValue.OOCObject = TryCast(OOC_UiMain.OOCConfigData.OOCObjectColl.Item(TempOOCObjectID), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).Clone
                                     'Bestandssicherung
                                     If ReturnValue.OOCObject.OOCSubObjects IsNot Nothing Then
                                         ' The OOCObject setter has just filled attributes from the
