@@ -382,7 +382,7 @@ Partial Public Class UC_OOCMainUI
             Dim splitpos As Integer
             If TypeOf (Ctrl) Is Splitter Then
                 With CType(Ctrl, Splitter)
-                    If Ctrl.IsAccessible AndAlso Ctrl.Parent.Visible Then
+                    If Ctrl.Parent.Visible Then
 
                         ' Orientation is taken from the splitter's shape: taller than wide is
                         ' treated as vertical and scaled by the parent width. Without a stored

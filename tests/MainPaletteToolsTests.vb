@@ -298,6 +298,16 @@ Public Class MainPaletteToolsTests
         UI.TSMain_PanelOnOff_History.PerformClick()
         Assert.True(UI.PAN_SelectedObjects.Visible)
         Assert.True(UI.LST_History.Visible)
+        ' The history pane dragged to 45 % keeps its stored share when the palette grows; the properties pane keeps 30 %.
+        UI.ActiveControl = UI.TREE_OOCObjectStructure
+        Dim sp = UI.SPLIT_PropertiesAndHistory
+        sp.SplitPosition = CInt(sp.Parent.Height * 0.45)
+        Assert.Matches("^SplitPercent:\d+$", CStr(sp.Tag))
+        Dim pct = Val(CStr(sp.Tag).Split(":"c)(1))
+        UI.FindForm().Height += 200
+        Assert.InRange(sp.Parent.Height * pct / 100 - UI.LST_History.Height, 0, UI.LST_History.ItemHeight)
+        Assert.Equal(CInt(sp.Parent.Height * 0.3), UI.PAN_SelectedObjects.Height)
+        UI.FindForm().Height -= 200
     End Sub
     ''' <summary>Sets a value in a property grid as a user typing it in (the grid raises PropertyValueChanged).</summary>
     Private Shared Sub SetGridValue(pg As PropertyGrid, name As String, value As Object)

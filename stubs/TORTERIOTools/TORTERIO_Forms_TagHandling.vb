@@ -1,9 +1,9 @@
-' Stand-in for the maker's helper library: key=value pairs kept in a Control's Tag (TORTERIO_Forms_TagHandling). Not the real product.
+' Stand-in for the maker's helper library: key:value pairs kept in a Control's Tag (TORTERIO_Forms_TagHandling). Not the real product.
 
 Namespace TORTERIO
 
     ''' <summary>
-    ''' A control's Tag holds "key=value" pairs separated by ";" (keys without case). Other Tag
+    ''' A control's Tag holds "key:value" pairs separated by ";" (keys without case). Other Tag
     ''' contents are kept as they are and new pairs are appended.
     ''' </summary>
     Public Module TORTERIO_Forms_TagHandling
@@ -17,7 +17,7 @@ Namespace TORTERIO
         Public Function Tag_ValGet(ByVal Ctrl As Control, ByVal Key As String, Optional ByVal DefaultValue As String = "") As String
             If Ctrl Is Nothing Then Return DefaultValue
             For Each p As String In SplitPairs(Ctrl.Tag)
-                Dim kv() As String = p.Split(New Char() {"="c}, 2)
+                Dim kv() As String = p.Split(New Char() {":"c}, 2)
                 If kv.Length = 2 AndAlso String.Equals(kv(0).Trim, Key, StringComparison.OrdinalIgnoreCase) Then Return kv(1)
             Next
             Return DefaultValue
@@ -28,8 +28,8 @@ Namespace TORTERIO
             If Ctrl Is Nothing OrElse String.IsNullOrEmpty(Key) Then Return
             If Ctrl.Tag IsNot Nothing AndAlso Not TypeOf Ctrl.Tag Is String Then Return
             Dim pairs As List(Of String) = SplitPairs(Ctrl.Tag)
-            Dim entry As String = Key & "=" & If(Value, "").Replace(";", ",")
-            Dim idx As Integer = pairs.FindIndex(Function(p) String.Equals(p.Split("="c)(0).Trim, Key, StringComparison.OrdinalIgnoreCase))
+            Dim entry As String = Key & ":" & If(Value, "").Replace(";", ",")
+            Dim idx As Integer = pairs.FindIndex(Function(p) String.Equals(p.Split(":"c)(0).Trim, Key, StringComparison.OrdinalIgnoreCase))
             If idx >= 0 Then pairs(idx) = entry Else pairs.Add(entry)
             Ctrl.Tag = String.Join(";", pairs)
         End Sub
