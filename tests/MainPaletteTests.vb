@@ -257,7 +257,7 @@ Public Class MainPaletteTests
         ' It carries the attributes of Grünland only (none of Wohngebiet's), in its XData and in the kernel.
         Dim gl = ModelSpace(Of Polyline)().Single(Function(e) HasApp(e, "ISHXOOC_GISGeom") AndAlso OOCObjectOf(e) = 1002 AndAlso e.GeometricExtents.MinPoint.Y > 199)
         Assert.DoesNotContain(gl.XData.AsArray(), Function(t) TypeOf t.Value Is String AndAlso (CStr(t.Value).StartsWith("Bebauungsdichte:") OrElse CStr(t.Value).StartsWith("Kategorie:")))
-        Dim glAtts = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Cast(Of TORTERIO.OOC.OOCKernel.cOOCTheme).SelectMany(Function(th) th.GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)).Single(Function(g) Hex(g.ExternalID) = gl.Handle.ToString()).Attributes
+        Dim glAtts = KernelGeoms(100).Single(Function(g) Hex(g.ExternalID) = gl.Handle.ToString()).Attributes
         Assert.True(glAtts.Contains("TORTERIOKey_Widmungsart") AndAlso Not glAtts.Contains("TORTERIOKey_Bebauungsdichte") AndAlso Not glAtts.Contains("TORTERIOKey_Kategorie"))
         ' Zuweisen OOC aus ConfigInfo: a text on layer BEZ gives the area around it object 1002 and the text as value.
         OOCSession.Run("LAYER", "BEZ")

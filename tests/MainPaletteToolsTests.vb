@@ -78,15 +78,6 @@ Public Class MainPaletteToolsTests
         Return Enumerable.Range(0, p.NumberOfVertices).Select(Function(k) p.GetPoint2dAt(k)).ToArray()
     End Function
 
-    ''' <summary>The kernel objects of a theme in the current drawing.</summary>
-    Private Shared Function KernelObjects(themeId As Integer) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
-        Dim res As New List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
-        For Each th As TORTERIO.OOC.OOCKernel.cOOCTheme In OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes
-            If th.ID = themeId Then res.AddRange(th.GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)())
-        Next
-        Return res
-    End Function
-
     <Fact>
     Public Sub HelperLayer_SetAndMoveObjectsTo_KeepsOOCObjects()
         OOCSession.NewDrawing()
@@ -213,7 +204,7 @@ Public Class MainPaletteToolsTests
         Click(UI.CMD_GeomEdit_PLineVertexAdd, g, "250,1", "300,60", "")
         Dim expected = {New Point2d(200, 0), New Point2d(250, 1), New Point2d(300, 0), New Point2d(300, 60), New Point2d(300, 100)}
         Assert.Equal(expected, Verts(ByHandle(Of Polyline)(OnLayer("X_KA_HALT_G").Single())))
-        Assert.Equal(5, KernelObjects(800000001).Single().Vertizes.Count)
+        Assert.Equal(5, KernelGeoms(800000001).Single().Vertizes.Count)
         ' An area of 4 vertices gets exactly one more.
         Assign(1001, Pline("0,200", "100,200", "100,250", "0,250", "C"))
         Dim a = OnLayer("X_RA_FW_FLWI_G").Last()
@@ -227,7 +218,7 @@ Public Class MainPaletteToolsTests
         Dim g = OOCLine("200,0", "300,0", "300,100")
         Click(UI.CMD_GeomEdit_PLineReorder, g)
         Assert.Equal({New Point2d(300, 100), New Point2d(300, 0), New Point2d(200, 0)}, Verts(ByHandle(Of Polyline)(OnLayer("X_KA_HALT_G").Single())))
-        Dim first = CType(KernelObjects(800000001).Single().Vertizes(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)
+        Dim first = CType(KernelGeoms(800000001).Single().Vertizes(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)
         Assert.Equal(300.0, first.X)
         Assert.Equal(100.0, first.Y)
         ' A triangle area keeps its 3 vertices.
@@ -245,7 +236,7 @@ Public Class MainPaletteToolsTests
         Dim pieces = OnLayer("X_KA_HALT_G").Select(Function(h) Verts(ByHandle(Of Polyline)(h))).OrderBy(Function(v) v.Max(Function(p) p.Y)).ToList()
         Assert.Equal({New Point2d(200, 0), New Point2d(260, 0)}, pieces(0).OrderBy(Function(p) p.X).ToArray())
         Assert.Equal({New Point2d(300, 50), New Point2d(300, 100)}, pieces(1).OrderBy(Function(p) p.Y).ToArray())
-        Assert.Equal(2, KernelObjects(800000001).Count)
+        Assert.Equal(2, KernelGeoms(800000001).Count)
     End Sub
 
     ''' <summary>Two overlapping OOC areas of two themes (Wohngebiet 1001, Wohnnutzung 4001) and an OOC line elsewhere.</summary>
@@ -386,7 +377,7 @@ Public Class MainPaletteToolsTests
                               End Sub)
         Dim g = OnLayer("X_KA_HALT_G").Single()
         Assert.Equal({"OOCObjectID:2001", "HaltungNr:H1", "DN:400", "Material:Beton"}, Attributes(g))
-        Dim katts = KernelObjects(800000001).Single().Attributes
+        Dim katts = KernelGeoms(800000001).Single().Attributes
         Assert.Equal("H1", CStr(CType(katts("TORTERIOKey_HaltungNr"), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value))
     End Sub
 
@@ -443,7 +434,7 @@ Public Class MainPaletteToolsTests
         SetGridValue(UI.UC_OOCAttributes.PG_Attributes, "HaltungNr", "H7")
         Assert.Contains("HaltungNr:H7", Attributes(g(0)))
         Assert.Contains("HaltungNr:", Attributes(g(1)))
-        Dim k = KernelObjects(800000001).Single(Function(o) Hex(o.ExternalID) = g(0))
+        Dim k = KernelGeoms(800000001).Single(Function(o) Hex(o.ExternalID) = g(0))
         Assert.Equal("H7", CStr(CType(k.Attributes("TORTERIOKey_HaltungNr"), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value))
     End Sub
 

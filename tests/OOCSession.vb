@@ -97,6 +97,12 @@ Public Module OOCSession
         Return res
     End Function
 
+    ''' <summary>The kernel objects of a theme, in the given drawing's kernel connection (the current drawing's by default).</summary>
+    Public Function KernelGeoms(themeID As Integer, Optional k As TORTERIO.OOC.OOCAcad.OOCKernelConnDoc = Nothing) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        If k Is Nothing Then k = OOC_UiMain.KernelConnApp.KernelConnDocActive
+        Return k.OOCKernel.Themes.Cast(Of TORTERIO.OOC.OOCKernel.cOOCTheme)().Where(Function(th) th.ID = themeID).SelectMany(Function(th) th.GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)()).ToList()
+    End Function
+
     ''' <summary>Handles of the model-space entities on the layer.</summary>
     Public Function OnLayer(layer As String) As String()
         Return ModelSpace(Of Autodesk.AutoCAD.DatabaseServices.Entity)().Where(Function(e) e.Layer = layer).Select(Function(e) e.Handle.ToString()).ToArray()

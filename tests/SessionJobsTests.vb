@@ -30,18 +30,6 @@ Public Class SessionJobsTests
         Return OOC_UiMain.KernelConnApp.KernelConnDocActive
     End Function
 
-    Private Shared Function KernelGeoms(k As OOCKernelConnDoc, themeID As Integer) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
-        Dim res As New List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
-        For Each th As TORTERIO.OOC.OOCKernel.cOOCTheme In k.OOCKernel.Themes
-            If th.ID = themeID Then
-                For Each g As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase In th.GeomObjects
-                    res.Add(g)
-                Next
-            End If
-        Next
-        Return res
-    End Function
-
     ''' <summary>Model-space entities: handle (hex), layer, XData application names.</summary>
     Private Class Ent
         Public Handle As String
@@ -242,7 +230,7 @@ Public Class SessionJobsTests
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas()
         Dim oldKcd = Kcd()
-        Assert.Equal(2, KernelGeoms(oldKcd, 100).Count)
+        Assert.Equal(2, KernelGeoms(100, oldKcd).Count)
         Dim pal = Palette()
         OOCSession.Run("OOCUnLoad")
         Assert.Null(OOC_UiMain.OOCMainUI)
@@ -260,7 +248,7 @@ Public Class SessionJobsTests
         InitializeAgain()
         Assert.True(Palette().Visible)
         Assert.True(OOC_UiMain.OOCMainUI.TREE_OOCObjectStructure.Nodes.Count > 0)
-        Assert.Equal(2, KernelGeoms(Kcd(), 100).Count)
+        Assert.Equal(2, KernelGeoms(100, Kcd()).Count)
         Assert.Same(Kcd(), OOC_UiMain.OOCDrawingProperties.OOCKernelConnDoc)
         Dim count = OOC_UiMain.KernelConnApp.KernelConnDocColl.Count
         OOCSession.NewDrawing()
@@ -292,7 +280,7 @@ Public Class SessionJobsTests
         Assert.NotSame(config, OOC_UiMain.OOCConfigData)
         Assert.NotSame(oldKcd, Kcd())
         Assert.Equal(drawings, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
-        Assert.Equal(2, KernelGeoms(Kcd(), 100).Count)
+        Assert.Equal(2, KernelGeoms(100, Kcd()).Count)
         Assert.True(OOC_UiMain.OOCMainUI.TREE_OOCObjectStructure.Nodes.Count > 0)
         ' after OOCUnLoad it ends in its own message
         OOCSession.Run("OOCUnLoad")
@@ -318,8 +306,8 @@ Public Class SessionJobsTests
         Dim opened = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Assert.Equal(before + 1, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
         Dim k = Kcd()
-        Assert.Equal(GisHandles(opened).OrderBy(Function(h) h), KernelGeoms(k, 100).Select(Function(g) Hex(g.ExternalID)).OrderBy(Function(h) h))
-        Assert.Equal(2, KernelGeoms(k, 100).Count)
+        Assert.Equal(GisHandles(opened).OrderBy(Function(h) h), KernelGeoms(100, k).Select(Function(g) Hex(g.ExternalID)).OrderBy(Function(h) h))
+        Assert.Equal(2, KernelGeoms(100, k).Count)
         Assert.Same(k, OOC_UiMain.OOCDrawingProperties.OOCKernelConnDoc)
         Assert.Same(k, OOC_UiMain.OOCMainUI.OOCKernelConnDoc)
         OOCSession.Run("CLOSE")
@@ -334,7 +322,7 @@ Public Class SessionJobsTests
         IO.File.WriteAllLines(edited, lines)
         Assert.Contains("Polygon nicht geschlossen", OOCSession.Run("OPEN", edited))
         Assert.Equal(before + 1, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
-        Assert.Single(KernelGeoms(Kcd(), 100))
+        Assert.Single(KernelGeoms(100, Kcd()))
         Assert.Same(Kcd(), OOC_UiMain.OOCMainUI.OOCKernelConnDoc)
         OOCSession.Run("CLOSE")
     End Sub
@@ -365,12 +353,12 @@ Public Class SessionJobsTests
         OOCSession.Run("LAYER", "0", "LINE", "500,500", "600,500")
         Dim lineH = Ents(doc).Last().Handle
         Assert.Contains("2 moved.", OOCSession.Run("MOVE", h & " " & lineH, "", "0,0", "10,5"))
-        Dim g = KernelGeoms(k, 100).First(Function(x) Hex(x.ExternalID) = h)
+        Dim g = KernelGeoms(100, k).First(Function(x) Hex(x.ExternalID) = h)
         Dim xs = g.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR).Select(Function(p) p.X).ToList()
         Dim ys = g.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR).Select(Function(p) p.Y).ToList()
         Assert.Equal(10.0, xs.Min(), 6)
         Assert.Equal(5.0, ys.Min(), 6)
-        Assert.Equal(2, KernelGeoms(k, 100).Count)
+        Assert.Equal(2, KernelGeoms(100, k).Count)
         ' The rebuilt GIS polyline keeps its 4 vertices (no repeated closing vertex), also after a further move.
         Assert.Equal(4, CType(Ents(doc).First(Function(e) e.Handle = h).Obj, Polyline).NumberOfVertices)
         OOCSession.Run("MOVE", h, "", "0,0", "15,-7")
@@ -388,14 +376,14 @@ Public Class SessionJobsTests
         Dim copy = Ents(doc).Last()
         Assert.DoesNotContain(hs, Function(x) x = copy.Handle)
         Assert.False(copy.Apps.Any(Function(a) a.ToUpper().Contains("OOC")))
-        Assert.Equal(2, KernelGeoms(k, 100).Count)
+        Assert.Equal(2, KernelGeoms(100, k).Count)
         OOCSession.Run("ERASE", hs(1), "")
-        Dim left = KernelGeoms(k, 100)
+        Dim left = KernelGeoms(100, k)
         Assert.Single(left)
         Assert.Equal(hs(0), Hex(left(0).ExternalID))
         ' erasing the plain copy is no concern of the kernel
         OOCSession.Run("ERASE", copy.Handle, "")
-        Assert.Single(KernelGeoms(k, 100))
+        Assert.Single(KernelGeoms(100, k))
     End Sub
 
     ''' <summary>H8: SELECT of an OOC area marks it and fills the attribute pane with its attributes; selecting nothing OOC leaves it.</summary>
@@ -516,7 +504,7 @@ Public Class SessionJobsTests
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas("Standard")
         Dim k = Kcd()
-        Assert.Equal(2, KernelGeoms(k, 100).Count)
+        Assert.Equal(2, KernelGeoms(100, k).Count)
         Assert.Equal(2, GisHandles(doc).Count)
         Dim dp = OOC_UiMain.OOCDrawingProperties
         Dim row = dp.DGV_DrawingThemes.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, LstItemTheme).ID = "800000001")
