@@ -17,7 +17,7 @@ Public Class F_OOCAttributes
 
     Private Sub F_OOCAttributes_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         ShowAsFilter = pShowAsFilter
-        pLastWidthSingle = Me.Width
+        pLastWidthSingle = If(pShowAsFilter = 2, Me.Width / 2, Me.Width)
     End Sub
 
     Public Property CMDVisible_getDataFromExistingObject() As Boolean
@@ -143,6 +143,7 @@ Public Class F_OOCAttributes
         calcPoint = calcPoint + New Size(AcadWindowSize.Width / 2, AcadWindowSize.Height / 2)
         calcPoint = Point.Subtract(calcPoint, New Size(Me.Width / 2, Me.Height / 2))
         Me.Location = calcPoint
+        Return calcPoint
     End Function
     Public Sub setSize(NewSize As Size)
         ' Sizes of 500 or less in width, or 300 or less in height, are ignored and the current
@@ -188,7 +189,7 @@ Public Class F_OOCAttributes
         If GeomAttColl Is Nothing AndAlso tmpAttsFrom Is Nothing AndAlso tmpAttsFilter Is Nothing Then
             compareAsFilter = True
             Exit Function
-        ElseIf GeomAttColl Is Nothing OrElse (tmpAttsFrom Is Nothing AndAlso tmpAttsFilter Is Nothing) Then
+        ElseIf GeomAttColl Is Nothing OrElse tmpAttsFilter Is Nothing Then
             compareAsFilter = False
             Exit Function
         End If
