@@ -72,6 +72,7 @@ Public Class F_OOCAttributesFilter
         loc = Point.Add(loc, New Size(CInt(siz.Width / 2), CInt(siz.Height / 2)))
         loc = Point.Subtract(loc, New Size(CInt(Me.Width / 2), CInt(Me.Height / 2)))
         Me.Location = loc
+        Return loc
     End Function
 #End Region
 
@@ -130,7 +131,11 @@ Public Class F_OOCAttributesFilter
                                                 ' Otherwise the comparison is exact, so other Like
                                                 ' pattern characters such as # or [ are taken
                                                 ' literally.
-                                                res = sval Like cAtt.pValStr0
+                                                Try
+                                                    res = sval Like cAtt.pValStr0
+                                                Catch ex As ArgumentException
+                                                    res = False
+                                                End Try
                                             Else
                                                 res = sval = cAtt.pValStr0
                                             End If
@@ -139,9 +144,9 @@ Public Class F_OOCAttributesFilter
                                             res = sval >= cAtt.pValStr0 AndAlso Not (sval > cAtt.pValStr1)
                                         End If
                                     Case GetType(System.Int16).Name, GetType(System.Int32).Name, GetType(System.Int64).Name, GetType(Integer).Name
-                                        ' The leading "0" makes an empty attribute value parse as
-                                        ' 0. For example, "42" becomes "042", which is still 42.
-                                        Dim ival As Long = Int64.Parse("0" & Att.Value.ToString)
+                                        ' An empty attribute value counts as 0. Surrounding blanks
+                                        ' and a sign are accepted by Int64.Parse.
+                                        Dim ival As Long = If(Att.Value.ToString.Trim = "", 0L, Int64.Parse(Att.Value.ToString))
                                         If OPT_FilterEinzelwerte.Checked Then
                                             'einzelwert
                                             res = ival = cAtt.pValInt0
@@ -380,9 +385,9 @@ Public Class F_OOCAttributesFilter
                                     pValInt1 = Int64.Parse(pPropValEnd.ToString)
                                 End If
                             Case GetType(System.Double).Name
-                                pValDbl0 = Double.Parse(pPropValStart.Replace(",", "."))
+                                pValDbl0 = Double.Parse(pPropValStart.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture)
                                 If FormObj.OPT_FilterBereich.Checked Then
-                                    pValDbl1 = Double.Parse(pPropValEnd.ToString.Replace(",", "."))
+                                    pValDbl1 = Double.Parse(pPropValEnd.ToString.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture)
                                 End If
                             Case GetType(System.Boolean).Name
                                 ' Same first-character rule as toBoolean, but empty or unknown
