@@ -111,6 +111,7 @@ Public Class F_OOCConfig
             ' Hiding the form with unsaved changes is treated as an AutoCAD quit, so the close
             ' prompt runs here by hand; any Cancel set on these event args is never read.
             F_OOCConfig_FormClosing(Nothing, New FormClosingEventArgs(CloseReason.ApplicationExitCall, False))
+            pCloseFromAutoCAD_Quit = False
         End If
     End Sub
 
