@@ -88,6 +88,7 @@ Public Class F_OOCCopyPaste
         tP = Point.Add(tP, New Size(CInt(tS.Width / 2), CInt(tS.Height / 2)))
         tP = Point.Subtract(tP, New Size(CInt(Me.Width / 2), CInt(Me.Height / 2)))
         Me.Location = tP
+        tFormPosition = tP
         '
         Return tFormPosition
     End Function
