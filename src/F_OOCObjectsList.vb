@@ -21,6 +21,7 @@ Public Class F_OOCObjectsList
         myPoint = System.Drawing.Point.Add(myPoint, New Size(CInt(mySize.Width / 2), CInt(mySize.Height / 2)))
         myPoint = System.Drawing.Point.Subtract(myPoint, New Size(CInt(Me.Width / 2), CInt(Me.Height / 2)))
         Me.Location = myPoint
+        Return myPoint
     End Function
 
     Private Sub DG_OOCObjects_RowSelected(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles DG_OOCObjects.MouseClick
@@ -49,7 +50,7 @@ Public Class F_OOCObjectsList
 
     Public Property selectionByRowOnly As Boolean
         Get
-            Return DG_OOCObjects.MultiSelect
+            Return Not DG_OOCObjects.MultiSelect
         End Get
         Set(value As Boolean)
             If value Then
