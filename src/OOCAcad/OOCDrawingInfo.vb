@@ -266,7 +266,14 @@ Partial Public Class OOCDrawingInfo
                                     ' ID, e.g. theme 5 under DispRep 2 gives "5|||2". The same
                                     ' theme ID under several DispReps stays apart, and callers of
                                     ' getThemeInfo must pass this composite key for such entries.
-                                    If Not RetColl.Contains(tmpThemeItem.ID.ToString & "|||" & tmpDispRepCfg.ID.ToString) Then RetColl.Add(tmpThemeItem, tmpThemeItem.ID.ToString & "|||" & tmpDispRepCfg.ID.ToString)
+                                    Dim tmpKey As String = tmpThemeItem.ID.ToString & "|||" & tmpDispRepCfg.ID.ToString
+                                    If Not RetColl.Contains(tmpKey) Then
+                                        If RetColl.Contains(tmpThemeItem.ID.ToString) AndAlso CType(RetColl.Item(tmpThemeItem.ID.ToString), LstItemTheme).DispRepVID = tmpDispRepCfg.ID.ToString Then
+                                            RetColl.Add(RetColl.Item(tmpThemeItem.ID.ToString), tmpKey)
+                                        Else
+                                            RetColl.Add(tmpThemeItem, tmpKey)
+                                        End If
+                                    End If
                                 End If
                                 tmpThemeItem = Nothing
                             Next
@@ -407,7 +414,7 @@ Partial Public Class OOCDrawingInfo
     Public Sub setLstItemsThemes_ToDwg(ByRef ThemesColl As Microsoft.VisualBasic.Collection)
         On Error Resume Next
         pLstItemsThemesColl = ThemesColl
-        pIsInitialized_Themes = Not (ThemesColl Is Nothing) AndAlso ThemesColl.Count > 0
+        pIsInitialized_Themes = False
         pIsInitialized_MainTree = False
         Dim lastMsgID As Long
         lastMsgID = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
@@ -464,7 +471,7 @@ Partial Public Class OOCDrawingInfo
         'Try to open the ISHXOOC-Directory, create it if not present
         Dim DictISHXOOC As DBDictionary = Nothing
         Dim newID As ObjectId = getDBDictSubelement(BlockTable, "ISHXOOC")
-        If newID.IsValid Then DictISHXOOC = TrAct.GetObject(newID, OpenMode.ForRead)
+        If newID.IsValid Then DictISHXOOC = TrAct.GetObject(newID, OpenMode.ForWrite)
         If IsNothing(DictISHXOOC) Then
             DictISHXOOC = New DBDictionary
             BlockTable.SetAt("ISHXOOC", DictISHXOOC)
@@ -583,6 +590,13 @@ Partial Public Class OOCDrawingInfo
                         MsgBox("Wert muss > 0.0 und <= 1.0 sein", MsgBoxStyle.OkOnly, "OOC - Hinweis")
                         getProperties_FromDwg()
                     End If
+                Case "DocVersionMjr", "DocVersionMnr"
+                    If CLng(Me(e.ChangedItem.PropertyDescriptor.Name)) >= Short.MinValue AndAlso CLng(Me(e.ChangedItem.PropertyDescriptor.Name)) <= Short.MaxValue Then
+                        setDocInfosProperties_ToDwg()
+                    Else
+                        MsgBox("Wert muss >= " & Short.MinValue & " und <= " & Short.MaxValue & " sein", MsgBoxStyle.OkOnly, "OOC - Hinweis")
+                        getProperties_FromDwg()
+                    End If
                 ' OOCKernelActive is not part of the stored record, so it only reaches the kernel.
                 Case "OOCKernelActive"
                     pKernelConnDoc.Kernel_setKernelActive(CBool(Me("OOCKernelActive")))
@@ -610,7 +624,7 @@ Partial Public Class OOCDrawingInfo
         End Sub
         Public Shared Sub myFinalizeShared()
             pDrawFuncColl = Nothing
-            pDrawFuncColl = Nothing
+            pOOCObjIDColl = Nothing
         End Sub
         ''' <summary>
         ''' Rebuilds both caches from scratch on every call. It always returns True; a draw function
