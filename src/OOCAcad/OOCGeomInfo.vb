@@ -769,7 +769,7 @@ Namespace OOCAcad
                 Dim StrScaleArr() As String = compareScaleString.Split(","c)
                 For Each ScaleString As String In StrScaleArr
                     If ScaleString.Trim.Length > 0 Then
-                        If ScaleString.IndexOf("-"c) >= 0 Then
+                        If ScaleString.Trim.IndexOf("-"c) > 0 Then
                             Dim ScaleArr() As String = ScaleString.Split("-"c)
                             ' Val reads only the leading number of each part and gives 0 for text.
                             ' Only the first two parts of a range are used, so "1000-2500-5000" is
@@ -920,7 +920,7 @@ Namespace OOCAcad
             ' dann halten und ändern, dann wieder abschalten (als das eigentlich (geom-eigen-annoverschiebbare) Objekt erhält man: 
             'Wenn damit der Rep-Geom-Delete (wegen Rep-Wechserl) irgendwann kommt( evtl. falsch geseichertes Attr?, Beeinflussung aud anderen Objekt im selben Layer (?), muß ein RESTORE-Symbol existieren, das in Anno-only-Layer liegend, Geom verhält
 
-            If Me.OOCTheme.DefThemeTypeVID = 1 AndAlso Me.IsDispGeom Then
+            If Me.OOCTheme IsNot Nothing AndAlso Me.OOCTheme.DefThemeTypeVID = 1 AndAlso Me.IsDispGeom Then
                 Dim GeomPointInsert As Autodesk.AutoCAD.Geometry.Point3d = New Autodesk.AutoCAD.Geometry.Point3d
                 Dim GeomRotation As Double = 0.0
                 Dim GeomOk As Boolean = True
@@ -1027,7 +1027,9 @@ Namespace OOCAcad
                             ' Each item's first kernel point is used to look up its element. Only
                             ' a single, unambiguous hit is recorded, and each external ID only
                             ' once, so the redraw lists hold no duplicates.
-                            Dim ActElements As OOCKernel.TORTERIOArray = KernelConnDoc.Kernel_GetElementsByPoint(GeomInfo.OOCThemeID, GeomInfo.KernelPointColl.Item(0))
+                            Dim ActPointColl As OOCKernel.TORTERIOArray = GeomInfo.KernelPointColl
+                            Dim ActElements As OOCKernel.TORTERIOArray = Nothing
+                            If ActPointColl IsNot Nothing AndAlso ActPointColl.Count > 0 Then ActElements = KernelConnDoc.Kernel_GetElementsByPoint(GeomInfo.OOCThemeID, ActPointColl.Item(0))
                             If ActElements IsNot Nothing AndAlso ActElements.Count = 1 AndAlso Not MovedElementsExternalIDs.Contains(DirectCast(ActElements(0), OOCKernel.OOCGeom.OOCGeomBase).ExternalID) Then
                                 ' The two arrays are parallel: theme and external ID share the
                                 ' same index.
@@ -1069,7 +1071,9 @@ Namespace OOCAcad
                         Catch ex As Exception
                             If TransAct IsNot Nothing Then
                                 KernelConnDoc.AcadDocDB_TransActionStop(TransAct, False, False)
+                                TransAct = Nothing
                             End If
+                            Throw
                         Finally
                             If TransAct IsNot Nothing Then
                                 KernelConnDoc.AcadDocDB_TransActionStop(TransAct, True, False)
@@ -1322,15 +1326,15 @@ Namespace OOCAcad
                                         ' end of the data; each entry is a "name:value" string.
                                         Do While intI <= TypVValues.GetLength(0) - 1 AndAlso TypVValues(intI).TypeCode <> 1001
                                             Dim ValueString As String = TypVValues(intI).Value
-                                            ' A value containing more colons is rejoined without
-                                            ' them: "Note:a:b" gives name "Note" with value "ab".
+                                            ' A value containing more colons is rejoined with
+                                            ' them: "Note:a:b" gives name "Note" with value "a:b".
                                             ' Entries with no colon at all are skipped.
                                             If Not ValueString.StartsWith(SubObjPrefix) Then
                                                 '###################################
                                                 Dim Parts() As String = Split(ValueString, ":")
                                                 If Parts.GetUpperBound(0) > 1 Then
                                                     For i As Integer = 2 To Parts.GetUpperBound(0)
-                                                        Parts(1) += Parts(i)
+                                                        Parts(1) += ":" & Parts(i)
                                                     Next
                                                     ReDim Preserve Parts(1)
                                                 End If
@@ -1348,8 +1352,9 @@ Namespace OOCAcad
                                                 Erase Parts
                                             Else
                                                 '############
-                                                Dim OOCAttribEnt() As String = Split(ValueString, ":")
-                                                ' Sub-object entries must hold exactly one colon. A
+                                                Dim OOCAttribEnt() As String = Split(ValueString, ":", 2)
+                                                ' Sub-object entries must hold a colon; further colons
+                                                ' stay in the value. A
                                                 ' name of two parts, such as "OOCSubObj||||7",
                                                 ' starts sub-object 7. The object returned by Clone
                                                 ' is added to the sub-object list, together with a
@@ -1443,6 +1448,7 @@ Namespace OOCAcad
                             End If
                         End If
                         If TypVValues IsNot Nothing Then TypVValues = Nothing
+                        If EED IsNot Nothing Then EED.Dispose()
                         EED = Nothing
                         ' Parent handles are read only for display geometry that has a
                         ' base-handles group, from the Xrecord "ISHXOOC_ParentHandles" in the
@@ -1779,6 +1785,17 @@ Namespace OOCAcad
                     TempResultBuffer = New ResultBuffer(New TypedValue(1001, "ISHXOOC_DispRepAnno"))
                     Ent.XData = TempResultBuffer
                     TempResultBuffer = Nothing
+
+                    TempResultBuffer = New ResultBuffer(New TypedValue(1001, "ISHXOOC_DispRepBaseHandles"))
+                    Ent.XData = TempResultBuffer
+                    TempResultBuffer = Nothing
+
+                    If Not Ent.ExtensionDictionary.IsNull Then
+                        Dim XDict As DBDictionary = Ent.ExtensionDictionary.GetObject(OpenMode.ForWrite)
+                        If XDict IsNot Nothing AndAlso XDict.Contains("ISHXOOC_ParentHandles") Then
+                            XDict.GetAt("ISHXOOC_ParentHandles").GetObject(OpenMode.ForWrite).Erase()
+                        End If
+                    End If
                 Else
                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Element not write-enabled", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.IsError, False, Nothing)
                 End If
