@@ -276,7 +276,7 @@ Public Class OOCKernelConnApp
         If Not myKernelConnDoc Is Nothing Then
             Call myKernelConnDoc.Kernel_FormShow()
         Else
-            TORTERIOMessaging.MessageAdd2("Kernelobject for current drawing not found ('" & TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current.Name & "')", Err, TORTERIOMessaging.MsgTypes.Errors, False, Nothing)
+            TORTERIOMessaging.MessageAdd2("Kernelobject for current drawing not found ('" & If(TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current Is Nothing, "", TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current.Name) & "')", Err, TORTERIOMessaging.MsgTypes.Errors, False, Nothing)
         End If
 
         ' On Error GoTo 0
@@ -290,7 +290,7 @@ Public Class OOCKernelConnApp
         If Not myKernelConnDoc Is Nothing Then
             Call myKernelConnDoc.Kernel_setDebugDrawEnable(Value)
         Else
-            TORTERIOMessaging.MessageAdd2("Kernelobject for current drawing not found ('" & TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current.Name & "')", Err, TORTERIOMessaging.MsgTypes.Errors, False, Nothing)
+            TORTERIOMessaging.MessageAdd2("Kernelobject for current drawing not found ('" & If(TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current Is Nothing, "", TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current.Name) & "')", Err, TORTERIOMessaging.MsgTypes.Errors, False, Nothing)
         End If
 
         ' On Error GoTo 0
