@@ -129,9 +129,11 @@ Partial Public Class OOCKernelConnDoc
 
     Private Sub pNEW_ObjectErased(ByVal DBObject As Autodesk.AutoCAD.DatabaseServices.DBObject) Handles pAcadDocEvents.ObjectErased
         If DBObject IsNot Nothing Then
+            Using XDataRB As Autodesk.AutoCAD.DatabaseServices.ResultBuffer = DBObject.XData
+            If XDataRB Is Nothing Then Exit Sub
             Dim Handle As Boolean = False
             Dim HandleDispRep As Boolean = False
-            For Each XDataTypedValue As Autodesk.AutoCAD.DatabaseServices.TypedValue In DBObject.XData.AsArray
+            For Each XDataTypedValue As Autodesk.AutoCAD.DatabaseServices.TypedValue In XDataRB.AsArray
                 ' The OOC test ignores case, but the Select below matches the app names exactly.
                 ' The loop ends at the first name that selects a GIS or DispRep case.
                 If (XDataTypedValue.TypeCode = 1001 AndAlso XDataTypedValue.Value.ToString.ToUpper Like "*OOC*") = True Then
@@ -176,6 +178,7 @@ Partial Public Class OOCKernelConnDoc
                     End If
                 End If
             Next
+            End Using
         End If
     End Sub
     ''' <summary>
@@ -246,7 +249,7 @@ Partial Public Class OOCKernelConnDoc
                     PoingCollAnnoArr.Add(_OOCGeomInfo2.KernelPointColl.Item(0))
                     pAcadModified_OOCObjInfoColl.Remove(_idx)
 
-                ElseIf _OOCGeomInfo.IsDispGeom = True AndAlso _OOCGeomInfo.OOCTheme.DefThemeTypeVID = 1 Then
+                ElseIf _OOCGeomInfo.IsDispGeom = True AndAlso _OOCGeomInfo.OOCTheme IsNot Nothing AndAlso _OOCGeomInfo.OOCTheme.DefThemeTypeVID = 1 Then
                     Dim _OOCGeomInfo2 As OOCGeomInfo = _OOCGeomInfo.saveGeomMoveVector
 
                     ThemeIDArrFol.Add(_OOCGeomInfo.OOCThemeID)
