@@ -702,9 +702,9 @@ Partial Public Class OOCKernelConnDoc
                 FrmX.setLocation(Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow)
 
 
-                ' For all themes, the dialog gets the distinct OOC object types found, keyed by
-                ' ID, so each type appears once.
-                If OOCThemeID = -1 AndAlso OOCObjID = -1 AndAlso ShowExtendedFilterDialog Then
+                ' For all themes or a whole theme, the dialog gets the distinct OOC object types
+                ' found, keyed by ID, so each type appears once.
+                If OOCObjID = -1 AndAlso ShowExtendedFilterDialog Then
 
                     Dim OOCObjs As New Collection
                     For Each GeomObjInfo As OOCGeomInfo In MyOOCGeomInfoColl
@@ -736,6 +736,7 @@ Partial Public Class OOCKernelConnDoc
                     Next
 
                 End If
+                FrmX.Dispose()
 
             End If
 
