@@ -68,7 +68,7 @@ Partial Public Class OOCKernelConnDoc
                                             ' is collapsed. Both "Line" and
                                             ' "Autodesk.AutoCAD.DatabaseServices.Line" give
                                             ' "AUTODESK.AUTOCAD.DATABASESERVICES.LINE".
-                                            getAssignMatchItem.pAcObjectName = Replace(("Autodesk.AutoCAD.DatabaseServices." & OOCValue(1)).ToUpper, "Autodesk.AutoCAD.DatabaseServices.Autodesk.AutoCAD.DatabaseServices.".ToUpper, "Autodesk.AutoCAD.DatabaseServices.").Trim.ToUpper
+                                            getAssignMatchItem.pAcObjectName = Replace(("Autodesk.AutoCAD.DatabaseServices." & OOCValue(1).Trim).ToUpper, "Autodesk.AutoCAD.DatabaseServices.Autodesk.AutoCAD.DatabaseServices.".ToUpper, "Autodesk.AutoCAD.DatabaseServices.").Trim.ToUpper
                                         Case "BlockName".ToUpper
                                             getAssignMatchItem.pAcBlockName = OOCValue(1).Trim.ToUpper
                                         Case "TextString".ToUpper
@@ -91,7 +91,7 @@ Partial Public Class OOCKernelConnDoc
                                             ' Any value starting with T or t, such as "True",
                                             ' enables annotation creation; anything else disables
                                             ' it.
-                                            getAssignMatchItem.pCreateAsAnnotation = OOCValue(1).ToUpper.StartsWith("T")
+                                            getAssignMatchItem.pCreateAsAnnotation = OOCValue(1).Trim.ToUpper.StartsWith("T")
                                     End Select
                                 End If
                             Next
