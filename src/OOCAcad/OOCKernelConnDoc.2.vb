@@ -500,7 +500,7 @@ Partial Public Class OOCKernelConnDoc
     Friend Function Kernel_GetDisolvedOutlineAttributeAr(ByRef OOCThemeID As Integer, ByRef ExternalID As Long, _
                                                          ByRef OOCObjIDArray As OOCKernel.TORTERIOArray, _
                                                          ByRef WithoutIslandOutlines As Boolean, ByRef ExactChildCheck As Boolean) As OOCKernel.TORTERIOArray
-        Return pKernel.GetDisolvedOutlineAttributeAr(New OOCKernel.OOCKernelMessage(), OOCThemeID, ExternalID, OOCObjIDArray, WithoutIslandOutlines, False, True)
+        Return pKernel.GetDisolvedOutlineAttributeAr(New OOCKernel.OOCKernelMessage(), OOCThemeID, ExternalID, OOCObjIDArray, WithoutIslandOutlines, False, ExactChildCheck)
 
     End Function
 
