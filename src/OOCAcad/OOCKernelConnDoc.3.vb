@@ -314,7 +314,8 @@ Partial Public Class OOCKernelConnDoc
     End Sub
 
     Friend Function OOCGeomToKernel_SingleGeomObject(ByRef ObjID As ObjectId, ByVal IsNew As Boolean, ByVal NewOOCObject As OOCConfig.OOCConfigData.OOCObject, ByVal DeleteGisSourceObj As Boolean, Optional ByVal OOCAttsStr As String = "") As Integer
-        ' Error trapping is off, so any exception in this function reaches the caller.
+        ' Error trapping is off except around formula evaluation, so any other exception in this
+        ' function reaches the caller.
         On Error GoTo 0
 
         Dim count As Integer = 0
@@ -396,6 +397,7 @@ Partial Public Class OOCKernelConnDoc
                                 ' The formula is evaluated before the name is compared. If Err is
                                 ' set afterwards, the error is logged and the value becomes "???".
                                 If tmpAttValue.StartsWith("=") Then 'Formel auswerten
+                                    On Error Resume Next
                                     Err.Clear()
                                     Dim tmpAttFormula As String = tmpAttValue.Substring(1)
                                     tmpAttValue = Kernel_FormulaEval(tmpAttFormula, Nothing, Nothing, 0, Nothing)
@@ -404,6 +406,7 @@ Partial Public Class OOCKernelConnDoc
                                         tmpAttValue = "???"
                                         Err.Clear()
                                     End If
+                                    On Error GoTo 0
                                 End If
                                 If tmpTypeSingleAttribute.Name.ToUpper = tmpAttName Then
                                     tmpTypeSingleAttribute.Value = tmpAttValue
