@@ -89,7 +89,7 @@ Partial Public Class OOCKernelConnDoc
             Dim KernelAttachedAnnotationHandleArray As New TORTERIOArray
             Dim KernelAttachedAnnotationAttributeCollArray As New TORTERIOArray
 
-            ' Exceptions inside are swallowed without a message; only the Finally below still
+            ' Exceptions inside are reported by the Catch below; the Finally below still
             ' runs.
             Try
 
@@ -320,6 +320,11 @@ Partial Public Class OOCKernelConnDoc
 
             Catch ex As Exception
               '----------
+              TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Zuweisung durch Informationen aus ConfigFile ('" & CFGfile & "')",
+                                                ex,
+                                                TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_ALL,
+                                                False,
+                                                Nothing)
             Finally
               ' This also runs after the commit above, so the stop routine is reached a second
               ' time on the success path.
@@ -636,8 +641,8 @@ Partial Public Class OOCKernelConnDoc
 
           '--- call GEOMadd 
           If KernelGeomIDArrayAdd.Count > 0 Then
-            ' When both calls run, the count reported below is the one from Kernel_GeomAdd.
-            KernelGeomAddedCount =
+            ' When both calls run, the count reported below is the sum of both.
+            KernelGeomAddedCount = KernelGeomAddedCount +
               Kernel_GeomAdd(KernelGeomIDArrayAdd,
                              KernelExternalIDArrayAdd,
                              KernelPointCollArrayAdd,
@@ -651,7 +656,11 @@ Partial Public Class OOCKernelConnDoc
         End If
 
       Catch ex As Exception
-
+        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Zuweisung 'mehrfach'",
+                                          ex,
+                                          TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_ALL,
+                                          False,
+                                          Nothing)
       Finally
         '--- ensure the dbtransaction will be stopped
         If ACADTransaction IsNot Nothing Then AcadDocDB_TransActionStop(ACADTransaction,
@@ -784,6 +793,11 @@ Partial Public Class OOCKernelConnDoc
 
       Catch ex As Exception
         '---------------------------------------
+        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Zuweisung 'mehrfach' FDO-Polygone",
+                                          ex,
+                                          TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_ALL,
+                                          False,
+                                          Nothing)
       Finally
         '--- ensure the dbtransaction will be stopped
         If ACADTransaction IsNot Nothing Then AcadDocDB_TransActionStop(ACADTransaction,
