@@ -185,6 +185,7 @@ Partial Public Class OOCKernelConnDoc
                 End If
 
             Catch ex As Exception
+                TORTERIOAcConn.AcSendMessage("Fehler beim Teilen: " & ex.Message, True, False, True)
             Finally
                 ' Whatever transaction is still held when the block ends, including after an
                 ' exception, is stopped here.
@@ -409,7 +410,7 @@ Partial Public Class OOCKernelConnDoc
                     End If
 
                 Catch ex As Exception
-
+                    TORTERIOAcConn.AcSendMessage("Fehler beim Teilen: " & ex.Message, True, False, True)
                 Finally
                     If pTrActMain IsNot Nothing Then Me.AcadDocDB_TransActionStop(pTrActMain, False, False)
                 End Try
