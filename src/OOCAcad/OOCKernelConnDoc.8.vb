@@ -97,6 +97,7 @@ Partial Public Class OOCKernelConnDoc
                     Else
                         ' If the stored handle no longer resolves to an object, the geometry is
                         ' drawn anew instead of updated.
+                        CreateNewGIS = True
                         CreateNewGIS = TrAct.GetObject(TORTERIOAcadConn.TORTERIOAcTools.getObjectIDByHandle(AcadDocDB, Hex(OOCGeomObjBase.ExternalID)), Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead) Is Nothing
                     End If
 
@@ -341,7 +342,7 @@ Partial Public Class OOCKernelConnDoc
                                     ' AndAlso binds tighter than OrElse. Progress is printed at
                                     ' every 50th object or after the time check, whichever comes
                                     ' first.
-                                    If CountObjInfosOut.Count > 0 AndAlso CountObjInfosOut.Count Mod 50 = 0 OrElse Now.Subtract(TimerStart).Duration.Milliseconds > 100 Then
+                                    If CountObjInfosOut.Count > 0 AndAlso CountObjInfosOut.Count Mod 50 = 0 OrElse Now.Subtract(TimerStart).Duration.TotalMilliseconds > 100 Then
                                         ' The text is padded with spaces and cut to 79 characters
                                         ' so that the leading carriage return fully overwrites the
                                         ' previous progress line. For example, "120 Objekte
@@ -375,7 +376,7 @@ Partial Public Class OOCKernelConnDoc
                     If Not OOCDisReps Is Nothing Then
                         For Each OOCDrawObjReturn As OOCGeomInfo In OOCDisReps
                             CountObjInfosOut.Add(OOCDrawObjReturn)
-                            If CountObjInfosOut.Count > 0 AndAlso CountObjInfosOut.Count Mod 50 = 0 OrElse Now.Subtract(TimerStart).Duration.Milliseconds > 100 Then
+                            If CountObjInfosOut.Count > 0 AndAlso CountObjInfosOut.Count Mod 50 = 0 OrElse Now.Subtract(TimerStart).Duration.TotalMilliseconds > 100 Then
                                 TORTERIOAcConn.AcSendMessage(vbCr & Left((CountObjInfosOut.Count() + StartCounter).ToString & " Objekte regeneriert" & Space(79), 79), False, False, False)
                                 TimerStart = Now()
                             End If
