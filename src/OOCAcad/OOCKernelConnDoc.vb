@@ -251,15 +251,14 @@ Partial Public Class OOCKernelConnDoc
                             Try
                                 'nur echte entities als exisitern verarbeiten
                                 EntExtents = TORTERIOAcTools.getAcadOrigExtents3D(ActEnt)
-                                ' A coordinate of exactly 0 is never taken into account, so
-                                ' geometry lying on an axis does not widen the extents. If no
+                                ' Every coordinate is taken into account, including 0. If no
                                 ' entity contributes, the minima stay Double.MaxValue and the
                                 ' maxima stay Double.MinValue. If nothing is found at all, the
                                 ' array stays {0, 0, 0, 0}.
-                                If EntExtents.MinPoint.X <> 0 AndAlso EntExtents.MinPoint.X < RetValue(0) Then RetValue(0) = EntExtents.MinPoint.X
-                                If EntExtents.MinPoint.Y <> 0 AndAlso EntExtents.MinPoint.Y < RetValue(1) Then RetValue(1) = EntExtents.MinPoint.Y
-                                If EntExtents.MaxPoint.X <> 0 AndAlso EntExtents.MaxPoint.X > RetValue(2) Then RetValue(2) = EntExtents.MaxPoint.X
-                                If EntExtents.MaxPoint.Y <> 0 AndAlso EntExtents.MaxPoint.Y > RetValue(3) Then RetValue(3) = EntExtents.MaxPoint.Y
+                                If EntExtents.MinPoint.X < RetValue(0) Then RetValue(0) = EntExtents.MinPoint.X
+                                If EntExtents.MinPoint.Y < RetValue(1) Then RetValue(1) = EntExtents.MinPoint.Y
+                                If EntExtents.MaxPoint.X > RetValue(2) Then RetValue(2) = EntExtents.MaxPoint.X
+                                If EntExtents.MaxPoint.Y > RetValue(3) Then RetValue(3) = EntExtents.MaxPoint.Y
                             Catch ex As Exception
                             End Try
                         End If
@@ -434,9 +433,9 @@ Partial Public Class OOCKernelConnDoc
     Public ReadOnly Property NameShort() As String
         Get
             Dim RetValue As String = Name
-            ' The check is > 0, not >= 0. A name with no backslash is returned whole. Example:
-            ' "C:\plans\a.dwg" gives "a.dwg".
-            If RetValue.IndexOf("\") > 0 Then
+            ' The check is >= 0, so a leading backslash also counts. A name with no backslash is
+            ' returned whole. Example: "C:\plans\a.dwg" gives "a.dwg".
+            If RetValue.IndexOf("\") >= 0 Then
                 RetValue = RetValue.Substring(RetValue.LastIndexOf("\") + 1)
             End If
             Return RetValue
