@@ -258,7 +258,7 @@ Namespace OOCAcad
                                             ' The trailing vbCr lets the next message overwrite
                                             ' the same line.
                                             If pPloyProcCnt Mod 10 = 0 Then
-                                                TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(pPloyProcCnt.ToString & " polylines got (out of " & pSS.GetObjectIds.GetUpperBound(0).ToString & ")" & vbCr, False)
+                                                TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(pPloyProcCnt.ToString & " polylines got (out of " & pSS.GetObjectIds.Length.ToString & ")" & vbCr, False)
                                             End If
                                             Dim PLine As Autodesk.AutoCAD.DatabaseServices.Curve = TryCast(AcadTrans.GetObject(AcadObjID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.Curve)
                                             Dim pGripPnts As Autodesk.AutoCAD.Geometry.Point3dCollection = New Autodesk.AutoCAD.Geometry.Point3dCollection
@@ -419,6 +419,7 @@ Namespace OOCAcad
 
                     If Dummy Then
                         Dim pDistRes = AcadDoc.Editor.GetDistance("Distanz (lotrecht zu Zielpoly): ")
+                        Dummy = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
                         If pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                             pSnapDist = pDistRes.Value
                             Dummy = pSnapDist > pDefTol
@@ -428,6 +429,7 @@ Namespace OOCAcad
 
                     If Dummy Then
                         Dim pDistRes = AcadDoc.Editor.GetDistance("Distanz (zu naechstem Vertex auf Zielpoly): ")
+                        Dummy = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
                         If pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                             pSnapToleranz = pDistRes.Value
                             Dummy = pSnapToleranz > pDefTol
@@ -582,6 +584,7 @@ Namespace OOCAcad
 
                     If Dummy Then
                         Dim pDistRes = AcadDoc.Editor.GetDistance("Distanz, bei der Hilfslinien gezeichnet werden: ")
+                        Dummy = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
                         If pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                             pSearchDist = pDistRes.Value
                             Dummy = pSearchDist > pDefTol
@@ -591,6 +594,7 @@ Namespace OOCAcad
 
                     If Dummy Then
                         Dim pDistRes = AcadDoc.Editor.GetDistance("Distanz, bei der autom. bereinigt wird: ")
+                        Dummy = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
                         If pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                             pSnapDist = pDistRes.Value
                             ' The auto-correct distance must be smaller than the search distance.
@@ -602,7 +606,7 @@ Namespace OOCAcad
                     End If
 
                     Dim mySnapMode As String = "SnapTypeA"
-                    Do
+                    Do While Dummy
 
                         Dim pPolyProcCnt As Integer = 0 ' zum Anzeigen - Polylinien geprüft
                         Dim pLinesCreatedCnt As Integer = 0 ' zum Anzeigen - Linien erzeugt
@@ -612,8 +616,8 @@ Namespace OOCAcad
 
                         Dim pLayerID As Autodesk.AutoCAD.DatabaseServices.ObjectId = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(AcadTrans, AcadDoc.Database, mySnapMode, 7)
 
-                        ' The polyline list is built only once, during the first pass, keyed by
-                        ' hex handle, and the second pass reuses the same myPoly objects.
+                        ' The polyline list is built at the start of each pass, keyed by hex
+                        ' handle, so each pass reads the polylines through its own transaction.
                         If Dummy AndAlso pPLines Is Nothing Then
                             pPLines = New Collection
                             For Each ObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId In pSS.GetObjectIds
@@ -732,6 +736,7 @@ Namespace OOCAcad
                         AcadTrans.Commit()
                         AcadTrans.Dispose()
                         AcadTrans = Nothing
+                        pPLines = Nothing
                         TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbCr & mySnapMode & ": " & pPolyProcCnt.ToString & " Polylinien geprueft (Linien erzeugt: " & pLinesCreatedCnt.ToString & "/Verizes korrigiert: " & pVtxChangeCnt.ToString & ")", True)
                         ' Exactly two passes run, A then B, and the loop always exits after B.
                         If mySnapMode = "SnapTypeA" Then
@@ -1818,7 +1823,7 @@ Namespace OOCAcad
                                     Dim pVtx As OOCKernel.OOCGeom.OOCGeomBaseXYZR = DirectCast(DirectCast(myGeom.Vertizes, ArrayList)(myVtxCnt), OOCKernel.OOCGeom.OOCGeomBaseXYZR)
                                     ' One line per vertex: "HaltungNr,index,X,Y", with coordinates
                                     ' to three decimals.
-                                    pTxtExport = pTxtExport & pHaltNr & "," & myVtxCnt.ToString & "," & pVtx.X.ToString("0.000") & "," & pVtx.Y.ToString("0.000") & vbNewLine
+                                    pTxtExport = pTxtExport & pHaltNr & "," & myVtxCnt.ToString & "," & pVtx.X.ToString("0.000", System.Globalization.CultureInfo.InvariantCulture) & "," & pVtx.Y.ToString("0.000", System.Globalization.CultureInfo.InvariantCulture) & vbNewLine
                                 Next
                             Next
                         End If
