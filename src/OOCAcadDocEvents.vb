@@ -214,11 +214,13 @@ Public Class OOCAcadDocEvents
         ' das PurgeErasedNod TORTERIO_XDATA darf aber auch kein Ereignis auslösen!
         If Not pDBEventsActive Then Exit Sub
         If e.DBObject Is Nothing Then Exit Sub
-        If e.DBObject.XData Is Nothing Then Exit Sub
-        ' Any watched command counts here, including ERASE. The watch list is not consulted.
-        If pAcadCommandActive.Length = 0 Then Exit Sub
-        ' Erased objects with empty XData are ignored. Only objects carrying XData are reported.
-        If e.DBObject.XData.AsArray.GetUpperBound(0) < 0 Then Exit Sub
+        Using pXData As Autodesk.AutoCAD.DatabaseServices.ResultBuffer = e.DBObject.XData
+            If pXData Is Nothing Then Exit Sub
+            ' Any watched command counts here, including ERASE. The watch list is not consulted.
+            If pAcadCommandActive.Length = 0 Then Exit Sub
+            ' Erased objects with empty XData are ignored. Only objects carrying XData are reported.
+            If pXData.AsArray.GetUpperBound(0) < 0 Then Exit Sub
+        End Using
         ' Raising is switched off while subscribers run. Erasures, appends or modifications they
         ' cause are therefore not reported back to them.
         pDBEventsActive = False
@@ -247,7 +249,8 @@ Public Class OOCAcadDocEvents
     Private Sub AcadCommandFailed( _
                     ByVal sender As Object, _
                     ByVal e As Autodesk.AutoCAD.ApplicationServices.CommandEventArgs)
-        ' A failed command raises no CommandEnded and leaves the audit flag unchanged.
+        ' A failed command raises no CommandEnded. A failed AUDIT clears the audit flag.
+        If e.GlobalCommandName.ToUpper = "AUDIT" Then pAcadCommandActive_AUDIT = False
         pAcadCommandActive = ""
     End Sub
     Private Sub AcadCommandEnded( _
