@@ -200,11 +200,11 @@ Partial Public Class OOCDocCommands
 
                         'PntAbsX|PntAbsY
                         If Attrib.Contains("<<OOCPntAbsX>>") Then
-                            Attrib = Attrib.Replace("<<OOCPntAbsX>>", CDbl(DestRow.Item("AnnoPosX")).ToString)
+                            Attrib = Attrib.Replace("<<OOCPntAbsX>>", CDbl(DestRow.Item("AnnoPosX")).ToString.Replace(",", "."))
                         End If
 
                         If Attrib.Contains("<<OOCPntAbsY>>") Then
-                            Attrib = Attrib.Replace("<<OOCPntAbsY>>", CDbl(DestRow.Item("AnnoPosY")).ToString)
+                            Attrib = Attrib.Replace("<<OOCPntAbsY>>", CDbl(DestRow.Item("AnnoPosY")).ToString.Replace(",", "."))
                         End If
 
                         Dim LinkStr As String = TORTERIO_StringPart(Attrib, 0, ":")
@@ -259,7 +259,7 @@ Partial Public Class OOCDocCommands
                                         ' "\n" here is the two characters backslash and n, not a
                                         ' line break, since VB strings have no escapes. Repeated
                                         ' pairs are collapsed, so "a\n\n\nb" becomes "a\nb".
-                                        While DBVal.IndexOf("\n\n") > 0
+                                        While DBVal.IndexOf("\n\n") >= 0
                                             DBVal = DBVal.Replace("\n\n", "\n")
                                         End While
 
