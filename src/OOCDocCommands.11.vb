@@ -145,6 +145,7 @@ Partial Public Class OOCDocCommands
                                                             trDB = AcadDoc.TransactionManager.StartTransaction
 
                                                             For Each curOOCGeomAnno As OOCKernel.OOCGeom.OOCGeomAnnotation In AnnotationListBase
+                                                              Try
                                                                 Dim transSymb As Boolean = True
 
                                                                 'Symbolpositionierungen beruecksichtigen
@@ -176,16 +177,19 @@ Partial Public Class OOCDocCommands
                                                                     rowAnno.Item("AnnoPosX") = annoCenterPt.X + annoSymbExportInfo.AnnoMoveX
                                                                     rowAnno.Item("AnnoPosY") = annoCenterPt.Y + annoSymbExportInfo.AnnoMoveY
                                                                     ' annoItem must be a BlockReference. A failed cast
-                                                                    ' lands in the empty Catch below, which ends the
-                                                                    ' loop over the remaining annotations of this
-                                                                    ' element. Rows collected before the failure are
-                                                                    ' kept in newOptDataRows.
+                                                                    ' lands in the Catch below, which logs it and goes
+                                                                    ' on with the next annotation of this element.
+                                                                    ' Rows collected before the failure are kept in
+                                                                    ' newOptDataRows.
                                                                     rowAnno.Item("AnnoRotRad") = CType(annoItem, BlockReference).Rotation
                                                                     ' The array grows by one slot per accepted
                                                                     ' annotation. With length n it is resized to n+1,
                                                                     ' and the new row goes into index n.
                                                                     ReDim Preserve newOptDataRows(newOptDataRows.GetLength(0)) : newOptDataRows(newOptDataRows.GetLength(0) - 1) = rowAnno
                                                                 End If
+                                                              Catch ex As System.Exception
+                                                                MessageAdd2("Fehler bei Geometrieableitung (AcadHandle: &h" & Hex(curOOCGeomAnno.ExternalID) & ")", ex, MsgTypes.Err, False, Nothing)
+                                                              End Try
                                                             Next
                                                         Catch ex As System.Exception
 
@@ -207,9 +211,9 @@ Partial Public Class OOCDocCommands
                                                                 '----------------------------------------
                                                                 '-nur Annotation
                                                                 Try
-                                                                    ' An exception in this block is swallowed by the
-                                                                    ' empty Catch. newDataRow may then be Nothing, and
-                                                                    ' the element is skipped without a message.
+                                                                    ' An exception in this block is logged by the
+                                                                    ' Catch. newDataRow may then be Nothing, and the
+                                                                    ' element is skipped.
                                                                     trDB = AcadDoc.TransactionManager.StartTransaction
                                                                     Dim transSymb As Boolean = True
 
@@ -233,6 +237,7 @@ Partial Public Class OOCDocCommands
                                                                         newDataRow.Item("AnnoRotRad") = CType(annoItem, BlockReference).Rotation
                                                                     End If
                                                                 Catch ex As System.Exception
+                                                                    MessageAdd2("Fehler bei Geometrieableitung (AcadHandle: &h" & Hex(CurOOCGeomElem.ExternalID) & ")", ex, MsgTypes.Err, False, Nothing)
 
                                                                 Finally
                                                                     If Not trDB Is Nothing Then trDB.Dispose() : trDB = Nothing
@@ -600,11 +605,11 @@ Partial Public Class OOCDocCommands
                                                                         ' come from the annotation centre plus the move
                                                                         ' offsets.
                                                                         If attribEvalStr.Contains("<<OOCPntAbsX>>") Then
-                                                                            attribEvalStr = attribEvalStr.Replace("<<OOCPntAbsX>>", CDbl(curDataRow.Item("AnnoPosX")).ToString)
+                                                                            attribEvalStr = attribEvalStr.Replace("<<OOCPntAbsX>>", CDbl(curDataRow.Item("AnnoPosX")).ToString.Replace(",", "."))
                                                                         End If
 
                                                                         If attribEvalStr.Contains("<<OOCPntAbsY>>") Then
-                                                                            attribEvalStr = attribEvalStr.Replace("<<OOCPntAbsY>>", CDbl(curDataRow.Item("AnnoPosY")).ToString)
+                                                                            attribEvalStr = attribEvalStr.Replace("<<OOCPntAbsY>>", CDbl(curDataRow.Item("AnnoPosY")).ToString.Replace(",", "."))
                                                                         End If
 
                                                                         ' The field name is the text before the first ':',
@@ -672,7 +677,7 @@ Partial Public Class OOCDocCommands
                                                                                         ' backslash and n, not line breaks. Repeated runs
                                                                                         ' are collapsed one step per pass, so "a\n\n\nb"
                                                                                         ' becomes "a\nb".
-                                                                                        While workStr.IndexOf("\n\n") > 0
+                                                                                        While workStr.IndexOf("\n\n") >= 0
                                                                                             workStr = workStr.Replace("\n\n", "\n")
                                                                                         End While
                                                                                         workStr = workStr.Trim
