@@ -147,7 +147,7 @@ Partial Public Class OOCDocCommands
                                 If ("|||" & OOCDrawFunc.OOCDrawFuncPropsA.ShpOut_AttributesEval).ToUpper.Contains("|||" & VariableName.ToUpper & ",") Then
                                     Dim varWertePaare() As String = Split(OOCDrawFunc.OOCDrawFuncPropsA.ShpOut_AttributesEval, "|||")
                                     For Each pair As String In varWertePaare
-                                        If pair.ToUpper.StartsWith(VariableName.ToUpper) Then
+                                        If pair.ToUpper.StartsWith(VariableName.ToUpper & ",") Then
                                             If pair.Contains(":") Then
                                                 ' Mid is 1-based and IndexOf is 0-based, so +2
                                                 ' starts right after the colon. For example, in
