@@ -218,7 +218,7 @@ Partial Public Class OOCDocCommands
                                 ' filter "((a=1)) && (b=2)".
                                 For Each oocObjID_Filtr As String In strOOCObjIDs.Split(";"c)
                                     Dim oocObjID As String = TORTERIOTools.TORTERIOString.TORTERIO_StringPart(oocObjID_Filtr, 0, "(").Trim
-                                    Dim filtrStr As String = Mid(oocObjID_Filtr, oocObjID.Length + 1).Trim
+                                    Dim filtrStr As String = Mid(oocObjID_Filtr.TrimStart, oocObjID.Length + 1).Trim
                                     If strOOCObjFilter.Length > 0 Then
                                         filtrStr = "(" & filtrStr & ") && (" & strOOCObjFilter & ")"
                                     End If
