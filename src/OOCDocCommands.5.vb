@@ -199,6 +199,7 @@ Partial Public Class OOCDocCommands
             End If
 
         Catch ex As Exception
+            Call TORTERIOMessaging.MessageAdd2("Fehler beim Kopieren der Attribute zwischen Themen", ex)
         Finally
             If Not Trans Is Nothing Then
                 Trans.Dispose()
@@ -373,6 +374,7 @@ Partial Public Class OOCDocCommands
 
                             Dim PolyObjID As ObjectId = getObjectIDByHandle(AcadDoc.Database, GeomPoly.ExternalID)
                             Dim gi As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(_KernelConnDoc, PolyObjID, Trans)
+                            If gi Is Nothing Then Continue While
                             Dim StrName As String, Nr1Str As String, Nr2Str As String, NrResult As String
 
                             StrName = FdoData.Item("STRASSENAME").ToString.Trim
