@@ -337,6 +337,7 @@ Partial Public Class OOCDocCommands
                                         ObjectIDs.Add(PolyIslAcad2D.Handle.Value)
                                         GeomFrames.Add(getPointsFromEntity(CType(PolyIslAcad2D, Entity), OOCKernelConnDoc.Tolerance, 0))
                                         Attributes.Add(OOCInfo.OOCAttributes)
+                                        DispAbsPositions.AddP(New OOCKernel.OOCGeom.OOCGeomBaseXYZR(0, 0, 0))
                                         ' These entities are erased after the kernel transfer when
                                         ' CadGeom_Delete is set.
                                         EntsErased.Add(PolyIslAcad2D.ObjectId)
@@ -394,7 +395,7 @@ Partial Public Class OOCDocCommands
                                 Dim FormulaElmValue As String = Mid(FormulaElms(FormulaAct), FormulaElmKey.Length + 2)
                                 If FormulaElmValue.StartsWith("=") Then FormulaElmValue = Mid(FormulaElmValue, 2)
 
-                                Dim FormulaValHelp As String = ExChangeMain.FormulaEval(FormulaElmValue, EvalMode).ToString
+                                Dim FormulaValHelp As String = Convert.ToString(ExChangeMain.FormulaEval(FormulaElmValue, EvalMode))
                                 ' An evaluation result containing SYNTAXERROR or EXCEPTION is
                                 ' discarded and the unevaluated text is kept as the value. The
                                 ' error branch below is reached only when that value is empty.
@@ -544,8 +545,8 @@ Partial Public Class OOCDocCommands
 
                                     End Select
 
-                                    DispAbsPositions.AddP(PointPosAbsolut)
                                     If AcadEntToErase IsNot Nothing Then
+                                        DispAbsPositions.AddP(PointPosAbsolut)
 
 
                                         ExChangeMain.setEntToShpImportLayer(Trans, AcadDoc, AcadEntToErase, GisDSAct.Name)
@@ -657,14 +658,15 @@ Partial Public Class OOCDocCommands
                 docLock.Dispose() : docLock = Nothing
 
                 TORTERIOAcConn.AcSendMessage(vbCrLf & "SHP-Daten Übergabe an OoC Kern", True, False, True)
-                OOCKernelConnDoc.Kernel_GeomAdd(ParentIDs, ObjectIDs, GeomFrames, Attributes, Nothing, DispAbsPositions, False)
+                Dim AddCount As Integer = OOCKernelConnDoc.Kernel_GeomAdd(ParentIDs, ObjectIDs, GeomFrames, Attributes, Nothing, DispAbsPositions, False)
                 'Übergabe der Annotationsdaten
                 OOCKernelConnDoc.Kernel_GeomAnnotationAdd(AnnoTxt, AnnoObjectIDs, GeomSeqs, True, ObjectFrames, AnnoDispScale, AnnoScale)
 
 
                 ' Erasure needs a new lock and transaction because the first ones were released
-                ' before the kernel calls. Invalid or already erased ids are skipped, and errors
-                ' here are swallowed, so the import still counts as done.
+                ' before the kernel calls. Invalid or already erased ids are skipped, the originals
+                ' only when the kernel took every geometry, and errors here are reported while
+                ' the import still counts as done.
                 If My.Settings.CadGeom_Delete Then
                     Try
                         docLock = AcadDoc.LockDocument
@@ -672,7 +674,7 @@ Partial Public Class OOCDocCommands
 
                         Dim ObjId As ObjectId
                         For Each ObjId In EntsErased
-                            If ObjId.IsValid AndAlso Not ObjId.IsErased Then Trans.GetObject(ObjId, OpenMode.ForWrite).Erase()
+                            If AddCount >= ObjectIDs.Count AndAlso ObjId.IsValid AndAlso Not ObjId.IsErased Then Trans.GetObject(ObjId, OpenMode.ForWrite).Erase()
 
                         Next
                         For Each ObjIdState As ObjectId In EntsStates
@@ -683,6 +685,7 @@ Partial Public Class OOCDocCommands
                         docLock.Dispose() : docLock = Nothing
 
                     Catch ex As Exception
+                        TORTERIOMessaging.MessageAdd2("Fehler beim Löschen der Ursprungselemente", ex,,,)
                     Finally
                         If Trans IsNot Nothing Then Trans.Dispose() : Trans = Nothing
                     End Try
