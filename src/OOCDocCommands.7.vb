@@ -65,7 +65,7 @@ Partial Public Class OOCDocCommands
 
                                                 End If
                                             Else
-                                                TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der DispRep für Shp-Import. Fehler: " & result.ToString,
+                                                TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der DispRep für Shp-Import. Fehler: " & Convert.ToString(result),
                                                                  Nothing, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
                                                 DrawFunc = Nothing
                                             End If
@@ -294,6 +294,8 @@ Partial Public Class OOCDocCommands
             End If
 
         Catch ex As Exception
+            TORTERIOMessaging.MessageAdd2("Fehler bei Shp-Import.",
+                                          ex, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
         Finally
             KernelConnDoc.AcadEventsActive = AcadEventsActive
             If Not acDocLock Is Nothing Then
@@ -371,7 +373,7 @@ Partial Public Class OOCDocCommands
             If success Then
                 For Each oocTab As DataTable In GeomDataSet.Tables
                     If TORTERIOMapConn.createMapODTable2(oocTab, 10, shpFieldAttribs).Length = 0 Then
-                        success = True
+                        success = False
                         If Not success Then Exit For
                     End If
                 Next
@@ -419,6 +421,9 @@ Partial Public Class OOCDocCommands
             End If
 
         Catch ex As Exception
+            TORTERIOMessaging.MessageAdd2("Fehler bei Shp-Export.",
+                                          ex, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
+            AcSendMessage("" & vbCrLf & "Fehler bei Export aufgetreten, siehe FehlerLog", True, False, True)
         Finally
             If Not acDocLock Is Nothing Then
                 acDocLock.Dispose()
