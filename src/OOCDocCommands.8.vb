@@ -27,9 +27,9 @@ Partial Public Class OOCDocCommands
 
         Dim DoKernelGeomDraw As Boolean = KernelConnDoc.OOCKernel.GeomDrawEnable
 
-        ' The first four lists run in parallel. Every accepted island or geometry adds exactly one
-        ' entry to each, so index n in each list describes the same entity. GeomDisp_AL is filled
-        ' only in the second pass.
+        ' The first five lists run in parallel. Every accepted island or geometry adds exactly one
+        ' entry to each, so index n in each list describes the same entity. Islands get a zero
+        ' displacement in GeomDisp_AL.
         Dim GeomID_AL As New TORTERIOArray
         Dim GeomDefKeyVar_AL As New TORTERIOArray
         Dim GeomPoints_AL As New TORTERIOArray
@@ -105,6 +105,7 @@ Partial Public Class OOCDocCommands
                                                 GeomDefKeyVar_AL.Add(Ent.Handle.Value)
                                                 GeomPoints_AL.Add(OOCDrawFunc.getPointsFromEntity(Ent, KernelConnDoc.Tolerance)) 'Entity.AcadEnt
                                                 GeomAttribute_AL.Add(OOCGeomInfo.OOCAttributes)
+                                                GeomDisp_AL.AddP(New OOCGeom.OOCGeomBaseXYZR(0, 0, 0))
 
                                                 ObjectIDColl.Add(Ent.ObjectId)
 
@@ -149,6 +150,7 @@ Partial Public Class OOCDocCommands
                                 GeomDefKeyVar_AL.Add(Ent.Handle.Value)
                                 GeomPoints_AL.Add(OOCDrawFunc.getPointsFromEntity(Ent, KernelConnDoc.Tolerance)) 'Entity.AcadEnt
                                 GeomAttribute_AL.Add(OOCGeomInfo.OOCAttributes)
+                                GeomDisp_AL.AddP(New OOCGeom.OOCGeomBaseXYZR(0, 0, 0))
 
                                 ObjectIDColl.Add(Ent.ObjectId)
 
@@ -175,6 +177,7 @@ Partial Public Class OOCDocCommands
                         ' In tables without an EntIsIsland column, every row counts as an element.
                         If CInt(Row.Item("OOCObjectID")) >= 0 AndAlso
                             (Not dt.Columns.Contains("EntIsIsland") OrElse
+                            IsDBNull(Row.Item("EntIsIsland")) OrElse
                             Not CBool(Row.Item("EntIsIsland"))) Then
 
                             Try
@@ -198,14 +201,11 @@ Partial Public Class OOCDocCommands
                                         ' nor moved to the error layer.
                                         Select Case ConfigOOCObjectDrawFuncPropsA.OOCObjectDrawFunc.OOCDrawFuncPropsSubType.ToString
                                             Case GetType(OOCConfigData.OOCObjectExchangeFunc_ImportGeom).ToString
-                                                GeomID_AL.Add(CType(ConfigOOCObject.OOCTheme, OOCConfigData.OOCBaseClass).ID)
-
                                                 Dim OOCGeomInfo As OOCGeomInfo = New OOCGeomInfo(KernelConnDoc)
                                                 ' Unlike islands, elements take their attributes
                                                 ' from the row's own object.
                                                 OOCGeomInfo.OOCObject = ConfigOOCObject
-                                                GeomDefKeyVar_AL.Add(Ent.Handle.Value)
-                                                GeomPoints_AL.Add(OOCDrawFunc.getPointsFromEntity(Ent, KernelConnDoc.Tolerance)) 'Entity.AcadEnt
+                                                Dim tGeomPoints As Object = OOCDrawFunc.getPointsFromEntity(Ent, KernelConnDoc.Tolerance) 'Entity.AcadEnt
 
                                                 '****************************************************
                                                 'Geometrieattribute 
@@ -248,7 +248,7 @@ Partial Public Class OOCDocCommands
                                                             ' arrive as the value. A real result that happens to
                                                             ' contain one of those words is also treated as
                                                             ' failed.
-                                                            Dim tAttValueFormulaEval As String = FormulaEval(tAttValue, ShpImportEvalMode).ToString
+                                                            Dim tAttValueFormulaEval As String = Convert.ToString(FormulaEval(tAttValue, ShpImportEvalMode))
 
                                                             If Not tAttValueFormulaEval.ToUpper Like "*SYNTAXERROR*" AndAlso
                                                                 Not tAttValueFormulaEval.ToUpper Like "*EXCEPTION*" Then
@@ -293,11 +293,6 @@ Partial Public Class OOCDocCommands
                                                         Next
                                                     End If
                                                 End If
-                                                ' Together with the Adds above, these keep one entry
-                                                ' per entity in each list. The row order here is the
-                                                ' order sent to the kernel.
-                                                GeomAttribute_AL.Add(OOCGeomInfo.OOCAttributes)
-                                                ObjectIDColl.Add(Ent.ObjectId)
 
                                                 '****************************************************
                                                 'ROTATION/YPRESERv/Verschiebung
@@ -307,7 +302,7 @@ Partial Public Class OOCDocCommands
                                                 If ConfigOOCObject.OOCTheme.DefThemeTypeVID = 1 Then
                                                     'alle dynamischen GeomDefs
                                                     'tOOCGeomBaseXYZR ist mit den Punkten vom OOCGeomPoints_AL identent aber nur was Rotation und Verschiebung
-                                                    Dim OOCGeomBaseXYZR As OOCGeomBaseXYZR = CType(CType(GeomPoints_AL(GeomPoints_AL.Count - 1), TORTERIOArray)(0), OOCGeomBaseXYZR)
+                                                    Dim OOCGeomBaseXYZR As OOCGeomBaseXYZR = CType(CType(tGeomPoints, TORTERIOArray)(0), OOCGeomBaseXYZR)
 
                                                     If Not ConfigOOCObjectDrawFuncPropsA.ShpIn_RotationEval Is Nothing AndAlso
                                                         ConfigOOCObjectDrawFuncPropsA.ShpIn_RotationEval.Length > 0 Then
@@ -360,6 +355,14 @@ Partial Public Class OOCDocCommands
                                                         tOOCGeomBaseXYZR.Y = tOOCGeomBaseXYZR.Y - OOCGeomBaseXYZR.Y
                                                     End If
                                                 End If
+                                                ' These keep one entry per entity in each list and
+                                                ' are made only once everything above has succeeded.
+                                                ' The row order here is the order sent to the kernel.
+                                                GeomID_AL.Add(CType(ConfigOOCObject.OOCTheme, OOCConfigData.OOCBaseClass).ID)
+                                                GeomDefKeyVar_AL.Add(Ent.Handle.Value)
+                                                GeomPoints_AL.Add(tGeomPoints)
+                                                GeomAttribute_AL.Add(OOCGeomInfo.OOCAttributes)
+                                                ObjectIDColl.Add(Ent.ObjectId)
                                                 GeomDisp_AL.AddP(tOOCGeomBaseXYZR)
 
 
@@ -474,14 +477,14 @@ Partial Public Class OOCDocCommands
 
                 If GeomDefKeyVar_AL.Count > 0 Then
                     AcSendMessage(vbCr & GeomDefKeyVar_AL.Count.ToString & " Elemente werden an OoC-Kernel übergeben", True, False, True)
-                    ' Originals are erased below for every collected id whenever CadGeom_Delete is
-                    ' set. AddCount is only reported and does not limit what gets erased.
+                    ' Originals are erased below only when CadGeom_Delete is set and the kernel
+                    ' accepted every geometry that was sent.
                     Dim AddCount As Integer = KernelConnDoc.Kernel_GeomAdd(GeomID_AL, GeomDefKeyVar_AL, GeomPoints_AL, GeomAttribute_AL, Nothing, GeomDisp_AL, False)
                     AcSendMessage(vbCr & AddCount.ToString & " Elemente übernommen", True, False, True)
 
 
                     'beseitige die Ursprungselemente, wenn sie in den Kernel übernommen worden sind.
-                    If My.Settings.CadGeom_Delete AndAlso ObjectIDColl.Count > 0 Then
+                    If My.Settings.CadGeom_Delete AndAlso ObjectIDColl.Count > 0 AndAlso AddCount >= GeomDefKeyVar_AL.Count Then
                         Try
                             AcadTrans = AcadDoc.TransactionManager.StartTransaction
                             For Each ObjId As ObjectId In ObjectIDColl
@@ -492,6 +495,7 @@ Partial Public Class OOCDocCommands
                             Next
                             AcadTrans.Commit()
                         Catch ex As Exception
+                            TORTERIOMessaging.MessageAdd2("Fehler beim Löschen der Ursprungselemente", ex,,,)
                         Finally
                             If Not AcadTrans Is Nothing Then
                                 ' If erasing throws before Commit, Dispose aborts this transaction
@@ -511,7 +515,7 @@ Partial Public Class OOCDocCommands
                     Dim AddCount As Integer = KernelConnDoc.Kernel_GeomAnnotationAdd(AnnoID_AL, AnnoKeyVar_Al, AnnoPosition, True, AnnoInsertionOffsetX, Nothing, Nothing)
                     AcSendMessage(vbCr & AddCount.ToString & " Annotations übernommen", True, False, True)
 
-                    If My.Settings.CadGeom_Delete AndAlso AnnoObjectIDColl.Count > 0 Then
+                    If My.Settings.CadGeom_Delete AndAlso AnnoObjectIDColl.Count > 0 AndAlso AddCount >= AnnoKeyVar_Al.Count Then
                         Try
                             AcadTrans = AcadDoc.TransactionManager.StartTransaction
                             For Each ObjId As ObjectId In AnnoObjectIDColl
@@ -521,6 +525,7 @@ Partial Public Class OOCDocCommands
                             Next
                             AcadTrans.Commit()
                         Catch ex As Exception
+                            TORTERIOMessaging.MessageAdd2("Fehler beim Löschen der Ursprungselemente", ex,,,)
                         Finally
                             If Not AcadTrans Is Nothing Then
                                 DirectCast(AcadTrans, IDisposable).Dispose()
@@ -532,7 +537,9 @@ Partial Public Class OOCDocCommands
 
             End If
 
+            RetVal = True
         Catch ex As Exception
+            TORTERIOMessaging.MessageAdd2("Fehler bei Übergabe an OoC-Kernel", ex,,,)
         Finally
             ' An open transaction is left here only when something threw before the commit.
             ' Disposing an uncommitted transaction aborts it, so every change made through
