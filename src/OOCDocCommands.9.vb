@@ -128,6 +128,7 @@ Partial Public Class OOCDocCommands
                                                 End If
 
                                                 Dim tmpEntities As New DBObjectCollection
+                                                Dim tmpLabels As New Collection
                                                 Dim tmpPolyA As Autodesk.AutoCAD.DatabaseServices.MPolygon = Nothing
                                                 Dim tmpPolyL As Autodesk.AutoCAD.DatabaseServices.Polyline = Nothing
 
@@ -184,6 +185,7 @@ Partial Public Class OOCDocCommands
                                                                         Dim tmpVert As OOCGeom.OOCGeomBaseXYZR = CType(oLabel.Vertizes(0), OOCGeom.OOCGeomBaseXYZR)
                                                                         Dim tmpDBP As New DBPoint(New Point3d(tmpVert.X, tmpVert.Y, tmpVert.Z))
                                                                         tmpEntities.Add(tmpDBP)
+                                                                        tmpLabels.Add(oLabel)
                                                                     End If
                                                                 Next
                                                             End If
@@ -256,6 +258,9 @@ Partial Public Class OOCDocCommands
                                                                     tmpPolyL.Dispose()
                                                                     tmpPolyL = Nothing
                                                                 End If
+                                                            Else
+                                                                tmpPolyA.Dispose()
+                                                                tmpPolyA = Nothing
                                                             End If
                                                         Else
                                                             ' Labels mitnehmen
@@ -273,6 +278,7 @@ Partial Public Class OOCDocCommands
                                                                         Dim tmpVert As OOCGeom.OOCGeomBaseXYZR = CType(oLabel.Vertizes(0), OOCGeom.OOCGeomBaseXYZR)
                                                                         Dim tmpDBP As New DBPoint(New Point3d(tmpVert.X, tmpVert.Y, tmpVert.Z))
                                                                         tmpEntities.Add(tmpDBP)
+                                                                        tmpLabels.Add(oLabel)
                                                                     End If
                                                                 Next
                                                             End If
@@ -322,6 +328,7 @@ Partial Public Class OOCDocCommands
                                                                         oGeomAttr = New OOCKernel.TORTERIOAttribute("OOCEntRot", (CType(oGeom.Vertizes(0), OOCGeom.OOCGeomBaseXYZR)).Rotation)
                                                                         oGeom.Attributes.Add(oGeomAttr, oGeomAttr.Key)
                                                                         'OOCGeom.OOCGeomNote: um den Annofesten Punkt zu erhalten
+                                                                        If oGeomInfo Is Nothing Then oGeomInfo = New OOCGeomInfo(KernelConnDoc)
                                                                         oGeomAttr = New OOCKernel.TORTERIOAttribute("OOCPntAbsX", CType(tmpEnt, DBPoint).Position.X + Math.Round(oGeomInfo.AnnoMoveX, 6))
                                                                         oGeom.Attributes.Add(oGeomAttr, oGeomAttr.Key)
                                                                         oGeomAttr = New OOCKernel.TORTERIOAttribute("OOCPntAbsY", CType(tmpEnt, DBPoint).Position.Y + Math.Round(oGeomInfo.AnnoMoveY, 6))
@@ -330,15 +337,23 @@ Partial Public Class OOCDocCommands
                                                                 Else
                                                                     ' tmpEntCount is the position of tmpEnt in
                                                                     ' tmpEntities, counted from 0. Here it selects the
-                                                                    ' entry of oGeom.LabelObjects that supplies the
-                                                                    ' rotation and anchor values.
-                                                                    Dim oLabel As OOCGeom.OOCGeomAnnotation = CType(oGeom.LabelObjects(tmpEntCount), OOCGeom.OOCGeomAnnotation)
+                                                                    ' matching entry of tmpLabels (the labels whose points
+                                                                    ' were added), or of oGeom.LabelObjects when no label
+                                                                    ' points were added, which supplies the rotation and
+                                                                    ' anchor values.
+                                                                    Dim oLabel As OOCGeom.OOCGeomAnnotation
+                                                                    If tmpLabels.Count > 0 Then
+                                                                        oLabel = CType(tmpLabels(tmpEntCount + 1), OOCGeom.OOCGeomAnnotation)
+                                                                    Else
+                                                                        oLabel = CType(oGeom.LabelObjects(tmpEntCount), OOCGeom.OOCGeomAnnotation)
+                                                                    End If
 
                                                                     Dim oGeomInfo As OOCGeomInfo = OOCGeomInfo.getOOCGeomInfo(KernelConnDoc, getObjectIDByHandle(AcadDoc.Database, CType(oLabel, OOCGeom.OOCGeomBase).ExternalID), OOCKernelTA)
                                                                     'OOCGeom.OOCGeomNote: um die richtige Rotation zu erhalten
                                                                     oGeomAttr = New OOCKernel.TORTERIOAttribute("OOCEntRot", (CType(oLabel.Vertizes(0), OOCGeom.OOCGeomBaseXYZR)).Rotation)
                                                                     oGeom.Attributes.Add(oGeomAttr, oGeomAttr.Key)
                                                                     'OOCGeom.OOCGeomNote: um den Annofesten Punkt zu erhalten
+                                                                    If oGeomInfo Is Nothing Then oGeomInfo = New OOCGeomInfo(KernelConnDoc)
                                                                     oGeomAttr = New OOCKernel.TORTERIOAttribute("OOCPntAbsX", CType(tmpEnt, DBPoint).Position.X + Math.Round(oGeomInfo.AnnoMoveX, 6))
                                                                     oGeom.Attributes.Add(oGeomAttr, oGeomAttr.Key)
                                                                     oGeomAttr = New OOCKernel.TORTERIOAttribute("OOCPntAbsY", CType(tmpEnt, DBPoint).Position.Y + Math.Round(oGeomInfo.AnnoMoveY, 6))
