@@ -110,6 +110,7 @@ Partial Public Class OOCDocCommands
                     ' command runs overwrites the name.
                     pOOCLastCommand = OOCFunctionName
                     TORTERIOAcadConn.TORTERIOAcConn.AcSendCommand("OOCCommand" & vbCr)
+                    bOK = True
                 Else
                     TORTERIOMessaging.MessageAdd2("Kein gültiger Befehl '" & OOCFunctionName & "'")
                 End If
@@ -308,7 +309,9 @@ Partial Public Class OOCDocCommands
                         ' Commits only when all three layers were cleared. Otherwise disposing
                         ' the transaction rolls back any partial deletions.
                         If bCleanOK Then hTA.Commit()
-                    Catch
+                    Catch ex As System.Exception
+                        TORTERIOMessaging.MessageAdd2("Fehler beim Leeren der Bereinigungslayer", ex)
+                        bCleanOK = False
                     Finally
                         If Not hTA Is Nothing Then
                             hTA.Dispose()
@@ -374,7 +377,7 @@ Partial Public Class OOCDocCommands
 
 
         Catch ex As System.Exception
-
+            TORTERIOMessaging.MessageAdd2("Fehler bei Funktion 'Linie folgen'", ex)
         Finally
             OOC_UiMain.OOCMainUI.OOCKernelConnDoc.AcadEventsActive = bEventLast
         End Try
