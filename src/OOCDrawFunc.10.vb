@@ -307,7 +307,7 @@ Partial Public Class OOCDrawFunc
         Dim DbText As DBText = Nothing 'Datenbank-Text
         Try
             Dim SpaceModel As BlockTableRecord
-            SpaceModel = TORTERIOAcTools.getModelSpace(TrAct, KernelConnDoc.AcadDocDB, OpenMode.ForRead)
+            SpaceModel = TORTERIOAcTools.getModelSpace(TrAct, KernelConnDoc.AcadDocDB, OpenMode.ForWrite)
 
             For Each AnnoBase As AnnoBase In AnnoBaseColl
 
