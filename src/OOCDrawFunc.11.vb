@@ -224,6 +224,7 @@ Partial Public Class OOCDrawFunc
             Next
         End If
 
+        Return Tmp_AttFillOut.Count > 0
 
     End Function
 
