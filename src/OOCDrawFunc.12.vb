@@ -26,12 +26,12 @@ Partial Public Class OOCDrawFunc
         If OOCDrawFuncPropsA.BlockRotAdditiveAtt.Trim.Length > 0 Then
             ' The additive rotation is in degrees; 90 adds PI/2 radians. A result that Val reads
             ' as 0, including non-numeric text, leaves the rotation unchanged.
-            ValDbl = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.BlockRotAdditiveAtt, KernelGeomObj.Attributes, Nothing, 0, Nothing))
+            ValDbl = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.BlockRotAdditiveAtt, KernelGeomObj.Attributes, Nothing, 0, Nothing).Replace(",", "."))
             If ValDbl <> 0 Then Rotation1 = Rotation1 + (ValDbl * System.Math.PI) / 180
         End If
         ' Everything after the block name is rejoined with "|||", so the sub-object check sees the
         ' whole parameter text.
-        If BlParams.GetUpperBound(0) > 1 Then
+        If BlParams.GetUpperBound(0) > 0 Then
             Dim AddInfos As String = BlParams(1)
             For CounterIS As Integer = 2 To BlParams.GetUpperBound(0)
                 AddInfos = AddInfos & "|||" & BlParams(CounterIS)
@@ -72,6 +72,7 @@ Partial Public Class OOCDrawFunc
                     ' The visibility is set and committed in its own transaction before
                     ' BlockDefConvertToStatic runs on the database.
                     Dim TrBlockConversion = KernelConnDoc.AcadDocDB.TransactionManager.StartTransaction
+                    Try
                     Dim DynBlockRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = TrBlockConversion.GetObject(DynBlockRefObjID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
                     Dim DynBlProperties As Autodesk.AutoCAD.DatabaseServices.DynamicBlockReferencePropertyCollection = DynBlockRef.DynamicBlockReferencePropertyCollection
                     If DynBlProperties IsNot Nothing AndAlso DynBlProperties.Count > 0 Then
@@ -92,6 +93,9 @@ Partial Public Class OOCDrawFunc
                     TrBlockConversion.Commit()
                     TrBlockConversion.Dispose()
                     TrBlockConversion = Nothing
+                    Finally
+                        If TrBlockConversion IsNot Nothing Then TrBlockConversion.Dispose()
+                    End Try
                     If Not TORTERIOAcTools.BlockDefConvertToStatic(KernelConnDoc.AcadDocDB, DynBlockRefObjID, CopyBlockReplaceName, True) Then
                         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Konvertierung dynamischem Block zu statischem Block ('" & CopyBlockReplaceName & "')", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                     End If
