@@ -286,8 +286,8 @@ Partial Public Class OOCDrawFunc
                                                         AnnoLine.EndPoint = NearestPoint
                                                     End If
                                                 End If
-                                                stringBorder.Dispose()
                                             End If
+                                            stringBorder.Dispose()
                                         End If
 
                                     Catch
