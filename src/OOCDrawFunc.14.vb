@@ -141,7 +141,7 @@ Partial Public Class OOCDrawFunc
                             BaseEntMinPoint = BlRefExtents.MinPoint
                             BaseEntMaxPoint = BlRefExtents.MaxPoint
                         Else
-                            getBlockRefExtents(TrAct, BlockRef, True, BaseEntMinPoint, BaseEntMaxPoint, True)
+                            retval = getBlockRefExtents(TrAct, BlockRef, True, BaseEntMinPoint, BaseEntMaxPoint, True)
                         End If
 
                         If Not retval Then
@@ -151,6 +151,8 @@ Partial Public Class OOCDrawFunc
                     Case GetType(DBText).Name
                         Dim TextRef As DBText = DirectCast(BaseEnt, DBText)
                         TextRef.Draw()
+                        BaseEntMinPoint = TextRef.GeometricExtents.MinPoint
+                        BaseEntMaxPoint = TextRef.GeometricExtents.MaxPoint
 
                 End Select
             End If
@@ -180,6 +182,7 @@ Partial Public Class OOCDrawFunc
                     End If
 
                 Catch ex As System.Exception
+                    retval = False
                     MessageAdd2("Fehler bei Erstellung des Hintergrundblocks", ex, MsgTypes.Standard, False, Nothing)
                 Finally
                     ' Whenever the extents query reported failure, the inserted reference is
@@ -187,6 +190,7 @@ Partial Public Class OOCDrawFunc
                     If Not retval AndAlso TmpBlockRefId.IsValid Then
                         Dim TmpBlockRef2 As BlockReference = DirectCast(TrAct.GetObject(TmpBlockRefId, OpenMode.ForWrite), BlockReference)
                         TmpBlockRef2.Erase()
+                        TmpBlockRef = Nothing
                     End If
                 End Try
 
@@ -219,12 +223,12 @@ Partial Public Class OOCDrawFunc
 
                 ' Resultierende Ausdehnung für Hintergrundobjekt
                 Dim BaseEntBorderDistX = _
-                  BaseEntMaxPoint.X - BaseEntMinPoint.X + ((2 * BaseEntBorderDist) * CType(BaseEnt, BlockReference).ScaleFactors.X)
+                  BaseEntMaxPoint.X - BaseEntMinPoint.X + ((2 * BaseEntBorderDist) * If(TypeOf BaseEnt Is BlockReference, CType(BaseEnt, BlockReference).ScaleFactors.X, 1.0))
                 ' Like the width above, the height is the base extents plus the border on both
                 ' sides, with the border scaled by the base reference's scale factor. For example,
                 ' width 20, border 1.5 and X scale 2 give 20 + 2*1.5*2 = 26.
                 Dim BaseEntBorderDistY = _
-                  BaseEntMaxPoint.Y - BaseEntMinPoint.Y + ((2 * BaseEntBorderDist) * CType(BaseEnt, BlockReference).ScaleFactors.Y)
+                  BaseEntMaxPoint.Y - BaseEntMinPoint.Y + ((2 * BaseEntBorderDist) * If(TypeOf BaseEnt Is BlockReference, CType(BaseEnt, BlockReference).ScaleFactors.Y, 1.0))
                 Dim BlRefCenterPoint = New Point3d((BaseEntMinPointBlRef.X + BaseEntMaxPointBlRef.X) / 2, _
                                        (BaseEntMinPointBlRef.Y + BaseEntMaxPointBlRef.Y) / 2, _
                                        (BaseEntMinPointBlRef.Z + BaseEntMaxPointBlRef.Z) / 2)
@@ -258,7 +262,7 @@ Partial Public Class OOCDrawFunc
             End If
 
             ' Undoes the temporary rotation of BaseEnt so that it keeps its drawn orientation.
-            If retval AndAlso RefEntRotAngle <> 0.0 AndAlso RefEntNeedsRestoreRot Then
+            If RefEntRotAngle <> 0.0 AndAlso RefEntNeedsRestoreRot Then
                 ' Rotation des Ref.Objekts rückgängig machen
                 BaseEnt.TransformBy(Matrix3d.Rotation( _
                                                      RefEntRotAngle, _
