@@ -78,7 +78,6 @@ Partial Public Class OOCDrawFunc
                                 ' Reverse works in place on the array held in IslandHandles,
                                 ' because aRevHandleArray and aHandleArray are the same reference.
                                 aRevHandleArray.Reverse()
-                                aPolyline = createPLineFromVertArr(aHandleArray, KernelConnDoc.Tolerance)
                                 aPolyline = createPLineFromVertArr(aRevHandleArray, KernelConnDoc.Tolerance)
                             End If
                             If Not aPolyline Is Nothing Then
