@@ -326,7 +326,7 @@ Partial Public Class OOCDrawFunc
                             If BandPolyObject.fOffsetsOK Then BandPolyObject.fOffsetsOK = BandPolyObject.Offset(KernelConnDoc.AcadDoc, TempOffsetA, OffSetToOuterSign, _
                                                                             BandPolyObject.fPolyOffsetsA)
                             If BandPolyObject.fOffsetsOK Then
-                                BandPolyObject.Offset(KernelConnDoc.AcadDoc, TempOffsetB, OffSetToOuterSign, _
+                                BandPolyObject.fOffsetsOK = BandPolyObject.Offset(KernelConnDoc.AcadDoc, TempOffsetB, OffSetToOuterSign, _
                                                                             BandPolyObject.fPolyOffsetsB)
                             End If
                         End If
@@ -446,6 +446,7 @@ Partial Public Class OOCDrawFunc
                                                 ByRef OOCDrawFuncPropsA As OOCConfig.OOCConfigData.OOCObjectDrawFuncPropA, _
                                                 ByVal DispRepScale As Double) As Hatch
         Dim rObj As Hatch = Nothing
+        Dim HA As Hatch = Nothing
         If ((Not BorderA Is Nothing) AndAlso (Not BorderB Is Nothing)) Then
             Try
                 ' B is walked backwards so that A forward plus B reversed forms one closed band
@@ -459,7 +460,7 @@ Partial Public Class OOCDrawFunc
                     ModSp.AppendEntity(BorderA)
                     TrAct.AddNewlyCreatedDBObject(BorderA, True)
                 End If
-                Dim HA As New Hatch
+                HA = New Hatch
                 ' Non-associative, so the hatch survives erasing its boundary below.
                 HA.Associative = False
                 HA.HatchStyle = HatchStyle.Normal
@@ -492,6 +493,10 @@ Partial Public Class OOCDrawFunc
                 ' Erased after evaluation even when the caller had already made it resident.
                 BorderA.Erase(True)
             Catch ex As Exception
+                If (rObj Is Nothing) Then
+                    If (Not HA Is Nothing) Then HA.Dispose()
+                    If (Not BorderA.ObjectId.IsNull) AndAlso (Not BorderA.IsErased) Then BorderA.Erase(True)
+                End If
                 MessageAdd2("Band konnte nicht vollstaendig erstellt werden", ex, MsgTypes.Warning, False, Nothing)
             End Try
 
