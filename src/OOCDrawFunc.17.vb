@@ -341,7 +341,7 @@ Partial Public Class OOCDrawFunc
             End If
 
         Catch ex As Exception
-            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unbekannter Fehler bei Ermittlung der Höhen aus Gelände entlang Polylinie", Nothing, CType(255, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unbekannter Fehler bei Ermittlung der Höhen aus Gelände entlang Polylinie", ex, CType(255, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
         End Try
 
         Return fnd_rc
@@ -366,8 +366,8 @@ Partial Public Class OOCDrawFunc
                                                                      Optional ByVal SpecialColorIndex As Integer = 0
                                                                      ) As Integer
 
-        ' Never changed, so the function always returns 0. Failures are reported only through
-        ' messages.
+        ' Set to 1 when an exception occurs while setting properties; other failures are
+        ' reported only through messages.
         Dim nError As Integer = 0
         Dim l_LType_Scale_tmp As Double = 1
 
@@ -443,7 +443,7 @@ Partial Public Class OOCDrawFunc
                         If multiplierAtt.Length > 0 Then
                             ' Val yields 0 for text that is not numeric, and a result of 0 or less
                             ' leaves the scale unchanged.
-                            Dim ll_LType_Scale_mult As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.LTypeScaleMultiplierAtt, OOCObjectAttributes, Nothing, DispRepInfo.DrawScale, Nothing))
+                            Dim ll_LType_Scale_mult As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.LTypeScaleMultiplierAtt, OOCObjectAttributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
                             If ll_LType_Scale_mult > 0 Then
                                 l_LType_Scale_tmp = l_LType_Scale_tmp * ll_LType_Scale_mult
                             End If
@@ -504,7 +504,8 @@ Partial Public Class OOCDrawFunc
             End If
 
         Catch ex As Exception
-            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Setzen der Standard-AutoCAD-Elementeigenschaften", Nothing, CType(160, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Setzen der Standard-AutoCAD-Elementeigenschaften", ex, CType(160, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+            nError = 1
         End Try
 
         Return nError
@@ -574,7 +575,8 @@ Partial Public Class OOCDrawFunc
             AcadVersionSpecific.setEntTransparency(DBEntity, nTransparency)
 
         Catch ex As Exception
-            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Setzen der AutoCAD-Farbeigenschaften", Nothing, CType(160, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Setzen der AutoCAD-Farbeigenschaften", ex, CType(160, TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+            nError = 1
         End Try
 
         Return nError
