@@ -366,7 +366,7 @@ Partial Public Class OOCDrawFunc
                 Dim WidthMultiplyFormulaResultStr As String = KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.WidthMultiplyFormula, KernelGeomObj.Attributes, , DispRepInfo.DrawScale)
                 ' Val reads only a period as decimal separator. A result of zero or less,
                 ' including text that is not a number, falls back to 1.
-                WidthMultiplyFormulaResult = Val(WidthMultiplyFormulaResultStr)
+                WidthMultiplyFormulaResult = Val(WidthMultiplyFormulaResultStr.Replace(",", "."))
                 If WidthMultiplyFormulaResult <= 0.0R Then
                   WidthMultiplyFormulaResult = 1.0R
                 End If
