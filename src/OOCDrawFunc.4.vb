@@ -494,6 +494,7 @@ Partial Public Class OOCDrawFunc
                                 Dim TempObjId As Autodesk.AutoCAD.DatabaseServices.ObjectId
                                 ' The hatch has to be in model space before it is registered with
                                 ' the transaction.
+                                Err.Clear()
                                 TempObjId = currModelSpace.AppendEntity(OffsetHatch)
 
                                 ' The hatch is registered and recorded only when AppendEntity
@@ -537,7 +538,7 @@ Partial Public Class OOCDrawFunc
                                     End If
                                     ' delete original hatch (exploded already)
 
-                                    If Not OffsetHatch Is Nothing AndAlso OOCDrawFuncPropsA.EntExplode = True Then
+                                    If Not OffsetHatch Is Nothing AndAlso OOCDrawFuncPropsA.EntExplode = True AndAlso OOCDrawFuncPropsA.HatchPatternName.ToUpper <> "SOLID" Then
                                         OffsetHatch.Erase()
                                         OffsetHatch.Dispose()
                                     End If
