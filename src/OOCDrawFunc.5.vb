@@ -51,7 +51,7 @@ Partial Public Class OOCDrawFunc
                     ' Val yields 0 for text that does not start with a number. Only a positive
                     ' result multiplies the scale, so with mult 3 the example scale becomes 3.0.
                     Dim mult As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.HatchScaleMultiplierAtt,
-                                                        KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing))
+                                                        KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
                     If mult > 0 Then
                         PatternScale = PatternScale * mult
                     End If
@@ -59,7 +59,7 @@ Partial Public Class OOCDrawFunc
                 Dim PatternAngle As Double = OOCDrawFuncPropsA.HatchPatternAngle
                 If (OOCDrawFuncPropsA.HatchAngleAdditiveAtt.Trim.Length > 0) Then
                     Dim angle As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.HatchAngleAdditiveAtt,
-                               KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing))
+                               KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
                     ' Only a positive formula result is added to the configured angle. Zero or
                     ' negative values leave it unchanged.
                     If angle > 0 Then
@@ -208,6 +208,7 @@ Partial Public Class OOCDrawFunc
                                                             0)
                     End If
 
+                    Err.Clear()
                     Dim retHatchOID As Cad.ObjectId
                     If (retHatch IsNot Nothing) Then
                         retHatchOID = AcadModSpace.AppendEntity(CType(retHatch, Cad.Entity))
@@ -246,12 +247,12 @@ Partial Public Class OOCDrawFunc
                             Next
                             newGisGeomInfo = Nothing
                         End If
-                        If retHatch IsNot Nothing AndAlso OOCDrawFuncPropsA.EntExplode Then
+                        If retHatch IsNot Nothing AndAlso OOCDrawFuncPropsA.EntExplode AndAlso OOCDrawFuncPropsA.HatchPatternName.ToUpper <> "SOLID" Then
                             retHatch.Erase()
                             retHatch.Dispose()
                         End If
 
-                    Else
+                    ElseIf retHatch IsNot Nothing Then
                         retHatch.Dispose()
                         retHatch = Nothing
                         MessageAdd2("Hatch could not be appended to ModelSpace (OutlineHandle: '" & Hex(KernelGeomObj.ExternalID) &
