@@ -47,7 +47,7 @@ Partial Public Class OOCDrawFunc
         If OOCDrawFuncPropsA.SegHatchDistAMultiplierAtt.Trim.Length > 0 Then
             ' A multiplier that evaluates to zero, a negative value or non-numeric text is ignored
             ' and the distance stays unchanged.
-            Dim MultValue As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.SegHatchDistAMultiplierAtt, GisGeomInfo.OOCAttributes, Nothing, DispRepInfo.DrawScale, Nothing))
+            Dim MultValue As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.SegHatchDistAMultiplierAtt, GisGeomInfo.OOCAttributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
             If MultValue > 0 Then
                 SegHatcDist = SegHatcDist * MultValue
             End If
@@ -55,7 +55,7 @@ Partial Public Class OOCDrawFunc
 
         ' The B multiplier defaults to 1 and scales only SegHatchDist2.
         If OOCDrawFuncPropsA.SegHatchDistBMultiplierAtt.Trim.Length > 0 Then
-            Dim MultValue As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.SegHatchDistBMultiplierAtt, GisGeomInfo.OOCAttributes, Nothing, DispRepInfo.DrawScale, Nothing))
+            Dim MultValue As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.SegHatchDistBMultiplierAtt, GisGeomInfo.OOCAttributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
             If MultValue > 0 Then
                 SegHatchDateBMultiplierValue = MultValue
             End If
@@ -156,6 +156,7 @@ Partial Public Class OOCDrawFunc
                         'draw hatch/pline along polyline segment
                         If ((ArrayItem = 1 AndAlso OOCDrawFuncPropsA.SegHatchVisible1) OrElse (ArrayItem = 2 AndAlso OOCDrawFuncPropsA.SegHatchVisible2)) OrElse UseSubObjects Then
                             'DRAW HATCH-----------------------------
+                            Err.Clear()
                             Dim ha As Hatch = New Hatch
                             ' A non-associative hatch stays when its boundary polyline is erased
                             ' later, when polyline drawing is off for this segment.
@@ -242,16 +243,18 @@ Partial Public Class OOCDrawFunc
                                 End If
 
                                 'erase ha object if exploded
-                                If Not ha Is Nothing AndAlso OOCDrawFuncPropsA.EntExplode Then
+                                If Not ha Is Nothing AndAlso OOCDrawFuncPropsA.EntExplode AndAlso OOCDrawFuncPropsA.HatchPatternName.ToUpper <> "SOLID" Then
                                     ha.Erase()
                                     ha.Dispose()
                                 End If
 
                             Else
-                                ha.Dispose()
-                                ha = Nothing
+                                If Not ha Is Nothing Then
+                                    ha.Dispose()
+                                    ha = Nothing
 
-                                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Hatch could not be appended to ModelSpace" & " (OutlineHandle: '" & Hex(KernelGeomObj.ExternalID) & "'", Err(), TORTERIOTools.TORTERIOMessaging.MsgTypes.MB_App_OOCAcadConn, False, Nothing)
+                                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Hatch could not be appended to ModelSpace" & " (OutlineHandle: '" & Hex(KernelGeomObj.ExternalID) & "'", Err(), TORTERIOTools.TORTERIOMessaging.MsgTypes.MB_App_OOCAcadConn, False, Nothing)
+                                End If
                             End If
 
                         End If
