@@ -200,9 +200,9 @@ Partial Public Class OOCDrawFunc
                             ' When scale variation is on, this value is replaced for each
                             ' point, and the last value carries over to the next point.
                             Dim BlockScale3d As Scale3d = New Scale3d(BlockScale, BlockScale, BlockScale)
-                            ' BlockRotValue starts at 0 and is only reassigned when
+                            ' BlockRotValue starts at BlockRot and is only reassigned when
                             ' BlockRotVaria is non-zero.
-                            Dim BlockRotValue As Double = 0
+                            Dim BlockRotValue As Double = BlockRot
                             ' The grid starts at the lower left corner of the outer outline's
                             ' extents. Double steps accumulate rounding, so the last row or
                             ' column at the max edge can be missed. Example: width 10 with
@@ -278,6 +278,7 @@ Partial Public Class OOCDrawFunc
                                         End If
 
                                         Dim newBlockRef = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, KernelGeomObj, OOCDrawFuncPropsA, modelSpace, Point, BlockScale3d, BlockRotValue, DispRepInfo.DrawScale, Nothing)
+                                        OOCDrawObjectSingle_SetDefaultProperties(KernelConnDoc, TrAct, newBlockRef, OOCDrawFuncPropsA, DispRepInfo, KernelGeomObj.Attributes)
 
                                         Dim entColl As DBObjectCollection = New DBObjectCollection
                                         If OOCDrawFuncPropsA.EntExplode = True Then
@@ -285,7 +286,6 @@ Partial Public Class OOCDrawFunc
                                         Else
                                             entColl.Add(newBlockRef)
                                         End If
-                                        OOCDrawObjectSingle_SetDefaultProperties(KernelConnDoc, TrAct, newBlockRef, OOCDrawFuncPropsA, DispRepInfo, KernelGeomObj.Attributes)
 
                                         ' The explode helper can return Nothing or an empty
                                         ' collection, and then nothing is returned for this
