@@ -248,12 +248,12 @@ Partial Public Class OOCDrawFunc
 
                         ' Only the first base polygon is graded; further polygons and the islands
                         ' are not used. It must be a Curve, or the cast throws and the error is
-                        ' logged. Both branches use the "_Temp" name and differ only in the last
-                        ' argument.
+                        ' logged. With face export the "_Temp" name is used; otherwise the
+                        ' object's ExternalID is appended in hex, as in the split.
                         If OOCDrawFuncPropsA.DgmExpToFaces Then
                             ResultDBObjColl = HMap.HMapDGMGradingObj.createDtmGradeObj(TrAct, KernelConnDoc.AcadDoc, DgmDBOBject.ObjectId, CType(BasePolys.Item(0), Curve), OOCDrawFuncPropsA.DgmDestName & "_Temp", DgmGradingNeigungVal, DgmGradingDestHeightVal, DestHeightType, True)
                         Else
-                            ResultDBObjColl = HMap.HMapDGMGradingObj.createDtmGradeObj(TrAct, KernelConnDoc.AcadDoc, DgmDBOBject.ObjectId, CType(BasePolys.Item(0), Curve), OOCDrawFuncPropsA.DgmDestName & "_Temp", DgmGradingNeigungVal, DgmGradingDestHeightVal, DestHeightType, False)
+                            ResultDBObjColl = HMap.HMapDGMGradingObj.createDtmGradeObj(TrAct, KernelConnDoc.AcadDoc, DgmDBOBject.ObjectId, CType(BasePolys.Item(0), Curve), OOCDrawFuncPropsA.DgmDestName & "_" & Hex(KernelGeomObj.ExternalID), DgmGradingNeigungVal, DgmGradingDestHeightVal, DestHeightType, False)
                         End If
 
                         If Not ResultDBObjColl Is Nothing AndAlso _
