@@ -506,6 +506,9 @@ Public Class OOCPlot
             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Ploteinrichtung ('" & pPlotConfigName & "')", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.vbError, False, Nothing)
         End If
 
+        CType(AcadDocCOM.ActiveViewport, Interop.Common.IAcadViewport).Target = OrgTarget
+        AcadDocCOM.ActiveViewport = AcadDocCOM.ActiveViewport
+
         'Reset for further function calls
         pPlotConfig = Nothing
 
@@ -539,6 +542,7 @@ Public Class OOCPlot
 
             If TORTERIO.TORTERIOAcadConn.TORTERIOAcLayout.createLayoutFromTemplate(AcadDoc, MblInfo.SourceLayoutDwg, MblInfo.SourceLayoutName, LayoutName, OverwriteExisting, UseLocalLayout, RetRegenWillBeRequired, False, False) Then
 
+                createLayout = True
                 Dim trAct As Transaction = Nothing
                 Try
                     trAct = AcadDoc.TransactionManager.StartTransaction
@@ -674,7 +678,7 @@ Public Class OOCPlot
                                         Call trAct.AddNewlyCreatedDBObject(RotateExtractContour, True)
 
                                         RotateExtractHatch = New Hatch
-                                        Call RotateExtractHatch.SetHatchPattern(HatchPatternType.UserDefined, "SOLID")
+                                        Call RotateExtractHatch.SetHatchPattern(HatchPatternType.PreDefined, "SOLID")
 
                                         ' The hatch loop references the polyline by ObjectId,
                                         ' so the polyline has to be in the database first.
@@ -742,7 +746,6 @@ Public Class OOCPlot
                     End If
                 End Try
 
-                createLayout = True
             End If
         End If
 
@@ -969,7 +972,7 @@ Public Class OOCPlot
             tfwContentNeu &= (-1 * ScaleYY).ToString.Replace(",", ".") & vbNewLine
 
             'center of the upper left pixel
-            tfwContentNeu &= (MblInfo.ExtMin(0) + ScaleX * 0.5).ToString.Replace(",", ".") & vbNewLine
+            tfwContentNeu &= (MblInfo.ExtMin(0) + ScaleXX * 0.5).ToString.Replace(",", ".") & vbNewLine
             tfwContentNeu &= (MblInfo.ExtMax(1) - ScaleYY * 0.5).ToString.Replace(",", ".") & vbNewLine
 
             Dim TiffFileName As String = TiffFileNameOhneExtension & ".tfw"
