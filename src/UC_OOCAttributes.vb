@@ -328,7 +328,7 @@ Partial Public Class UC_OOCAttributes
                                 tmpAtt = tmpOOCGeomInfo.OOCAttributes("TORTERIOKey_" & e.ChangedItem.PropertyDescriptor.Name)
                                 ' Values are compared as text, so a value with the same string
                                 ' form counts as unchanged.
-                                If tmpAtt.Value.ToString <> e.ChangedItem.Value.ToString() Then
+                                If tmpAtt.Value Is Nothing OrElse tmpAtt.Value.ToString <> e.ChangedItem.Value.ToString() Then
                                     tmpAtt.Value = e.ChangedItem.Value
                                     ObjectsToModify.Add(tmpOOCGeomInfo)
                                     bolGeom = True
