@@ -319,7 +319,12 @@ Partial Public Class UC_OOCMainUI
             ' Tooltip text is searched with the same pattern only when the checkbox is ticked.
             ' Otherwise an empty string disables the tooltip test. IIf returns Object, hence
             ' ToString.
-            TreeNodeSetColorBySearch(TREE_OOCObjectStructure.Nodes, TXT_SearchStr.Text, IIf(CHK_SearchInNodeDescription.Checked, TXT_SearchStr.Text, "").ToString)
+            Try
+                TreeNodeSetColorBySearch(TREE_OOCObjectStructure.Nodes, TXT_SearchStr.Text, IIf(CHK_SearchInNodeDescription.Checked, TXT_SearchStr.Text, "").ToString)
+            Catch ex As ArgumentException
+                ' An invalid Like pattern matches nothing; the suspended layout is resumed.
+                TREE_OOCObjectStructure.ResumeLayout()
+            End Try
         End If
     End Sub
     Public Property ShpExchangeEnabled As Boolean
