@@ -241,6 +241,7 @@ Public Class F_OOCMultipleObjects
         CenterPoint -= New System.Drawing.Size(CInt(Me.Width / 2), CInt(Me.Height / 2))
         ' StartPosition is Manual, so this location is kept when the dialog is shown.
         Me.Location = CenterPoint
+        Return CenterPoint
     End Function
 
 
