@@ -61,7 +61,24 @@ Public Class CommandsDevTests
         Assert.Equal(New Point3d(10.6, 10, 0), a.EndPoint)
         Assert.Contains("SnapTypeB: 3 Polylinien geprueft", outp)
         Assert.Contains("Abstand muß > 0 und kleiner 1 sein", OOCSession.Run("OOCSnapToPoly2", ng, "1", "2"))
+        ' a cancelled distance ends the command without creating the helper layers
+        OOCSession.NewDrawing()
+        ng = Pline("0,0", "10,0")
+        OOCSession.Run("OOCSnapToPoly2", ng, "ESC")
+        Assert.DoesNotContain("SnapTypeA", LayerNames())
+        Assert.DoesNotContain("SnapTypeB", LayerNames())
     End Sub
+
+    ''' <summary>The names of the layers of the current drawing.</summary>
+    Private Shared Function LayerNames() As List(Of String)
+        Dim db = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim lt = CType(tr.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)
+            Dim res = lt.Cast(Of ObjectId)().Select(Function(i) CType(tr.GetObject(i, OpenMode.ForRead), LayerTableRecord).Name).ToList()
+            tr.Commit()
+            Return res
+        End Using
+    End Function
 
     <Fact>
     Public Sub BPoly_AppendsTheOutlineAroundThePickedPoint()

@@ -130,6 +130,25 @@ Public Class ExchangeTests
             Assert.Equal("Erholung", Att(At(100, 25, 5).Single(), "Widmungsart"))
             Assert.Empty(At(100, 45, 5))
             Assert.Contains("SHPIn_FLWI_Widmung_Err", Layers())
+
+            ' a W record with an empty Z_TEXT comes in, and the record after it keeps its own attributes (both types)
+            For Each exportType In {2, 1}
+                OOCSession.NewDrawing()
+                Dim dir = NewDir("shpinEmptyText")
+                WriteShape(Path.Combine(dir, "FLWI_Widmung.shp"), ShapeType.Polygon, {"WIDMUNG", "Z_INDEX", "Z_TEXT", "ART"},
+                           {Square(0, 0, 12), Square(20, 0, 10)},
+                           {"W", "5", "", ""}, {"W", "8", "W8", ""})
+                TORTERIO.OOC.My.Settings.OOCExchange_ExportType = exportType
+                OOCSession.AnswerDialog(Of F_Exchange_ShapeTORTERIO)(Sub(f)
+                                                                         f.SourceDir = dir
+                                                                         f.DialogResult = DialogResult.OK
+                                                                     End Sub)
+                Click(ui.CMD_Exchange_ShapeImport)
+                Assert.Equal("5", Att(At(100, 5, 5).Single(), "Z_INDEX"))
+                Dim w8 = At(100, 25, 5).Single()
+                Assert.Equal("8", Att(w8, "Z_INDEX"))
+                Assert.Equal("W8", Att(w8, "Z_TEXT"))
+            Next
         Finally
             TORTERIO.OOC.My.Settings.OOCExchange_ExportType = saved
         End Try
