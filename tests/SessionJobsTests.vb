@@ -161,6 +161,21 @@ Public Class SessionJobsTests
         OOCSession.InitializeValues()
     End Sub
 
+    ''' <summary>The theme IDs of the OOC objects shown in the main palette's object tree.</summary>
+    Private Shared Function TreeThemeIDs() As List(Of Integer)
+        Dim res As New List(Of Integer)
+        Dim walk As Action(Of TreeNodeCollection) = Nothing
+        walk = Sub(nodes)
+                   For Each n As TreeNode In nodes
+                       Dim o = TryCast(n.Tag, TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+                       If o IsNot Nothing AndAlso o.OOCTheme IsNot Nothing Then res.Add(o.OOCTheme.ID)
+                       walk(n.Nodes)
+                   Next
+               End Sub
+        walk(OOC_UiMain.OOCMainUI.TREE_OOCObjectStructure.Nodes)
+        Return res
+    End Function
+
     Private Shared Function Palette() As Autodesk.AutoCAD.Windows.PaletteSet
         Return CType(GetType(OOC_UiMain).GetField("pOOCPalette", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Autodesk.AutoCAD.Windows.PaletteSet)
     End Function
@@ -401,6 +416,10 @@ Public Class SessionJobsTests
         Dim shown = ua.PG_Attributes.SelectedObject
         Assert.NotNull(shown)
         Assert.NotNull(System.ComponentModel.TypeDescriptor.GetProperties(shown)("Z_INDEX"))
+        ' a value with a colon, entered in the pane, is read back from the area unchanged
+        GridSet(ua.PG_Attributes, "Z_TEXT", "12:30")
+        Dim read = OOCGeomInfo.getOOCGeomInfo(Kcd(), Ents(doc).First(Function(e) e.Handle = hs(0)).Obj.ObjectId, Nothing)
+        Assert.Equal("12:30", CStr(CType(read.OOCAttributes("TORTERIOKey_Z_TEXT"), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value))
     End Sub
 
     ''' <summary>H9: with display representation "Standard" on, the kernel's draw callback draws the areas' display (outline of the default object); erasing an area deletes its display.</summary>
@@ -439,6 +458,13 @@ Public Class SessionJobsTests
         Assert.Contains("Wert muss >= 4 sein", msg())
         Assert.Equal(24.0, CDbl(info("DocSegment_MinCircleSegments")))
         Assert.Equal(24, k.OOCKernel.MinCircleSegments)
+        ' a version beyond the stored short integer is refused; the stored record keeps its later fields
+        msg = AnswerMsgBox()
+        GridSet(dp.PG_DrawingProperties, "DocVersionMjr", "40000")
+        Assert.Contains("Wert muss >= ", msg())
+        info.getProperties_FromDwg()
+        Assert.Equal(1, CInt(info("DocVersionMjr")))
+        Assert.Equal(0.05, CDbl(info("DocTolerance")), 9)
         ' kept in the drawing: a saved and opened copy reads the values back
         Dim file = Path.Combine(OOCSession.AppsPath, "d1_props.dwg")
         OOCSession.Run("SAVEAS", file, "CLOSE", "OPEN", file)
@@ -490,12 +516,18 @@ Public Class SessionJobsTests
         dp.PAN_DrawingThemes.Visible = True
         Application.DoEvents()
         Dim row = dp.DGV_DrawingThemes.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, LstItemTheme).ID = "300")
+        Assert.Contains(300, TreeThemeIDs())
         row.Cells("DGV_DrawingTheme_Status").Value = 2
         dp.CMD_DrawingThemes_Save.PerformClick()
+        ' the object tree of the main palette keeps the active theme and drops the one switched off
+        Assert.Contains(100, TreeThemeIDs())
+        Assert.DoesNotContain(300, TreeThemeIDs())
         Dim file = Path.Combine(OOCSession.AppsPath, "d3_themes.dwg")
         OOCSession.Run("SAVEAS", file, "OPEN", file)
         Assert.Equal(2, Kcd().OOCDrawingInfo.getThemeInfo("300").Status)
         Assert.Equal(0, Kcd().OOCDrawingInfo.getThemeInfo("100").Status)
+        Assert.Contains(100, TreeThemeIDs())
+        Assert.DoesNotContain(300, TreeThemeIDs())
     End Sub
 
     ''' <summary>D4: plain polylines of the theme become OOC objects (default object) in the kernel; a theme without default object can't be chosen.</summary>
