@@ -166,6 +166,27 @@ Public Class MainPaletteTests
         Return Nothing
     End Function
 
+    ''' <summary>Enters the value for the named row of the property grid, as the user types it into the cell.</summary>
+    Private Shared Sub SetGridValue(pg As PropertyGrid, name As String, value As Object)
+        Dim root As GridItem = pg.SelectedGridItem
+        While root IsNot Nothing AndAlso root.Parent IsNot Nothing
+            root = root.Parent
+        End While
+        Dim items As New List(Of GridItem)
+        Dim walk As Action(Of GridItem) = Nothing
+        walk = Sub(g)
+                   items.Add(g)
+                   For Each c As GridItem In g.GridItems
+                       walk(c)
+                   Next
+               End Sub
+        walk(root)
+        Dim item = items.First(Function(g) g.PropertyDescriptor IsNot Nothing AndAlso g.PropertyDescriptor.Name = name)
+        Dim args As Object() = {value, Nothing}
+        item.GetType().GetMethod("SetValue", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(item, args)
+        Assert.Null(args(1))
+    End Sub
+
     <Fact>
     Public Sub M1_TreeSearch_ColoursTheMatchingNodes()
         Dim tree = UI.TREE_OOCObjectStructure
@@ -362,6 +383,17 @@ Public Class MainPaletteTests
         filtered("0")
         Assert.Equal(w, Implied())
         ClearImplied()
+        ' A negative storey number, entered in the attribute pane for one area, is matched too (then put back).
+        Dim storey = Sub(value As String)
+                         OOCSession.Run("SELECT", w(0), "")
+                         SetGridValue(UI.UC_OOCAttributes.PG_Attributes, "GeschossNr", value)
+                         ClearImplied()
+                     End Sub
+        storey("-1")
+        filtered("-1")
+        Assert.Equal({w(0)}, Implied())
+        ClearImplied()
+        storey("0")
         TreeMenu(1002, UI.MenPop_GeomGrip_All)
         Assert.Equal(Sorted(w, g, n), Implied())
         ClearImplied()
@@ -406,6 +438,16 @@ Public Class MainPaletteTests
         TreeMenu(1002, UI.MenPop_DispRepRegen_all)
         Assert.NotEmpty(DispRep(1001))
         Assert.Equal(DispRep(1001).Count, DispRep(1002).Count)
+        ' With EntExplode switched on for the SOLID fill, the fill is still drawn as a hatch (a solid is not exploded).
+        Dim fill = CType(CType(TreeNode(1001).Tag, OOCObject).OOCDrawFuncColl()("1"), OOCObjectDrawFunc).OOCDrawFuncPropsA
+        fill.EntExplode = True
+        Try
+            TreeMenu(1001, UI.MenPop_DispRepErase_byType)
+            TreeMenu(1001, UI.MenPop_DispRepRegen_byType)
+            Assert.Contains(DispRep(1001), Function(e) TypeOf e Is Hatch AndAlso Not e.IsErased AndAlso e.Layer = "P_RA_FW_FLWI_F")
+        Finally
+            fill.EntExplode = False
+        End Try
     End Sub
 
     <Fact>
@@ -502,6 +544,10 @@ Public Class MainPaletteTests
         Assert.Equal("5000,00m²", summe("1002"))
         Assert.Equal("0,00m²", summe("1003"))
         Assert.Equal("12000,00m²", summe(";1001;1002;1003"))
+        ' A report line inserted by hand, its IDs typed with a blank after the semicolon: both still counted.
+        Dim outp = OOCSession.Run("INSERT", "OOCReportSumLine01", "0,200", "", "", "1001; 1002", "", "", "")
+        Click(UI.CMD_DrawEdit_AreaReport, Created(outp).Last(), "")
+        Assert.Equal("12000,00m²", summe("1001; 1002"))
     End Sub
 
     <Fact>
