@@ -166,26 +166,6 @@ Public Class MainPaletteTests
         Return Nothing
     End Function
 
-    ''' <summary>Enters the value for the named row of the property grid, as the user types it into the cell.</summary>
-    Private Shared Sub SetGridValue(pg As PropertyGrid, name As String, value As Object)
-        Dim root As GridItem = pg.SelectedGridItem
-        While root IsNot Nothing AndAlso root.Parent IsNot Nothing
-            root = root.Parent
-        End While
-        Dim items As New List(Of GridItem)
-        Dim walk As Action(Of GridItem) = Nothing
-        walk = Sub(g)
-                   items.Add(g)
-                   For Each c As GridItem In g.GridItems
-                       walk(c)
-                   Next
-               End Sub
-        walk(root)
-        Dim item = items.First(Function(g) g.PropertyDescriptor IsNot Nothing AndAlso g.PropertyDescriptor.Name = name)
-        Dim args As Object() = {value, Nothing}
-        item.GetType().GetMethod("SetValue", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(item, args)
-        Assert.Null(args(1))
-    End Sub
 
     <Fact>
     Public Sub M1_TreeSearch_ColoursTheMatchingNodes()
@@ -386,7 +366,7 @@ Public Class MainPaletteTests
         ' A negative storey number, entered in the attribute pane for one area, is matched too (then put back).
         Dim storey = Sub(value As String)
                          OOCSession.Run("SELECT", w(0), "")
-                         SetGridValue(UI.UC_OOCAttributes.PG_Attributes, "GeschossNr", value)
+                         OOCSession.SetGridValue(UI.UC_OOCAttributes.PG_Attributes, "GeschossNr", value)
                          ClearImplied()
                      End Sub
         storey("-1")

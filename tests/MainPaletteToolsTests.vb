@@ -315,27 +315,6 @@ Public Class MainPaletteToolsTests
         Assert.Equal(CInt(sp.Parent.Height * 0.3), UI.PAN_SelectedObjects.Height)
         UI.FindForm().Height -= 200
     End Sub
-    ''' <summary>Sets a value in a property grid as a user typing it in (the grid raises PropertyValueChanged).</summary>
-    Private Shared Sub SetGridValue(pg As PropertyGrid, name As String, value As Object)
-        Dim root As GridItem = pg.SelectedGridItem
-        While root IsNot Nothing AndAlso root.Parent IsNot Nothing
-            root = root.Parent
-        End While
-        Dim items As New List(Of GridItem)
-        Dim walk As Action(Of GridItem) = Nothing
-        walk = Sub(g)
-                   items.Add(g)
-                   For Each c As GridItem In g.GridItems
-                       walk(c)
-                   Next
-               End Sub
-        walk(root)
-        Dim item = items.First(Function(g) g.PropertyDescriptor IsNot Nothing AndAlso g.PropertyDescriptor.Name = name)
-        Dim err As String = Nothing
-        Dim args As Object() = {value, err}
-        item.GetType().GetMethod("SetValue", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(item, args)
-        Assert.Null(args(1))
-    End Sub
 
     ''' <summary>The XData attribute values of an OOC entity ("Name:Value" of app ISHXOOC_Attributes).</summary>
     Private Shared Function Attributes(handle As String) As String()
@@ -360,8 +339,8 @@ Public Class MainPaletteToolsTests
     ''' <summary>Assigns object 2001 (Haltung) to the entity with HaltungNr "H1" and the DN entered in the attribute form.</summary>
     Private Shared Sub AssignH1(handle As String, dn As String)
         Assign(2001, handle, Sub(f)
-                                 SetGridValue(f.UC_OOCAttributes.PG_Attributes, "HaltungNr", "H1")
-                                 SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", dn)
+                                 OOCSession.SetGridValue(f.UC_OOCAttributes.PG_Attributes, "HaltungNr", "H1")
+                                 OOCSession.SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", dn)
                              End Sub)
     End Sub
 
@@ -389,7 +368,7 @@ Public Class MainPaletteToolsTests
         KeepingDefaults(2001, Sub()
                                   AssignH1(a, "500")
                                   OOCSession.AnswerDialog(Of F_OOCAttributes)(Sub(f)
-                                                                                  SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "200")
+                                                                                  OOCSession.SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "200")
                                                                                   f.UC_OOCAttributes.CMD_getDataFromExistingObject.PerformClick()
                                                                                   f.UC_OOCAttributes.CMD_OK.PerformClick()
                                                                               End Sub)
@@ -431,7 +410,7 @@ Public Class MainPaletteToolsTests
         Dim g = OnLayer("X_KA_HALT_G")
         OOCSession.Run("SELECT", g(0), "")
         Assert.Equal(1, UI.UC_OOCAttributes.OOCGeomInfoColl.GetLength(0))
-        SetGridValue(UI.UC_OOCAttributes.PG_Attributes, "HaltungNr", "H7")
+        OOCSession.SetGridValue(UI.UC_OOCAttributes.PG_Attributes, "HaltungNr", "H7")
         Assert.Contains("HaltungNr:H7", Attributes(g(0)))
         Assert.Contains("HaltungNr:", Attributes(g(1)))
         Dim k = KernelGeoms(800000001).Single(Function(o) Hex(o.ExternalID) = g(0))
@@ -445,9 +424,9 @@ Public Class MainPaletteToolsTests
         Dim b = Pline("0,10", "100,10")
         Dim c = Pline("0,20", "100,20")
         KeepingDefaults(2001, Sub()
-                                  Assign(2001, a, Sub(f) SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "400"))
-                                  Assign(2001, b, Sub(f) SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "300"))
-                                  Assign(2001, c, Sub(f) SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "400"))
+                                  Assign(2001, a, Sub(f) OOCSession.SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "400"))
+                                  Assign(2001, b, Sub(f) OOCSession.SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "300"))
+                                  Assign(2001, c, Sub(f) OOCSession.SetGridValue(f.UC_OOCAttributes.PG_Attributes, "DN", "400"))
                               End Sub)
         Dim g = OnLayer("X_KA_HALT_G")
         OOCDocCommands.OOCGeom_Grip_OOCThemeID = 800000001

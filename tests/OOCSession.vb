@@ -97,6 +97,28 @@ Public Module OOCSession
         Return res
     End Function
 
+    ''' <summary>Sets a value in a property grid as a user typing it in (the grid raises PropertyValueChanged).</summary>
+    Public Sub SetGridValue(pg As PropertyGrid, name As String, value As Object)
+        Dim root As GridItem = pg.SelectedGridItem
+        While root IsNot Nothing AndAlso root.Parent IsNot Nothing
+            root = root.Parent
+        End While
+        Dim items As New List(Of GridItem)
+        Dim walk As Action(Of GridItem) = Nothing
+        walk = Sub(g)
+                   items.Add(g)
+                   For Each c As GridItem In g.GridItems
+                       walk(c)
+                   Next
+               End Sub
+        walk(root)
+        Dim item = items.First(Function(g) g.PropertyDescriptor IsNot Nothing AndAlso g.PropertyDescriptor.Name = name)
+        Dim err As String = Nothing
+        Dim args As Object() = {value, err}
+        item.GetType().GetMethod("SetValue", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(item, args)
+        Assert.Null(args(1))
+    End Sub
+
     ''' <summary>The kernel objects of a theme, in the given drawing's kernel connection (the current drawing's by default).</summary>
     Public Function KernelGeoms(themeID As Integer, Optional k As TORTERIO.OOC.OOCAcad.OOCKernelConnDoc = Nothing) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
         If k Is Nothing Then k = OOC_UiMain.KernelConnApp.KernelConnDocActive
