@@ -166,6 +166,7 @@ Public Class MainPaletteTests
         Return Nothing
     End Function
 
+
     <Fact>
     Public Sub M1_TreeSearch_ColoursTheMatchingNodes()
         Dim tree = UI.TREE_OOCObjectStructure
@@ -362,6 +363,17 @@ Public Class MainPaletteTests
         filtered("0")
         Assert.Equal(w, Implied())
         ClearImplied()
+        ' A negative storey number, entered in the attribute pane for one area, is matched too (then put back).
+        Dim storey = Sub(value As String)
+                         OOCSession.Run("SELECT", w(0), "")
+                         OOCSession.SetGridValue(UI.UC_OOCAttributes.PG_Attributes, "GeschossNr", value)
+                         ClearImplied()
+                     End Sub
+        storey("-1")
+        filtered("-1")
+        Assert.Equal({w(0)}, Implied())
+        ClearImplied()
+        storey("0")
         TreeMenu(1002, UI.MenPop_GeomGrip_All)
         Assert.Equal(Sorted(w, g, n), Implied())
         ClearImplied()
@@ -406,6 +418,16 @@ Public Class MainPaletteTests
         TreeMenu(1002, UI.MenPop_DispRepRegen_all)
         Assert.NotEmpty(DispRep(1001))
         Assert.Equal(DispRep(1001).Count, DispRep(1002).Count)
+        ' With EntExplode switched on for the SOLID fill, the fill is still drawn as a hatch (a solid is not exploded).
+        Dim fill = CType(CType(TreeNode(1001).Tag, OOCObject).OOCDrawFuncColl()("1"), OOCObjectDrawFunc).OOCDrawFuncPropsA
+        fill.EntExplode = True
+        Try
+            TreeMenu(1001, UI.MenPop_DispRepErase_byType)
+            TreeMenu(1001, UI.MenPop_DispRepRegen_byType)
+            Assert.Contains(DispRep(1001), Function(e) TypeOf e Is Hatch AndAlso Not e.IsErased AndAlso e.Layer = "P_RA_FW_FLWI_F")
+        Finally
+            fill.EntExplode = False
+        End Try
     End Sub
 
     <Fact>
@@ -502,6 +524,10 @@ Public Class MainPaletteTests
         Assert.Equal("5000,00m²", summe("1002"))
         Assert.Equal("0,00m²", summe("1003"))
         Assert.Equal("12000,00m²", summe(";1001;1002;1003"))
+        ' A report line inserted by hand, its IDs typed with a blank after the semicolon: both still counted.
+        Dim outp = OOCSession.Run("INSERT", "OOCReportSumLine01", "0,200", "", "", "1001; 1002", "", "", "")
+        Click(UI.CMD_DrawEdit_AreaReport, Created(outp).Last(), "")
+        Assert.Equal("12000,00m²", summe("1001; 1002"))
     End Sub
 
     <Fact>
