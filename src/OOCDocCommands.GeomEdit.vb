@@ -118,7 +118,7 @@ Partial Public Class OOCDocCommands
     End Sub
 
     ''' <summary>
-    ''' M27: adds vertices to an OOC line or area; each picked point goes into the nearest segment
+    ''' Adds vertices to an OOC line or area; each picked point goes into the nearest segment
     ''' (kernel AddVertexToPoly, which redraws the object).
     ''' </summary>
     Public Sub OOCGeomPedit_VertexAdd()
@@ -138,7 +138,7 @@ Partial Public Class OOCDocCommands
     End Sub
 
     ''' <summary>
-    ''' M28: breaks an OOC line between two picked points (OOCModify_Split of the line's object).
+    ''' Breaks an OOC line between two picked points (OOCModify_Split of the line's object).
     ''' </summary>
     Public Sub OOCGeomPedit_PlineBreak()
         runOnOOCGisGeom("OOC-Linie zum Brechen wählen: ", "Fehler bei Linie brechen",
@@ -152,7 +152,7 @@ Partial Public Class OOCDocCommands
     End Sub
 
     ''' <summary>
-    ''' M29: reverses the direction of an OOC line or area (kernel GeomReverseDirection).
+    ''' Reverses the direction of an OOC line or area (kernel GeomReverseDirection).
     ''' </summary>
     Public Sub OOCGeomPedit_PlineReverse()
         runOnOOCGisGeom("OOC-Linie/-Fläche zum Umkehren wählen: ", "Fehler bei Richtung umkehren",
@@ -160,7 +160,7 @@ Partial Public Class OOCDocCommands
     End Sub
 
     ''' <summary>
-    ''' J2 (export type 2): the OOC objects of an exchange display representation as shapefiles in
+    ''' Export type 2: the OOC objects of an exchange display representation as shapefiles in
     ''' a folder, one per shape file name of its draw functions (ShpExchange_ShapeFileName). The
     ''' fields come from the export formulas (ShpOut_AttributesEval "NAME,TYPE,LEN:formula"), the
     ''' values from exportToISHSHP_Attributes; manual inputs are asked first. Polygons keep their
@@ -282,7 +282,7 @@ Partial Public Class OOCDocCommands
     End Function
 
     ''' <summary>
-    ''' M26: buffer outline around a picked polyline at the buffer distance (asked, default
+    ''' Buffer outline around a picked polyline at the buffer distance (asked, default
     ''' GeomBufferDist, remembered), drawn on the helper layer. Arcs are segmented.
     ''' </summary>
     Public Sub OOCTempGeomBufferCreate()

@@ -4,7 +4,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.OOC.OOCAcad
 
-''' <summary>Jobs B (typed stand-alone commands) and F (developer palette UC_OOCDevEnv).</summary>
+''' <summary>Typed stand-alone commands and the developer palette UC_OOCDevEnv.</summary>
 Public Class CommandsDevTests
 
     <Fact>

@@ -8,7 +8,7 @@ Imports TORTERIO.OOC.OOCKernel
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 Imports NTS = NetTopologySuite.Geometries
 
-''' <summary>Jobs J (exchange: shape import/export, DWG export, FDO commands, attributes, bend points) and the forms G7/G8.</summary>
+''' <summary>Exchange jobs (shape import/export, DWG export, FDO commands, attributes, bend points) and their forms.</summary>
 Public Class ExchangeTests
 
     Private Shared ReadOnly Gf As New NTS.GeometryFactory()
@@ -107,7 +107,7 @@ Public Class ExchangeTests
         Dim saved = TORTERIO.OOC.My.Settings.OOCExchange_ExportType
         Try
             ImportWidmungen()   ' type 2 (F_Exchange_ShapeTORTERIO answered with the folder)
-            Assert.True(ui.CMD_Exchange_ShapeImport.Enabled)   ' D2: the exchange representation "Shape-Austausch" exists
+            Assert.True(ui.CMD_Exchange_ShapeImport.Enabled)   ' the exchange representation "Shape-Austausch" exists
             Dim w = At(100, 5, 5).Single()
             Assert.Equal("1001", Att(w, "OOCObjectID"))
             Assert.Equal("7", Att(w, "Z_INDEX"))
@@ -333,7 +333,7 @@ Public Class ExchangeTests
     <Fact>
     Public Sub AttributesFromTextsAndFromFile_ReachTheKernelObjects()
         ImportWidmungenKeepingExportType()
-        ' J8: texts on one layer, one of them outside every Widmung
+        ' texts on one layer, one of them outside every Widmung
         OOCSession.Run("LAYER", "TXT")
         Dim t1 = Created(OOCSession.Run("TEXT", "5,5", "1", "Neu W")).Single()
         OOCSession.Run("TEXT", "25,5", "1", "Neu GL")
@@ -343,7 +343,7 @@ Public Class ExchangeTests
         Assert.Equal("Neu W", Att(At(100, 5, 5).Single(), "Z_TEXT"))
         Assert.Equal("Neu GL", Att(At(100, 25, 5).Single(), "Z_TEXT"))
 
-        ' J9: Z_INDEX identifies the objects; the file is chosen in the file dialog; it ends with a line break, and one object has no Z_INDEX
+        ' Z_INDEX identifies the objects; the file is chosen in the file dialog; it ends with a line break, and one object has no Z_INDEX
         Assign(1001, PlineSquare(60, 0, 10))
         Dim f = Path.Combine(NewDir("attfile"), "att.txt")
         File.WriteAllText(f, "Z_INDEX;Z_TEXT;Widmungsart" & vbCrLf & "7;Aus Datei 7;" & vbCrLf & "3;Aus Datei 3;Grünzug" & vbCrLf & "99;Niemand;" & vbCrLf)
@@ -438,7 +438,7 @@ Public Class ExchangeTests
         Assert.Contains(50.0, areas)    ' GL clipped at x = 25
     End Sub
 
-    ''' <summary>D2: turns the display representation "Standard" on in the drawing-settings palette (aktiv + SICHERN).</summary>
+    ''' <summary>Turns the display representation "Standard" on in the drawing-settings palette (aktiv + SICHERN).</summary>
     Private Shared Sub DispRepStandardOn()
         For Each r As DataGridViewRow In OOC_UiMain.OOCDrawingProperties.DGV_DrawingDispRep.Rows
             If CStr(r.Cells(0).Value) = "Standard" Then r.Cells("DGV_DrawingDispRep_Active").Value = 1
@@ -449,7 +449,7 @@ Public Class ExchangeTests
     <Fact>
     Public Sub MultiStoreyOptionsForm_ShowsTheLastConfirmedValues_AndCancelKeepsThem()
         OOCSession.NewDrawing()
-        Assign(5001, PlineSquare(0, 0, 10))   ' a multi-storey Widmung (GeschossNr), so F9 opens the options form
+        Assign(5001, PlineSquare(0, 0, 10))   ' a multi-storey Widmung (GeschossNr), so the layouts-per-storey command opens the options form
         Dim f9 = OOC_UiMain.OOCDevEnvUI.CMD_MehrgeschossigLayoutsCreate
         ' OK with the prefix left empty: the values are kept, the job stops (harmless mistake)
         OOCSession.AnswerDialog(Of F_OOCExportMehrgeschossWidmungen)(Sub(f)

@@ -5,7 +5,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.OOC.OOCAcad
 Imports TORTERIO.OOC.OOCConfig.OOCConfigData
 
-''' <summary>Jobs C M1–M17 of the main palette: tree and search, drag and drop with every action type, highlight,
+''' <summary>Jobs of the main palette: tree and search, drag and drop with every action type, highlight,
 ''' grip, dissolve, display representations, area checks, messages, repair, annotations, island, de-dedication,
 ''' area balance, draw order, attribute move.</summary>
 Public Class MainPaletteTests
@@ -168,7 +168,7 @@ Public Class MainPaletteTests
 
 
     <Fact>
-    Public Sub M1_TreeSearch_ColoursTheMatchingNodes()
+    Public Sub TreeSearch_ColoursTheMatchingNodes()
         Dim tree = UI.TREE_OOCObjectStructure
         Dim search = Sub(text As String)
                          GetType(Control).GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(UI.L_Search, {New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0)})
@@ -208,7 +208,7 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M2_DragAndDrop_AssignSplitJoin_WithEveryActionType()
+    Public Sub DragAndDrop_AssignSplitJoin_WithEveryActionType()
         OOCSession.NewDrawing()
         DispRepStandardOn()
         Dim p0 = Pline("0,0", "100,0", "100,50", "0,50", "C")
@@ -308,12 +308,12 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M3_M4_M5_HighlightGripAndDissolve_ByTypeThemeAll()
+    Public Sub HighlightGripAndDissolve_ByTypeThemeAll()
         AreasDrawing(1001, "0 0 100 50|100 0 200 50", 1002, "200 0 400 50", 4001, "0 100 100 150")
         Dim w = Sorted(GisHandles(1001))
         Dim g = GisHandles(1002)
         Dim n = GisHandles(4001)
-        ' M3 highlight by type (the right-clicked object), by theme (its theme) and all.
+        ' Highlight by type (the right-clicked object), by theme (its theme) and all.
         UnhighlightAll()
         TreeMenu(1001, UI.MenPop_HighLightOOCBasisGeom_byType)
         Assert.Equal(w, Highlighted())
@@ -322,7 +322,7 @@ Public Class MainPaletteTests
         TreeMenu(1001, UI.MenPop_HighLightOOCBasisGeom_All)
         Assert.Equal(Sorted(w, g, n), Highlighted())
         UnhighlightAll()
-        ' M4 grip by type, by theme, by theme and area (area items enabled for area themes only), filtered, all.
+        ' Grip by type, by theme, by theme and area (area items enabled for area themes only), filtered, all.
         ClearImplied()
         TreeMenu(1001, UI.MenPop_GeomGrip_byType)
         Assert.Equal(w, Implied())
@@ -345,7 +345,7 @@ Public Class MainPaletteTests
         Assert.Contains("Flächenfilter muss mit '<' oder '>' beginnen", outp)
         Assert.Equal(g, Implied())
         ClearImplied()
-        ' Extended filter (G4 form): storey number 1 matches none, 0 (the default) both areas of the type.
+        ' Extended filter (filter form): storey number 1 matches none, 0 (the default) both areas of the type.
         Dim filtered = Sub(value As String)
                            OOCSession.AnswerDialog(Of F_OOCAttributesFilter)(Sub(f)
                                                                                  For Each r As DataGridViewRow In f.DGV_Properties.Rows
@@ -377,7 +377,7 @@ Public Class MainPaletteTests
         TreeMenu(1002, UI.MenPop_GeomGrip_All)
         Assert.Equal(Sorted(w, g, n), Implied())
         ClearImplied()
-        ' M5 dissolve by theme: touching areas with equal attributes become one; the other object stays.
+        ' Dissolve by theme: touching areas with equal attributes become one; the other object stays.
         TreeMenu(1001, UI.MenPop_Dissolve_byTheme)
         Assert.Equal({10000.0}, Gis(1001))
         Assert.Equal({10000.0}, Gis(1002))
@@ -389,15 +389,15 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M6_M7_DisplayRepresentations_RegenerateAndDelete()
+    Public Sub DisplayRepresentations_RegenerateAndDelete()
         AreasDrawing(1001, "0 0 100 50", 1002, "100 0 200 50")
         Assert.NotEmpty(DispRep(1001))
         Assert.NotEmpty(DispRep(1002))
-        ' M7 button: all display entities go, the GIS geometry stays.
+        ' Delete button: all display entities go, the GIS geometry stays.
         Click(UI.CMD_DrawingDispRep_Delete)
         Assert.Empty(DispRep())
         Assert.Equal({5000.0}, Gis(1001))
-        ' M6 button: all come back.
+        ' Regenerate button: all come back.
         Assert.Contains("OOC-Darstellung generieren", Click(UI.CMD_DrawingDispRep_Create))
         Assert.NotEmpty(DispRep(1001))
         Assert.NotEmpty(DispRep(1002))
@@ -431,7 +431,7 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M8_M9_CheckAreas_HolesAndOverlaps_InTheMessageList()
+    Public Sub CheckAreas_HolesAndOverlaps_InTheMessageList()
         ' A frame of four areas around a hole, and two overlapping areas.
         AreasDrawing(1001, "0 0 100 20|0 80 100 100|0 20 20 80|80 20 100 80", 1002, "200 0 300 50|250 0 350 50")
         TreeMouse("MouseUp", TreeNode(2002), MouseButtons.Right)
@@ -442,7 +442,7 @@ Public Class MainPaletteTests
         Assert.Contains("Topologie-Löcher gefunden", outp)
         Assert.Contains("Topologie-Überlagerungsflächen gefunden", outp)
         Assert.NotEmpty(ModelSpace(Of Entity)().Where(Function(e) e.Layer = TORTERIO.OOC.My.Settings.GeomAudit_LayerName))
-        ' M9: the message list shows them again.
+        ' The message list shows them again.
         Dim msgs = Click(UI.CMD_Drawing_ShowErrMsg)
         Assert.Contains("Topologie-Löcher gefunden", msgs)
         Dim shown = Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Text = "Meldungen").ToList()
@@ -453,7 +453,7 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M10_Repair_ResendsAllGeometryToTheKernel()
+    Public Sub Repair_ResendsAllGeometryToTheKernel()
         AreasDrawing(1001, "0 0 100 50", 1002, "100 0 200 50")
         Dim autoAnno = TORTERIO.OOC.My.Settings.GeomAdd_AutoSetAnno
         Dim outp = Click(UI.CMD_Drawing_CAD2KernelRepair)
@@ -470,7 +470,7 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M11_M12_Annotations_PlaceAndSelectByScale()
+    Public Sub Annotations_PlaceAndSelectByScale()
         AreasDrawing(1001, "0 0 100 50", 1002, "100 0 200 50")
         UI.TXT_AnnotationCreate_ScalesToShow.Text = "1000"
         Assert.Equal("1000", TORTERIO.OOC.My.Settings.OOCScalesToShowDefault)
@@ -495,7 +495,7 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M13_M14_IslandAndDeDedication()
+    Public Sub IslandAndDeDedication()
         AreasDrawing(1001, "0 0 100 50", 1002, "100 0 200 50")
         Dim hole = Pline("20,10", "40,10", "40,30", "20,30", "C")
         Dim outp = Click(UI.CMD_DrawEdit_Island, "30,20", hole, "")
@@ -511,7 +511,7 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M15_AreaBalanceBlocks_AreUpdated()
+    Public Sub AreaBalanceBlocks_AreUpdated()
         AreasDrawing(1001, "0 0 100 50|0 100 100 120", 1002, "100 0 200 50")
         OOCSession.Run("OOCBilanzBloeckeCreate", "0,300", "*FLWI*")
         Dim blocks = ModelSpace(Of BlockReference)().Where(Function(b) b.Layer = "X_RA_FW_BILZ_B_LP$_____$Flaechenbilanz").ToList()
@@ -531,7 +531,7 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M16_DrawOrder_SortsDisplayByLevel()
+    Public Sub DrawOrder_SortsDisplayByLevel()
         AreasDrawing(1001, "0 0 100 50", 1002, "100 0 200 50")
         Dim withTable = Function(mode As OpenMode, act As Func(Of Transaction, DrawOrderTable, List(Of Entity))) As List(Of Entity)
                             Using tr = Doc().Database.TransactionManager.StartTransaction()
@@ -556,7 +556,7 @@ Public Class MainPaletteTests
     End Sub
 
     <Fact>
-    Public Sub M17_AttributeMove_OfAPointSymbol()
+    Public Sub AttributeMove_OfAPointSymbol()
         OOCSession.NewDrawing()
         DispRepStandardOn()
         OkAttributes()

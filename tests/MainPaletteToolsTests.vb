@@ -5,8 +5,8 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.OOC.OOCAcad
 Imports TORTERIO.OOC.OOCConfig.OOCConfigData
 
-''' <summary>Jobs C M18–M34 (helper layer, helper geometry, line editing, info/selection at a point, attribute pane,
-''' selection mode, panes) and G1–G6 (the forms they open).</summary>
+''' <summary>Jobs of the main palette's tools (helper layer, helper geometry, line editing, info/selection at a point, attribute pane,
+''' selection mode, panes) and the forms they open.</summary>
 Public Class MainPaletteToolsTests
 
     Private Shared ReadOnly Property UI As UC_OOCMainUI
@@ -34,7 +34,7 @@ Public Class MainPaletteToolsTests
     End Function
 
     ''' <summary>Drops the tree node of the object on the drawing with action "Zuweisen CAD" and picks the entity;
-    ''' the attribute form (G1) is answered with OK after the action ran on it.</summary>
+    ''' the attribute form is answered with OK after the action ran on it.</summary>
     Private Shared Function Assign(objectId As Integer, handle As String, Optional attAction As Action(Of F_OOCAttributes) = Nothing) As String
         OOCSession.AnswerDialog(Of F_OOCAttributes)(Sub(f)
                                                         If attAction IsNot Nothing Then attAction(f)

@@ -6,7 +6,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports TORTERIO.OOC.OOCAcad
 
 ''' <summary>
-''' Jobs A (start/load/session), H (document events), D (drawing-settings palette) through the host's command line and
+''' Start, load and session jobs, document events and the drawing-settings palette through the host's command line and
 ''' the real palettes, behind the licence check (OOCSession).
 ''' </summary>
 Public Class SessionJobsTests
@@ -77,7 +77,7 @@ Public Class SessionJobsTests
 
     ''' <summary>
     ''' A new drawing with two closed polylines on the layer of theme 100 (Flächenwidmung), made OOC objects through the
-    ''' drawing-settings palette (D4: select the theme row, "CAD → GIS", select the polylines).
+    ''' drawing-settings palette (select the theme row, "CAD → GIS", select the polylines).
     ''' </summary>
     Private Shared Function NewDrawingWithAreas(ParamArray dispReps() As String) As Document
         Dim doc = OOCSession.NewDrawing()
@@ -186,9 +186,9 @@ Public Class SessionJobsTests
 #End Region
 
 #Region "A start / load / session"
-    ''' <summary>A1: support path added; the config DB picked from the profile name among two candidates; a profile matching none falls back with a message.</summary>
+    ''' <summary>Support path added; the config DB picked from the profile name among two candidates; a profile matching none falls back with a message.</summary>
     <Fact>
-    Public Sub A1_Start_SupportPathAndConfigDbFromProfile()
+    Public Sub Start_SupportPathAndConfigDbFromProfile()
         OOCSession.Start()
         Dim app = CType(Autodesk.AutoCAD.ApplicationServices.Core.Application.AcadApplication, Autodesk.AutoCAD.Interop.AcadApplication)
         Assert.Contains(Path.Combine(OOCSession.AppsPath, "TORTERIOOoC", "AcadSupport").ToUpper(), app.Preferences.Files.SupportPath.Replace("/", "\").ToUpper().Replace("\", Path.DirectorySeparatorChar))
@@ -224,9 +224,9 @@ Public Class SessionJobsTests
         End Try
     End Sub
 
-    ''' <summary>A2: OOCLoad shows the closed palette again on its first tab and keeps the configuration (connections unchanged).</summary>
+    ''' <summary>OOCLoad shows the closed palette again on its first tab and keeps the configuration (connections unchanged).</summary>
     <Fact>
-    Public Sub A2_OOCLoad_ShowsThePaletteAgain()
+    Public Sub OOCLoad_ShowsThePaletteAgain()
         OOCSession.Start()
         Dim pal = Palette()
         Dim config = OOC_UiMain.OOCConfigData
@@ -239,9 +239,9 @@ Public Class SessionJobsTests
         Assert.Contains("Unknown command", OOCSession.Run("OOCLaod"))
     End Sub
 
-    ''' <summary>A3: OOCUnLoad releases palette, configuration and kernels; OOCLoad then only reports; starting again brings all back.</summary>
+    ''' <summary>OOCUnLoad releases palette, configuration and kernels; OOCLoad then only reports; starting again brings all back.</summary>
     <Fact>
-    Public Sub A3_OOCUnLoad_ReleasesAll_AndTheStartBringsItBack()
+    Public Sub OOCUnLoad_ReleasesAll_AndTheStartBringsItBack()
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas()
         Dim oldKcd = Kcd()
@@ -270,9 +270,9 @@ Public Class SessionJobsTests
         Assert.Equal(count + 1, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
     End Sub
 
-    ''' <summary>A4: OOCUnDock makes a docked palette float.</summary>
+    ''' <summary>OOCUnDock makes a docked palette float.</summary>
     <Fact>
-    Public Sub A4_OOCUnDock_FloatsThePalette()
+    Public Sub OOCUnDock_FloatsThePalette()
         OOCSession.Start()
         Dim pal = Palette()
         pal.Dock = Autodesk.AutoCAD.Windows.DockSides.Right
@@ -283,9 +283,9 @@ Public Class SessionJobsTests
         Assert.Equal(Autodesk.AutoCAD.Windows.DockSides.None, pal.Dock)
     End Sub
 
-    ''' <summary>A5: OOCConfigReinit_doNotUse reads the configuration again and rebuilds the kernel of every open drawing.</summary>
+    ''' <summary>OOCConfigReinit_doNotUse reads the configuration again and rebuilds the kernel of every open drawing.</summary>
     <Fact>
-    Public Sub A5_ConfigReinit_RebuildsConfigAndKernels()
+    Public Sub ConfigReinit_RebuildsConfigAndKernels()
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas()
         Dim config = OOC_UiMain.OOCConfigData
@@ -305,9 +305,9 @@ Public Class SessionJobsTests
 #End Region
 
 #Region "H document / database / kernel events"
-    ''' <summary>H1–H3: a saved drawing with OOC geometry, opened: its kernel holds the geometry and it is bound to the palette; closing it releases its kernel.</summary>
+    ''' <summary>A saved drawing with OOC geometry, opened: its kernel holds the geometry and it is bound to the palette; closing it releases its kernel.</summary>
     <Fact>
-    Public Sub H1_H3_OpenedDrawing_KernelHoldsItsGeometry_ClosingReleasesIt()
+    Public Sub OpenedDrawing_KernelHoldsItsGeometry_ClosingReleasesIt()
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas()
         Dim file = Path.Combine(OOCSession.AppsPath, "h1_areas.dwg")
@@ -342,9 +342,9 @@ Public Class SessionJobsTests
         OOCSession.Run("CLOSE")
     End Sub
 
-    ''' <summary>H2: switching the current drawing binds the palettes to that drawing's kernel.</summary>
+    ''' <summary>Switching the current drawing binds the palettes to that drawing's kernel.</summary>
     <Fact>
-    Public Sub H2_ActivatedDrawing_BindsThePalettes()
+    Public Sub ActivatedDrawing_BindsThePalettes()
         OOCSession.Start()
         Dim first = NewDrawingWithAreas()
         Dim k1 = Kcd()
@@ -358,9 +358,9 @@ Public Class SessionJobsTests
         Assert.Same(k1, OOC_UiMain.OOCMainUI.OOCKernelConnDoc)
     End Sub
 
-    ''' <summary>H4, H7: MOVE of an OOC area sends the moved geometry to the kernel when the command ends; a plain line moved alongside changes nothing.</summary>
+    ''' <summary>MOVE of an OOC area sends the moved geometry to the kernel when the command ends; a plain line moved alongside changes nothing.</summary>
     <Fact>
-    Public Sub H4_H7_MovedArea_ReachesTheKernelAtCommandEnd()
+    Public Sub MovedArea_ReachesTheKernelAtCommandEnd()
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas()
         Dim h = GisHandles(doc)(0)
@@ -380,9 +380,9 @@ Public Class SessionJobsTests
         Assert.Equal(4, CType(Ents(doc).First(Function(e) e.Handle = h).Obj, Polyline).NumberOfVertices)
     End Sub
 
-    ''' <summary>H5, H6, H7: COPY of an OOC area leaves a plain copy (OOC data removed); ERASE removes the area from the kernel.</summary>
+    ''' <summary>COPY of an OOC area leaves a plain copy (OOC data removed); ERASE removes the area from the kernel.</summary>
     <Fact>
-    Public Sub H5_H6_CopiedAreaLosesOOCData_ErasedAreaLeavesTheKernel()
+    Public Sub CopiedAreaLosesOOCData_ErasedAreaLeavesTheKernel()
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas()
         Dim hs = GisHandles(doc)
@@ -401,9 +401,9 @@ Public Class SessionJobsTests
         Assert.Single(KernelGeoms(100, k))
     End Sub
 
-    ''' <summary>H8: SELECT of an OOC area marks it and fills the attribute pane with its attributes; selecting nothing OOC leaves it.</summary>
+    ''' <summary>SELECT of an OOC area marks it and fills the attribute pane with its attributes; selecting nothing OOC leaves it.</summary>
     <Fact>
-    Public Sub H8_SelectedArea_FillsTheAttributePane()
+    Public Sub SelectedArea_FillsTheAttributePane()
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas()
         Dim hs = GisHandles(doc)
@@ -422,9 +422,9 @@ Public Class SessionJobsTests
         Assert.Equal("12:30", CStr(CType(read.OOCAttributes("TORTERIOKey_Z_TEXT"), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value))
     End Sub
 
-    ''' <summary>H9: with display representation "Standard" on, the kernel's draw callback draws the areas' display (outline of the default object); erasing an area deletes its display.</summary>
+    ''' <summary>With display representation "Standard" on, the kernel's draw callback draws the areas' display (outline of the default object); erasing an area deletes its display.</summary>
     <Fact>
-    Public Sub H9_KernelDrawAndDeleteCallbacks_DrawTheDisplay()
+    Public Sub KernelDrawAndDeleteCallbacks_DrawTheDisplay()
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas("Standard")
         Dim hs = GisHandles(doc)
@@ -438,9 +438,9 @@ Public Class SessionJobsTests
 #End Region
 
 #Region "D drawing-settings palette"
-    ''' <summary>D1: drawing properties in the grid go to the drawing and the kernel; a wrong value is refused with a message.</summary>
+    ''' <summary>Drawing properties in the grid go to the drawing and the kernel; a wrong value is refused with a message.</summary>
     <Fact>
-    Public Sub D1_DrawingProperties_ValueToKernel_WrongValueRefused()
+    Public Sub DrawingProperties_ValueToKernel_WrongValueRefused()
         OOCSession.Start()
         Dim doc = OOCSession.NewDrawing()
         Dim dp = OOC_UiMain.OOCDrawingProperties
@@ -475,9 +475,9 @@ Public Class SessionJobsTests
         Assert.Equal(0.35, Kcd().OOCKernel.SegmentPolyAngleSpeed, 9)
     End Sub
 
-    ''' <summary>D2: display representations switched on/off with a scale override and SICHERN are kept in the drawing; the exchange one is hidden and enables the shape exchange.</summary>
+    ''' <summary>Display representations switched on/off with a scale override and SICHERN are kept in the drawing; the exchange one is hidden and enables the shape exchange.</summary>
     <Fact>
-    Public Sub D2_DisplayRepresentations_OnOffScale_Saved()
+    Public Sub DisplayRepresentations_OnOffScale_Saved()
         OOCSession.Start()
         Dim doc = OOCSession.NewDrawing()
         Dim dp = OOC_UiMain.OOCDrawingProperties
@@ -506,9 +506,9 @@ Public Class SessionJobsTests
         Assert.Equal(0, items.First(Function(d) d.Name = "Standard").Active)
     End Sub
 
-    ''' <summary>D3: a theme switched "aus" with SICHERN is kept in the drawing.</summary>
+    ''' <summary>A theme switched "aus" with SICHERN is kept in the drawing.</summary>
     <Fact>
-    Public Sub D3_ThemeStatus_Saved()
+    Public Sub ThemeStatus_Saved()
         OOCSession.Start()
         Dim doc = OOCSession.NewDrawing()
         DispRepsActivate("Standard")
@@ -530,9 +530,9 @@ Public Class SessionJobsTests
         Assert.DoesNotContain(300, TreeThemeIDs())
     End Sub
 
-    ''' <summary>D4: plain polylines of the theme become OOC objects (default object) in the kernel; a theme without default object can't be chosen.</summary>
+    ''' <summary>Plain polylines of the theme become OOC objects (default object) in the kernel; a theme without default object can't be chosen.</summary>
     <Fact>
-    Public Sub D4_CadGeometryToOOCObjects()
+    Public Sub CadGeometryToOOCObjects()
         OOCSession.Start()
         Dim doc = NewDrawingWithAreas("Standard")
         Dim k = Kcd()
@@ -544,9 +544,9 @@ Public Class SessionJobsTests
         Assert.False(dp.CMD_DrawingThemes_CADtoGIS.Enabled)
     End Sub
 
-    ''' <summary>D5: the Oracle tab is in the palette and gets the kernel themes of the bound drawing.</summary>
+    ''' <summary>The Oracle tab is in the palette and gets the kernel themes of the bound drawing.</summary>
     <Fact>
-    Public Sub D5_OracleTab_GetsTheKernelThemes()
+    Public Sub OracleTab_GetsTheKernelThemes()
         OOCSession.Start()
         Dim doc = OOCSession.NewDrawing()
         Dim pal = Palette()

@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports TORTERIO.OOC.OOCAcad
 
-''' <summary>Jobs E1–E6 (program-settings palette, configuration editor), G9 (its window lifecycle), I1–I2 (plot).</summary>
+''' <summary>Jobs of the program-settings palette and the configuration editor (with its window lifecycle), and plot.</summary>
 Public Class SettingsPlotTests
 
     ''' <summary>The program-settings palette, its tab clicked (the control loads when it is first shown).</summary>
@@ -242,7 +242,7 @@ Public Class SettingsPlotTests
         Assert.Equal("Testthema J11", ConfigDbScalar("SELECT Name FROM OOCTheme WHERE ID = " & theme.ID))
         Assert.Null(ConfigDbScalar("SELECT Name FROM OOCObjectAttribute WHERE ID = 4711"))
 
-        ' G9: a renamed theme, closing answered with Abbrechen: the editor keeps the edit and the configuration
+        ' a renamed theme, closing answered with Abbrechen: the editor keeps the edit and the configuration
         Dim oldConfig = OOC_UiMain.OOCConfigData
         GridEdit(uc.PG_Config, "Name", "Testthema G9")
         AnswerMsgBox(DialogResult.Cancel)

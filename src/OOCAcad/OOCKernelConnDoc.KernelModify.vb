@@ -559,7 +559,7 @@ Partial Public Class OOCKernelConnDoc
     ''' during one command. Clearing the flag lets the next GeomDraw hook CommandEnded again.
     ''' </summary>
     Public Sub EventHandler_CommandEnded(ByVal sender As Object, ByVal e As CommandEventArgs)
-        ' Unhooked from the sending drawing: a connection released meanwhile (A5, closing) no longer holds it.
+        ' Unhooked from the sending drawing: a connection released meanwhile (configuration re-read, closing) no longer holds it.
         RemoveHandler CType(sender, Document).CommandEnded, AddressOf EventHandler_CommandEnded
         pOOCEntRegenCounter = 0
         pEventHandlerSet_CommandEnded = False
