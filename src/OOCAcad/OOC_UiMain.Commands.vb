@@ -374,37 +374,37 @@ Namespace OOCAcad
 
                     ' Each step below runs only if all previous ones succeeded. A failing step
                     ' writes its message and the rest are skipped.
-                    Dim Dummy As Boolean = True
-                    If Dummy Then
+                    Dim bOK As Boolean = True
+                    If bOK Then
                         pTargetSS = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByObjectType(
                                             AcadDoc.Editor,
                                             "LwPolyline",
                                             "*", True, True, "Ziel-Polylinien wählen: ")
-                        Dummy = pTargetSS IsNot Nothing AndAlso pTargetSS.Count > 0
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
+                        bOK = pTargetSS IsNot Nothing AndAlso pTargetSS.Count > 0
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         For Each ObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId In pTargetSS.GetObjectIds
                             If ObjID.IsValid AndAlso Not ObjID.IsErased Then
                                 Dim PLine As Autodesk.AutoCAD.DatabaseServices.Curve = TryCast(AcadTrans.GetObject(ObjID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.Curve)
                                 If PLine IsNot Nothing Then pTargetColl.Add(PLine)
                             End If
                         Next
-                        Dummy = pTargetColl.Count > 0
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
+                        bOK = pTargetColl.Count > 0
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         pWorkSS = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByObjectType(
                                             AcadDoc.Editor,
                                             "LwPolyline",
                                             "*", True, True, "Polylinien zum Bereinigen wählen: ")
-                        Dummy = pWorkSS IsNot Nothing AndAlso pWorkSS.Count > 0
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
+                        bOK = pWorkSS IsNot Nothing AndAlso pWorkSS.Count > 0
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         For Each ObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId In pWorkSS.GetObjectIds
                             If ObjID.IsValid AndAlso Not ObjID.IsErased Then
                                 ' Work polylines are opened for write here, because their vertices
@@ -413,31 +413,31 @@ Namespace OOCAcad
                                 If PLine IsNot Nothing Then pWorkColl.Add(PLine)
                             End If
                         Next
-                        Dummy = pWorkColl.Count > 0
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
+                        bOK = pWorkColl.Count > 0
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         Dim pDistRes = AcadDoc.Editor.GetDistance("Distanz (lotrecht zu Zielpoly): ")
-                        Dummy = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
+                        bOK = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
                         If pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                             pSnapDist = pDistRes.Value
-                            Dummy = pSnapDist > pDefTol
+                            bOK = pSnapDist > pDefTol
                         End If
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Abstand muß > 0.0 sein", True)
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Abstand muß > 0.0 sein", True)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         Dim pDistRes = AcadDoc.Editor.GetDistance("Distanz (zu naechstem Vertex auf Zielpoly): ")
-                        Dummy = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
+                        bOK = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
                         If pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                             pSnapToleranz = pDistRes.Value
-                            Dummy = pSnapToleranz > pDefTol
+                            bOK = pSnapToleranz > pDefTol
                         End If
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Abstand muß > 0.0 sein", True)
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Abstand muß > 0.0 sein", True)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         Dim pPolyProcCnt As Integer = 0 ' zum Anzeigen - Polylinien geprüft
                         Dim pVtxChangeCnt As Integer = 0 ' zum Anzeigen - Vertizies geändert
                         For Each pWorkPLine As Autodesk.AutoCAD.DatabaseServices.Polyline In pWorkColl
@@ -572,41 +572,41 @@ Namespace OOCAcad
                     ' auto-correct distance must be smaller than the helper-line distance.
                     Dim pDefTol As Double = 0.0
 
-                    Dim Dummy As Boolean = True
-                    If Dummy Then
+                    Dim bOK As Boolean = True
+                    If bOK Then
                         pSS = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByObjectType(
                                             AcadDoc.Editor,
                                             "LwPolyline",
                                             "*", True, True, "Polylinien wählen: ")
-                        Dummy = pSS IsNot Nothing AndAlso pSS.GetObjectIds.Length > 0
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
+                        bOK = pSS IsNot Nothing AndAlso pSS.GetObjectIds.Length > 0
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         Dim pDistRes = AcadDoc.Editor.GetDistance("Distanz, bei der Hilfslinien gezeichnet werden: ")
-                        Dummy = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
+                        bOK = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
                         If pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                             pSearchDist = pDistRes.Value
-                            Dummy = pSearchDist > pDefTol
+                            bOK = pSearchDist > pDefTol
                         End If
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Abstand muß > " & pDefTol.ToString & " sein", True)
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Abstand muß > " & pDefTol.ToString & " sein", True)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         Dim pDistRes = AcadDoc.Editor.GetDistance("Distanz, bei der autom. bereinigt wird: ")
-                        Dummy = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
+                        bOK = pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK
                         If pDistRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                             pSnapDist = pDistRes.Value
                             ' The auto-correct distance must be smaller than the search distance.
                             ' Otherwise every candidate within the search distance would be
                             ' corrected and no helper lines would be drawn.
-                            Dummy = pSnapDist > pDefTol AndAlso pSnapDist < pSearchDist
+                            bOK = pSnapDist > pDefTol AndAlso pSnapDist < pSearchDist
                         End If
-                        If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Abstand muß > " & pDefTol.ToString & " und kleiner " & pSearchDist.ToString & " sein", True)
+                        If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Abstand muß > " & pDefTol.ToString & " und kleiner " & pSearchDist.ToString & " sein", True)
                     End If
 
                     Dim mySnapMode As String = "SnapTypeA"
-                    Do While Dummy
+                    Do While bOK
 
                         Dim pPolyProcCnt As Integer = 0 ' zum Anzeigen - Polylinien geprüft
                         Dim pLinesCreatedCnt As Integer = 0 ' zum Anzeigen - Linien erzeugt
@@ -618,7 +618,7 @@ Namespace OOCAcad
 
                         ' The polyline list is built at the start of each pass, keyed by hex
                         ' handle, so each pass reads the polylines through its own transaction.
-                        If Dummy AndAlso pPLines Is Nothing Then
+                        If bOK AndAlso pPLines Is Nothing Then
                             pPLines = New Collection
                             For Each ObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId In pSS.GetObjectIds
                                 If ObjID.IsValid AndAlso Not ObjID.IsErased Then
@@ -626,11 +626,11 @@ Namespace OOCAcad
                                     If PLine IsNot Nothing Then pPLines.Add(New myPoly(PLine, pSearchDist), Hex(PLine.Handle.Value))
                                 End If
                             Next
-                            Dummy = pPLines.Count > 0
-                            If Not Dummy Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
+                            bOK = pPLines.Count > 0
+                            If Not bOK Then TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine (gültigen) Elemente gewählt", True)
                         End If
 
-                        If Dummy Then
+                        If bOK Then
                             For Each pPline As myPoly In pPLines
                                 ' Pass A looks only from polylines on layer "NG" towards polylines
                                 ' on any other layer. The non-NG polyline is the one that gets
@@ -934,30 +934,30 @@ Namespace OOCAcad
                     Dim pGeomChangedId As New OOCKernel.TORTERIOArray
                     Dim pGeomChangedAtt As New OOCKernel.TORTERIOArray
 
-                    Dim Dummy As Boolean = True
+                    Dim bOK As Boolean = True
                     Try
                         pDocLock = pAcadDoc.LockDocument
                         pAcadTrans = pAcadDoc.TransactionManager.StartTransaction
 
                         Dim pSelID As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
-                        If Dummy Then
+                        If bOK Then
                             pSelID = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.selectSingle_byGeomName_asID(pAcadTrans, pAcadDoc,
                                                                                              "Text auswählen (um Layer zu zeigen, es werden alle Texte des gleichen Layers herangezogen): ",
                                                                                              "*TEXT*")
-                            Dummy = pSelID.IsValid AndAlso Not pSelID.IsErased
+                            bOK = pSelID.IsValid AndAlso Not pSelID.IsErased
                         End If
 
                         Dim pSS As Autodesk.AutoCAD.EditorInput.SelectionSet = Nothing
-                        If Dummy Then
+                        If bOK Then
                             Dim pLayerName As String = DirectCast(pAcadTrans.GetObject(pSelID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.Entity).Layer
                             ' The picked entity only supplies a DXF class and a layer. All
                             ' entities of that class on that layer are selected without a further
                             ' prompt.
                             pSS = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByObjectType(pAcadDoc.Editor, pSelID.ObjectClass.DxfName, pLayerName, True, False, "")
-                            Dummy = pSS IsNot Nothing AndAlso pSS.GetObjectIds.Length > 0
+                            bOK = pSS IsNot Nothing AndAlso pSS.GetObjectIds.Length > 0
                         End If
 
-                        If Dummy Then
+                        If bOK Then
                             Dim pIntOptions As New Autodesk.AutoCAD.EditorInput.PromptDoubleOptions("OOCThemeID fuer Zuweisung: ")
                             pIntOptions.AllowNegative = False
                             pIntOptions.AllowNone = False
@@ -970,12 +970,12 @@ Namespace OOCAcad
                                 ' integer and sends .5 to the even neighbour.
                                 pThemeID = CInt(pIntResult.Value)
                             Else
-                                Dummy = False
+                                bOK = False
                             End If
                         End If
 
                         Dim pAttributName As String = ""
-                        If Dummy Then
+                        If bOK Then
                             Dim pStringResult = pAcadDoc.Editor.GetString("OOCAttributBezeichnung: ")
                             If pStringResult IsNot Nothing AndAlso
                                 pStringResult.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK AndAlso
@@ -984,11 +984,11 @@ Namespace OOCAcad
                                 ' "TORTERIOKey_" plus that name.
                                 pAttributName = pStringResult.StringResult.Trim.ToUpper
                             Else
-                                Dummy = False
+                                bOK = False
                             End If
                         End If
 
-                        If Dummy Then
+                        If bOK Then
                             For Each myObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId In pSS.GetObjectIds
                                 Dim pSourceText As String
                                 Dim pWorkPoint As New Autodesk.AutoCAD.Geometry.Point3d
@@ -1004,9 +1004,9 @@ Namespace OOCAcad
                                         pWorkPoint = TORTERIOAcadConn.TORTERIOAcTools.getTextPositionPoint(CType(pWorkEnt, Autodesk.AutoCAD.DatabaseServices.AttributeReference))
                                         pSourceText = CType(pWorkEnt, Autodesk.AutoCAD.DatabaseServices.AttributeReference).TextString
                                     Case Else
-                                        Dummy = False
+                                        bOK = False
                                 End Select
-                                If Dummy Then
+                                If bOK Then
                                     Dim pGeomCand As OOCKernel.TORTERIOArray = pKernelConnDoc.Kernel_GetElementsByPoint(pThemeID, New OOCKernel.OOCGeom.OOCGeomBaseXYZR(pWorkPoint.X, pWorkPoint.Y, pWorkPoint.Z))
                                     If pGeomCand IsNot Nothing AndAlso pGeomCand.Count > 0 Then
                                         ' Exactly one hit is required. With none, the text is
@@ -1044,7 +1044,7 @@ Namespace OOCAcad
                     Catch ex As Exception
 
                         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unbekannter Fehler aufgetreten", ex)
-                        Dummy = False
+                        bOK = False
                     Finally
                         If pAcadTrans IsNot Nothing Then
                             pAcadTrans.Dispose()
@@ -1057,7 +1057,7 @@ Namespace OOCAcad
                     End Try
                     ' The collected changes go to the kernel in one call, and only if no exception
                     ' occurred.
-                    If Dummy Then pKernelConnDoc.Kernel_GeomModified_Attributes(pThemeID, pGeomChangedId, pGeomChangedAtt)
+                    If bOK Then pKernelConnDoc.Kernel_GeomModified_Attributes(pThemeID, pGeomChangedId, pGeomChangedAtt)
                 Else
                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Keine Zeichnung für OOC als aktiv erkannt")
                 End If
@@ -1137,11 +1137,11 @@ Namespace OOCAcad
                             Dim pAcadTrans As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                             Dim pThemeID As Integer = -1
                             Dim pObjectID As Integer = -1
-                            Dim Dummy As Boolean = True
+                            Dim bOK As Boolean = True
                             Try
                                 pDocLock = pAcadDoc.LockDocument
                                 pAcadTrans = pAcadDoc.TransactionManager.StartTransaction
-                                If Dummy Then
+                                If bOK Then
                                     Dim pIntOptions As New Autodesk.AutoCAD.EditorInput.PromptDoubleOptions("OOCThemeID fuer Zuweisung: ")
                                     pIntOptions.AllowNegative = False
                                     pIntOptions.AllowNone = False
@@ -1152,10 +1152,10 @@ Namespace OOCAcad
                                         pIntResult.Value > 0.0 Then
                                         pThemeID = CInt(pIntResult.Value)
                                     Else
-                                        Dummy = False
+                                        bOK = False
                                     End If
                                 End If
-                                If Dummy Then
+                                If bOK Then
                                     ' A negative object ID selects every object in the theme. Zero
                                     ' is rejected, and a positive value restricts the update to
                                     ' objects whose OOCObjectID attribute has that text.
@@ -1171,10 +1171,10 @@ Namespace OOCAcad
                                         ' even neighbour, so 2.5 becomes 2 and 3.5 becomes 4.
                                         pObjectID = CInt(pIntResult.Value)
                                     Else
-                                        Dummy = False
+                                        bOK = False
                                     End If
                                 End If
-                                If Dummy Then
+                                If bOK Then
                                     ' An unknown theme ID gives Nothing here and ends the command
                                     ' with a message.
                                     Dim pThemeObj As OOCKernel.cOOCTheme = pKernelConnDoc.OOCKernel.Themes.Theme_GetByID(pThemeID)
@@ -1215,10 +1215,10 @@ Namespace OOCAcad
                                         ' The kernel is notified, and the transaction committed,
                                         ' only when at least one object changed. Otherwise the
                                         ' transaction is disposed unused.
-                                        If Dummy Then
-                                            Dummy = pGeomChangedId.Count > 0
+                                        If bOK Then
+                                            bOK = pGeomChangedId.Count > 0
                                         End If
-                                        If Dummy Then
+                                        If bOK Then
                                             pKernelConnDoc.Kernel_GeomModified_Attributes(pThemeID, pGeomChangedId, pGeomChangedAtt)
                                             pAcadTrans.Commit()
                                             pAcadTrans.Dispose()
@@ -1274,7 +1274,7 @@ Namespace OOCAcad
                 Dim AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing
                 Dim DocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
                 Dim AcadTrans As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
-                Dim Dummy As Boolean = True
+                Dim bOK As Boolean = True
                 Try
                     AcadDoc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
 
@@ -1282,8 +1282,8 @@ Namespace OOCAcad
                     Dim pPlotLayout As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
                     Dim pAttName_SchachtID As String = ""
 
-                    If Dummy Then
-                        Dummy = False
+                    If bOK Then
+                        bOK = False
                         Dim pMasterLayout As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
                         Dim pGetEntRes = AcadDoc.Editor.GetEntity("Block (für Blockname) auswählen: ")
                         If pGetEntRes IsNot Nothing AndAlso pGetEntRes.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK AndAlso
@@ -1313,7 +1313,7 @@ Namespace OOCAcad
                                                                                           "Blöcke wählen, die über Layout geplottet werden sollen: ")
                             If pBlockSS IsNot Nothing AndAlso pBlockSS.GetObjectIds.Length > 0 Then
                                 My.Settings.OOCPlotByBlock_BlockName = pBlockName
-                                Dummy = True
+                                bOK = True
                             Else
                                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Keine Blöcke für Ausgabe selektiert (Blockname '" & pBlockName & "').")
                             End If
@@ -1322,8 +1322,8 @@ Namespace OOCAcad
                         End If
                     End If
 
-                    If Dummy Then
-                        Dummy = False
+                    If bOK Then
+                        bOK = False
 
                         Dim pGetOptions As New Autodesk.AutoCAD.EditorInput.PromptStringOptions("Attributname für SchachtID angeben: ")
                         pGetOptions.AllowSpaces = True
@@ -1336,15 +1336,15 @@ Namespace OOCAcad
                             pGetStrRes.StringResult.Trim.Length > 0 Then
                             pAttName_SchachtID = pGetStrRes.StringResult.Trim
                             My.Settings.OOCPlotByBlock_BlockAttributeSchachtID = pAttName_SchachtID
-                            Dummy = True
+                            bOK = True
                         Else
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Kein Attribut für SchachtID angegeben")
                         End If
 
                     End If
 
-                    If Dummy Then
-                        Dummy = False
+                    If bOK Then
+                        bOK = False
 
                         Dim pGetOptions As New Autodesk.AutoCAD.EditorInput.PromptStringOptions("Layoutname angeben: ")
                         pGetOptions.AllowSpaces = True
@@ -1359,7 +1359,7 @@ Namespace OOCAcad
                             pPlotLayout = OOCPlotByBlock_getLayoutByName(AcadDoc.Database, AcadTrans, pGetStrRes.StringResult)
                             If pPlotLayout.IsValid AndAlso Not pPlotLayout.IsErased Then
                                 My.Settings.OOCPlotByBlock_LayoutName = pGetStrRes.StringResult.Trim
-                                Dummy = True
+                                bOK = True
                             Else
                                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Ein Layout mit dem Namen '" & pGetStrRes.StringResult & "' ist nicht in dieser Zeichnung definiert.")
                             End If
@@ -1375,10 +1375,10 @@ Namespace OOCAcad
                         AcadTrans = Nothing
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         For Each pBlockID As Autodesk.AutoCAD.DatabaseServices.ObjectId In pBlockSS.GetObjectIds
-                            Dummy = OOCPlotByBlock_plotLayout(AcadDoc.Database, pPlotLayout, pBlockID, pAttName_SchachtID)
-                            If Not Dummy Then
+                            bOK = OOCPlotByBlock_plotLayout(AcadDoc.Database, pPlotLayout, pBlockID, pAttName_SchachtID)
+                            If Not bOK Then
                                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Layouterstellung aufgetreten, Block-Handle=&h" & Hex(pBlockID.Handle.Value) & ".")
                                 Exit For
                             End If
@@ -1388,7 +1388,7 @@ Namespace OOCAcad
 
                     ' The settings are saved only when every block succeeded. The values set above
                     ' then persist into the next session.
-                    If Dummy Then
+                    If bOK Then
                         My.Settings.Save()
                     End If
 
@@ -1446,7 +1446,7 @@ Namespace OOCAcad
                         ByRef MasterLayoutID As Autodesk.AutoCAD.DatabaseServices.ObjectId,
                         ByRef BlockRefID As Autodesk.AutoCAD.DatabaseServices.ObjectId,
                         ByVal AttName_SchachtID As String) As Boolean
-                Dim Dummy As Boolean = True
+                Dim bOK As Boolean = True
                 Dim myTrans As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Try
                     Dim pBaseDirPath As String
@@ -1474,8 +1474,8 @@ Namespace OOCAcad
                     pAttImgArray = New Object() {}
                     pImgIDColl = Nothing
 
-                    If Dummy Then
-                        Dummy = False
+                    If bOK Then
+                        bOK = False
                         Dim pMasterLayout As Autodesk.AutoCAD.DatabaseServices.Layout =
                             DirectCast(myTrans.GetObject(MasterLayoutID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.Layout)
                         Dim pLayoutBTR As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord
@@ -1498,7 +1498,7 @@ Namespace OOCAcad
                                         modelbtrClicked = True
                                     Else
                                         pActViewPort = CType(myTrans.GetObject(oID2Check, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.Viewport)
-                                        Dummy = True
+                                        bOK = True
                                         Exit For
                                     End If
                                 End If
@@ -1506,8 +1506,8 @@ Namespace OOCAcad
                         End If
                     End If
 
-                    If Dummy Then
-                        Dummy = False
+                    If bOK Then
+                        bOK = False
 
                         pBlockRef = DirectCast(myTrans.GetObject(BlockRefID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.BlockReference)
                         Dim pAttRef_SchachtID As Autodesk.AutoCAD.DatabaseServices.AttributeReference =
@@ -1551,13 +1551,13 @@ Namespace OOCAcad
                             myTrans.Commit()
                             myTrans.Dispose()
                             myTrans = Nothing
-                            Dummy = True
+                            bOK = True
                         Else
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Block verfügt über keine gültige SchachtID-Eintragung (Handle: &h" & Hex(pBlockRef.Handle.Value) & ".")
                         End If
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         Dim pDrawingFilen As String = My.Computer.FileSystem.GetFileInfo(AcadDocDB.Filename).Name
                         If pDrawingFilen.ToUpper.EndsWith(".DWG") Then
                             pDrawingFilen = Left(pDrawingFilen, pDrawingFilen.Length - 4)
@@ -1567,7 +1567,7 @@ Namespace OOCAcad
                             If Not My.Computer.FileSystem.DirectoryExists(myPdfLoc) Then My.Computer.FileSystem.CreateDirectory(myPdfLoc)
                         Catch ex As Exception
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Erstellung des PDF-Ausgabeverzeichnisses '" & myPdfLoc & "' aufgetreten", ex)
-                            Dummy = False
+                            bOK = False
                         End Try
                         Dim myPdfExt As String = ".PDF"
                         ' The output name is <drawing folder>\PDF_DOKU\<drawing name without
@@ -1579,7 +1579,7 @@ Namespace OOCAcad
                         myPdfFileExists = FileIO.FileSystem.FileExists(myPdfFile)
                     End If
 
-                    If Dummy AndAlso Not myPdfFileExists Then
+                    If bOK AndAlso Not myPdfFileExists Then
                         ' photos einbauen
                         Dim pBlockJPGFolder As String = My.Computer.FileSystem.CombinePath(pBaseDirPath, mySchachtID)
                         ' Photos come from <drawing folder>\<SchachtID>\JPG_PROTOKOLL, top level
@@ -1640,7 +1640,7 @@ Namespace OOCAcad
                                     myTrans.Commit()
                                 Catch ex As Exception
                                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Plazieren der Schacht-Fotos aufgetreten", ex)
-                                    Dummy = False
+                                    bOK = False
                                 Finally
                                     If myTrans IsNot Nothing Then
                                         myTrans.Dispose()
@@ -1655,7 +1655,7 @@ Namespace OOCAcad
                         End If
                     End If
 
-                    If Dummy AndAlso Not myPdfFileExists Then
+                    If bOK AndAlso Not myPdfFileExists Then
 
                         pPlotLayout = TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadDocCOM
                         ' BACKGROUNDPLOT is forced to 0 so PlotToFile finishes before the
@@ -1678,11 +1678,11 @@ Namespace OOCAcad
                             ' writing the file still counts as a failure for this block.
                             If Not FileIO.FileSystem.FileExists(myPdfFile) Then
                                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Plotdatei fehlt nach Plotdurchgang (" & myPdfFile & ").")
-                                Dummy = False
+                                bOK = False
                             End If
                         Catch ex As Exception
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Plot-auf-Datei aufgetreten", ex)
-                            Dummy = False
+                            bOK = False
                         Finally
                             pPlotLayout.SetVariable("BACKGROUNDPLOT", pBackgrPlotState)
                         End Try
@@ -1712,7 +1712,7 @@ Namespace OOCAcad
 
                 Catch ex As Exception
                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Layouterstellung aufgetreten", ex)
-                    Dummy = False
+                    bOK = False
                 Finally
                     If myTrans IsNot Nothing Then
                         myTrans.Dispose()
@@ -1720,7 +1720,7 @@ Namespace OOCAcad
                     End If
                 End Try
 
-                Return Dummy
+                Return bOK
             End Function
 
 #End Region
@@ -1906,7 +1906,7 @@ Namespace OOCAcad
                 Dim DocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
                 Dim AcadTrans As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
 
-                Dim Dummy As Boolean = True
+                Dim bOK As Boolean = True
                 Try
                     AcadDoc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
                     DocLock = AcadDoc.LockDocument()
@@ -1921,12 +1921,12 @@ Namespace OOCAcad
                     Dim pScaleFactor As New Autodesk.AutoCAD.Geometry.Scale3d(1.5)
 
                     Dim pInsPnt As New Autodesk.AutoCAD.Geometry.Point3d
-                    If Dummy Then
+                    If bOK Then
                         ' The table grows downwards from this point.
-                        Dummy = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getPoint(AcadDoc.Editor, "Startpunkt für Bilanzblöcke", pInsPnt)
+                        bOK = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getPoint(AcadDoc.Editor, "Startpunkt für Bilanzblöcke", pInsPnt)
                     End If
 
-                    If Dummy Then
+                    If bOK Then
                         Dim pCurrBlockNameSrchResult As Autodesk.AutoCAD.EditorInput.PromptResult
                         Dim pOptions As New Autodesk.AutoCAD.EditorInput.PromptStringOptions("Filter: ")
                         ' Default filter for theme names. It is compared with Like on upper-cased
@@ -1937,11 +1937,11 @@ Namespace OOCAcad
                             CurrBlockNameSrch = pCurrBlockNameSrchResult.StringResult
                         Else
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Kein Filter definiert.")
-                            Dummy = False
+                            bOK = False
 
                         End If
                     End If
-                    If Dummy Then
+                    If bOK Then
                         Dim pPointShift As Autodesk.AutoCAD.Geometry.Point3d = pInsPnt
                         For Each pThm As OOCTheme In OOC_UiMain.OOCConfigData.OOCThemeColl
                             ' Only themes whose DefThemeTypeVID equals 3 and whose name matches
@@ -1960,7 +1960,7 @@ Namespace OOCAcad
                                     TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(AcadTrans, pBlockR.AttributeCollection, "SUMME", "")
                                 Else
                                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Bilanzblock einfügen")
-                                    Dummy = False
+                                    bOK = False
                                 End If
 
                                 For Each pObj As OOCObject In OOC_UiMain.OOCConfigData.OOCObjectColl
@@ -1990,7 +1990,7 @@ Namespace OOCAcad
                                             End If
                                         Else
                                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Bilanzblock einfügen")
-                                            Dummy = False
+                                            bOK = False
                                         End If
                                     End If
                                 Next
@@ -2000,7 +2000,7 @@ Namespace OOCAcad
 
                     ' Committed only when every insert succeeded. A single failed insert discards
                     ' the whole table.
-                    If Dummy Then
+                    If bOK Then
                         AcadTrans.Commit()
                     End If
                 Catch ex As Exception
