@@ -952,28 +952,25 @@ Public Class OOCPlot
             ' Pixel size is the extent divided by one less than the pixel count. Example:
             ' extents (1000,2000)-(2000,2600) on a 1001 x 601 image with ErrCorr 0 give 1.0
             ' and 1.0, and a top-left pixel center y of 2599.5.
-            Dim ScaleX As Double = (MblInfo.ExtMax(0) - MblInfo.ExtMin(0)) / (ImgSizeWidth - ErrCorr)
-            Dim ScaleY As Double = (MblInfo.ExtMax(1) - MblInfo.ExtMin(1)) / (ImgSizeHeight - ErrCorr)
-
-            Dim ScaleXX As Double = (MblInfo.ExtMax(0) - MblInfo.ExtMin(0)) / (ImgSizeWidth - ErrCorr - 1)
-            Dim ScaleYY As Double = (MblInfo.ExtMax(1) - MblInfo.ExtMin(1)) / (ImgSizeHeight - ErrCorr - 1)
+            Dim ScaleX As Double = (MblInfo.ExtMax(0) - MblInfo.ExtMin(0)) / (ImgSizeWidth - ErrCorr - 1)
+            Dim ScaleY As Double = (MblInfo.ExtMax(1) - MblInfo.ExtMin(1)) / (ImgSizeHeight - ErrCorr - 1)
 
             ' Values use '.' as decimal separator whatever the current culture, in world-file
             ' order: pixel width, two rotation terms, negative pixel height, then x and y of
             ' the upper-left pixel center.
             Dim tfwContentNeu As String = ""
             'Pixel width
-            tfwContentNeu &= ScaleXX.ToString.Replace(",", ".") & vbNewLine
+            tfwContentNeu &= ScaleX.ToString.Replace(",", ".") & vbNewLine
             'Rotation, Versatz Y (Skewing)
             tfwContentNeu &= "0" & vbNewLine
             'Rotation, Versatz X (Skewing)
             tfwContentNeu &= "0" & vbNewLine
             'Pixelhoehe (for top-down-images) - negative
-            tfwContentNeu &= (-1 * ScaleYY).ToString.Replace(",", ".") & vbNewLine
+            tfwContentNeu &= (-1 * ScaleY).ToString.Replace(",", ".") & vbNewLine
 
             'center of the upper left pixel
-            tfwContentNeu &= (MblInfo.ExtMin(0) + ScaleXX * 0.5).ToString.Replace(",", ".") & vbNewLine
-            tfwContentNeu &= (MblInfo.ExtMax(1) - ScaleYY * 0.5).ToString.Replace(",", ".") & vbNewLine
+            tfwContentNeu &= (MblInfo.ExtMin(0) + ScaleX * 0.5).ToString.Replace(",", ".") & vbNewLine
+            tfwContentNeu &= (MblInfo.ExtMax(1) - ScaleY * 0.5).ToString.Replace(",", ".") & vbNewLine
 
             Dim TiffFileName As String = TiffFileNameOhneExtension & ".tfw"
             If ErrCorr > 0 Then
