@@ -288,6 +288,10 @@ Public Class MainPaletteTests
         OkAttributes()
         Drop(2002, "Teilen", "50,300", "80,300", "120,300", "")
         Assert.Equal({80.0, 80.0}, Gis(2002, True))
+        ' mehrfach - Zeigen with one line already assigned and one new: both are passed to the kernel.
+        Dim k3 = Pline("0,350", "100,350")
+        OkAttributes()
+        Assert.Contains("2 Element(e) an Kernel übergeben", Drop(2002, "Zuweisen CAD mehrfach - Zeigen", GisHandles(2002)(0) & " " & k3, ""))
         ' Zuweisen FDO mehrfach - Zeigen: picked features of a shape loaded through Map 3D (FDO) become GIS lines.
         Dim shp = IO.Path.Combine(OOCSession.AppsPath, "haltungen.shp")
         Dim ds As New TORTERIO.TORTERIOGisDataset("haltungen", TORTERIO.TORTERIOGisDataset.GisType.Line, TORTERIO.TORTERIOGisDataset.GisSubType.Undefined)
@@ -427,6 +431,26 @@ Public Class MainPaletteTests
             Assert.Contains(DispRep(1001), Function(e) TypeOf e Is Hatch AndAlso Not e.IsErased AndAlso e.Layer = "P_RA_FW_FLWI_F")
         Finally
             fill.EntExplode = False
+        End Try
+        ' Switched to a fill with blocks at a configured rotation: every block is placed with that rotation.
+        Dim fillFunc = CType(CType(TreeNode(1001).Tag, OOCObject).OOCDrawFuncColl()("1"), OOCObjectDrawFunc)
+        fillFunc.DefDrawFuncName = "FillSingleBlocks"
+        fill.BlockName = "OOC_Laubbaum"
+        fill.BlockDistStr = "20"
+        fill.BlockDistIsAbsolute = True
+        fill.RotationRad = 0.5
+        Try
+            TreeMenu(1001, UI.MenPop_DispRepErase_byType)
+            TreeMenu(1001, UI.MenPop_DispRepRegen_byType)
+            Dim blocks = DispRep(1001).OfType(Of BlockReference)().ToList()
+            Assert.NotEmpty(blocks)
+            Assert.All(blocks, Sub(b) Assert.Equal(0.5, b.Rotation, 9))
+        Finally
+            fillFunc.DefDrawFuncName = "FillSingle"
+            fill.BlockName = ""
+            fill.BlockDistStr = ""
+            fill.BlockDistIsAbsolute = False
+            fill.RotationRad = 0
         End Try
     End Sub
 

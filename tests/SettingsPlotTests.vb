@@ -265,6 +265,22 @@ Public Class SettingsPlotTests
         uc = f.UC_OOCConfig
         Dim node = uc.TREE_Config.Nodes.Cast(Of TreeNode).First(Function(n) TypeOf n.Tag Is TORTERIO.OOC.OOCConfig.OOCConfigData.OOCTheme AndAlso CType(n.Tag, TORTERIO.OOC.OOCConfig.OOCConfigData.OOCTheme).ID = theme.ID)
         uc.TREE_Config.SelectedNode = node
+        ' hidden with an unsaved edit (answered NEIN), shown again by the button, edited and closed:
+        ' the question offers Abbrechen again, and Abbrechen keeps the editor open
+        GridEdit(uc.PG_Config, "Description", "versteckt")
+        Dim questions As New List(Of String)
+        AnswerMsgBox(DialogResult.No, questions)
+        f.Hide()
+        Application.DoEvents()
+        Assert.StartsWith("Änderungen nicht gesichert", questions.Single())
+        Props.CMD_ConfigStart.PerformClick()
+        Assert.True(f.Visible)
+        GridEdit(uc.PG_Config, "Description", "wieder offen")
+        AnswerMsgBox(DialogResult.Cancel, questions)
+        f.Close()
+        Application.DoEvents()
+        Assert.Contains("(Abbrechen)", questions(1))
+        Assert.True(f.Visible)
         AnswerMsgBox(DialogResult.Yes)
         uc.CMD_ItemDelete.PerformClick()
         Assert.StartsWith("Änderungen nicht gesichert", CloseEditorSaving(f))
