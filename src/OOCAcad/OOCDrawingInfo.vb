@@ -413,7 +413,6 @@ Partial Public Class OOCDrawingInfo
 
     Public Sub setLstItemsThemes_ToDwg(ByRef ThemesColl As Microsoft.VisualBasic.Collection)
         On Error Resume Next
-        pLstItemsThemesColl = ThemesColl
         pIsInitialized_Themes = False
         pIsInitialized_MainTree = False
         Dim lastMsgID As Long
