@@ -423,7 +423,8 @@ Public Class MainPaletteTests
         Assert.NotEmpty(DispRep(1001))
         Assert.Equal(DispRep(1001).Count, DispRep(1002).Count)
         ' With EntExplode switched on for the SOLID fill, the fill is still drawn as a hatch (a solid is not exploded).
-        Dim fill = CType(CType(TreeNode(1001).Tag, OOCObject).OOCDrawFuncColl()("1"), OOCObjectDrawFunc).OOCDrawFuncPropsA
+        Dim fillFunc = CType(CType(TreeNode(1001).Tag, OOCObject).OOCDrawFuncColl()("1"), OOCObjectDrawFunc)
+        Dim fill = fillFunc.OOCDrawFuncPropsA
         fill.EntExplode = True
         Try
             TreeMenu(1001, UI.MenPop_DispRepErase_byType)
@@ -433,7 +434,6 @@ Public Class MainPaletteTests
             fill.EntExplode = False
         End Try
         ' Switched to a fill with blocks at a configured rotation: every block is placed with that rotation.
-        Dim fillFunc = CType(CType(TreeNode(1001).Tag, OOCObject).OOCDrawFuncColl()("1"), OOCObjectDrawFunc)
         fillFunc.DefDrawFuncName = "FillSingleBlocks"
         fill.BlockName = "OOC_Laubbaum"
         fill.BlockDistStr = "20"
