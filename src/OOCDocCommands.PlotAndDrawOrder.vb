@@ -155,6 +155,7 @@ Partial Public Class OOCDocCommands
                                 ' The world file is written with the width and height of the image
                                 ' actually returned, not the requested size.
                                 TORTERIO.OOC.OOCPlot.createTfwFile(MblPlotInfo, TORTERIOBlockImg.Width, TORTERIOBlockImg.Height, FileNameTiff)
+                                TORTERIOBlockImg.Dispose()
                                 CntRasterOut += 1
                             End If
                         End If

@@ -292,16 +292,16 @@ Partial Public Class OOCDrawFunc
                                             Select Case OOCDrawFuncPropsA.ThreeDBaseHeightType
                                                 Case OOC3DBaseHeightTypes.oocHighestZ
                                                     '0=TopEdge
-                                                    ZVal = DgmZMin + AddBaseHgt
-                                                    ZVal2 = DgmZMin + AddBaseHgt + Hgt
+                                                    ZVal = DgmZMax + AddBaseHgt
+                                                    ZVal2 = DgmZMax + AddBaseHgt + Hgt
                                                 Case OOC3DBaseHeightTypes.oocMidOfHightAndLowestZ
                                                     '1=MidZ
                                                     ZVal = (DgmZMax + DgmZMin) / 2 + AddBaseHgt
                                                     ZVal2 = (DgmZMax + DgmZMin) / 2 + AddBaseHgt + Hgt
                                                 Case OOC3DBaseHeightTypes.oocLowestZ
                                                     '2=LowestZ
-                                                    ZVal = DgmZMax + AddBaseHgt
-                                                    ZVal2 = DgmZMax + AddBaseHgt + Hgt
+                                                    ZVal = DgmZMin + AddBaseHgt
+                                                    ZVal2 = DgmZMin + AddBaseHgt + Hgt
 
                                                 Case OOC3DBaseHeightTypes.oocQuasiGeologic
                                                     ZVal = AddBaseHgt
@@ -439,7 +439,11 @@ Partial Public Class OOCDrawFunc
                                                             'Subtract island regions if required
                                                             For Each Reg2 As Region In Regions
                                                                 For Each IslandReg As Region In BaseSubTemp
-                                                                    Reg2.BooleanOperation(BooleanOperationType.BoolSubtract, IslandReg)
+                                                                    ' The subtraction empties the region it takes, so each
+                                                                    ' outer ring takes a copy of the island.
+                                                                    Using IslandCopy As Region = CType(IslandReg.Clone(), Region)
+                                                                        Reg2.BooleanOperation(BooleanOperationType.BoolSubtract, IslandCopy)
+                                                                    End Using
                                                                 Next
                                                             Next
                                                         End If

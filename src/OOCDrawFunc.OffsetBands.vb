@@ -161,9 +161,10 @@ Partial Public Class OOCDrawFunc
         Next
         '#letztes Segment: erster-letzter Punkt
         SumA += (Vertizes.Item(0).X - Vertizes.Item(Vertizes.Count - 1).X) * (Vertizes.Item(0).Y + Vertizes.Item(Vertizes.Count - 1).Y) / 2.0
-        ' The sum is the signed enclosed area. For (0,0),(1,0),(1,1),(0,1) the edges give 0+0-1+0
-        ' = -1, so this order returns True. A single point gives 0 and returns False.
-        Return SumA < 0.0
+        ' The sum is the signed enclosed area, negative for counter-clockwise order. For
+        ' (0,0),(1,0),(1,1),(0,1) the edges give 0+0-1+0 = -1, so this order returns False. A
+        ' single point gives 0 and returns False.
+        Return SumA > 0.0
     End Function
 
     Private Shared Function getOOCObjectIDFromExternalID(ByRef KernelConnDoc As OOCAcad.OOCKernelConnDoc, ByRef Theme As OOCKernel.cOOCTheme, _

@@ -533,6 +533,7 @@ Partial Public Class UC_OOCDevEnv
         Catch tEx As Exception
 
         Finally
+            If Not tAcadDocLock Is Nothing Then tAcadDocLock.Dispose() : tAcadDocLock = Nothing
             OOC_UiMain.OOCMainUI.OOCKernelConnDoc.AcadEventsActive = tpAcadEventsActive
         End Try
 
@@ -812,7 +813,7 @@ Partial Public Class UC_OOCDevEnv
                 For Each tOOCGeomInfo As OOCAcad.OOCGeomInfo In tObjColl
                     ' Objects without a Z_Index attribute all collect in one group under this
                     ' text, which also becomes part of that group's file name.
-                    Dim tIndexStr As String = "unbekannt/kein Indexattribut"
+                    Dim tIndexStr As String = "unbekannt - kein Indexattribut"
                     If tOOCGeomInfo.OOCAttributes.Contains("TORTERIOKey_Z_Index") Then
                         tIndexStr = DirectCast(tOOCGeomInfo.OOCAttributes("TORTERIOKey_Z_Index"), OOCKernel.TORTERIOAttribute).Value.ToString()
                     End If

@@ -466,6 +466,7 @@ Partial Public Class UC_OOCMainUI
                     .OOCGeomToKernel("", False, False)
                     AcSendMessage("Korrektur/Optimierung abgeschlossen", True, False, True)
                 Catch ex As Exception
+                    MessageAdd2("Fehler bei Korrektur/Optimierung", ex, MsgTypes.All, False, Nothing)
                 Finally
                     .pGeomIsInRepair = False
                     OOC_UiMain.OOCMainUI.OOCKernelConnDoc.AcadEventsActive = True

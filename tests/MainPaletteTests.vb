@@ -452,6 +452,27 @@ Public Class MainPaletteTests
             fill.BlockDistIsAbsolute = False
             fill.RotationRad = 0
         End Try
+        ' Symbols at the area's vertices, the end side fixed outward: each symbol's upper side faces out of the area.
+        fillFunc.DefDrawFuncName = "SymbAtLineVertex"
+        fill.SymbVertexEnd_BlockName = "OOC_Schacht"
+        fill.SymbVertexEnd_Scale = 1
+        fill.SymbVertexEnd_DistFromEnd = 10
+        fill.SymbVertexEnd_SymbAlignment = SymbAlignment.ALIGN_OUTER_FIX
+        Try
+            TreeMenu(1001, UI.MenPop_DispRepErase_byType)
+            TreeMenu(1001, UI.MenPop_DispRepRegen_byType)
+            Dim symbols = DispRep(1001).OfType(Of BlockReference)().ToList()
+            Assert.Equal(4, symbols.Count)
+            Assert.All(symbols, Sub(b)
+                                    Dim up = b.Position + New Vector3d(-Math.Sin(b.Rotation), Math.Cos(b.Rotation), 0)
+                                    Assert.False(up.X > 0 AndAlso up.X < 100 AndAlso up.Y > 0 AndAlso up.Y < 50, b.Position.ToString() & " " & b.Rotation)
+                                End Sub)
+        Finally
+            fillFunc.DefDrawFuncName = "FillSingle"
+            fill.SymbVertexEnd_BlockName = ""
+            fill.SymbVertexEnd_DistFromEnd = 0
+            fill.SymbVertexEnd_SymbAlignment = SymbAlignment.ALIGN_ALWAYS
+        End Try
     End Sub
 
     <Fact>

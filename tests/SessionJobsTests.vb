@@ -209,9 +209,15 @@ Public Class SessionJobsTests
             fProfile.SetValue(Nothing, "WASSER")
             OOC_UiMain.OOCInitialize.InitializeValues_getConfigNameFromProfile()
             Assert.Equal("OOC_Config_RpOOE.sqlite", Path.GetFileName(TORTERIO.OOC.My.Settings.OOCConfigDatabaseName))
+            Dim msg = AnswerMsgBox()
+            ' a configured database that is gone from a folder holding no other: nothing to fall back to, the setting is kept
+            Dim lone = Path.Combine(OOCSession.AppsPath, "OhneConfigDB", "OOC_Config_Alt.sqlite")
+            Directory.CreateDirectory(Path.GetDirectoryName(lone))
+            TORTERIO.OOC.My.Settings.OOCConfigDatabaseName = lone
+            OOC_UiMain.OOCInitialize.InitializeValues_getConfigNameFromProfile()
+            Assert.Equal(lone, TORTERIO.OOC.My.Settings.OOCConfigDatabaseName)
             ' a configured database that is gone: message, and the first config database of the folder is taken
             TORTERIO.OOC.My.Settings.OOCConfigDatabaseName = Path.Combine(dbDir, "OOC_Config_Alt.sqlite")
-            Dim msg = AnswerMsgBox()
             OOC_UiMain.OOCInitialize.InitializeValues_getConfigNameFromProfile()
             Assert.Contains("Fehler bei Datenbankauswahl", msg())
             Assert.Contains("OOC_Config_Alt.sqlite", msg())

@@ -319,10 +319,9 @@ Namespace OOCAcad
                         End If
                     End If
 
-                    ' Runs whenever the chosen path does not exist, including when the profile
-                    ' gave no usable name and pDBPath was never set. The setting is then reset to
-                    ' the fallback file.
-                    If Not FileIO.FileSystem.FileExists(pDBPath) Then
+                    ' Runs when the chosen path does not exist and the folder gave a fallback file.
+                    ' The setting is then reset to that file; without one it is kept.
+                    If Not FileIO.FileSystem.FileExists(pDBPath) AndAlso pDefaultDB <> "" Then
                         MsgBox("Fehler bei Datenbankauswahl, Datei '" & My.Settings.OOCConfigDatabaseName & "' existiert nicht." & vbNewLine &
                                "Datenbank zurückgesetzt auf" & pDefaultDB)
                         My.Settings.OOCConfigDatabaseName = pDefaultDB
