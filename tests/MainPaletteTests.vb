@@ -455,7 +455,6 @@ Public Class MainPaletteTests
         ' Symbols at the area's vertices, the end side fixed outward: each symbol's upper side faces out of the area.
         fillFunc.DefDrawFuncName = "SymbAtLineVertex"
         fill.SymbVertexEnd_BlockName = "OOC_Schacht"
-        fill.SymbVertexEnd_Scale = 1
         fill.SymbVertexEnd_DistFromEnd = 10
         fill.SymbVertexEnd_SymbAlignment = SymbAlignment.ALIGN_OUTER_FIX
         Try
